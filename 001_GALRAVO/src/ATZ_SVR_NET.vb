@@ -677,7 +677,7 @@ Module ATZ_SVR_NET
     arTmp = r2
     For X = 7 To 4 Step -1
       Dim num1 As Double = 256 ^ X
-      arrTime(X) = CByte(mdiv(arTmp, 256))
+      arrTime(X) = CByte(Int(mdiv(arTmp, 256)))
       arTmp /= 256
     Next
     TempB(0) = arrTime(3)
@@ -886,7 +886,7 @@ Module ATZ_SVR_NET
     arTmp = r2
     For X = 7 To 4 Step -1
       Dim num1 As Double = 256 ^ X
-      arrTime(X) = CByte(mdiv(arTmp, 256))
+      arrTime(X) = CByte(Int(mdiv(arTmp, 256)))
       arTmp /= 256
     Next
     ' arrTime(3) holds the highest byte of the seconds, so this swap makes them big-endian; the

@@ -250,7 +250,7 @@ GetATZSM_Error:
         tempMeS = dwSS
         For q = 7 To 4 Step -1
             Dim scaler As Double = 256 ^ q
-            T_Time(q) = (mdiv2(tempMeS, 256&))
+            T_Time(q) = Int(mdiv2(tempMeS, 256&))
             tempMeS /= 256
         Next q
         Dim cnt As Integer
@@ -271,22 +271,6 @@ GrabATZST_Error:
         Exit Function
     End Function
 
-    Public Function WriteToEventLog(ByVal Entry As String, ByVal AppName As String, Optional ByVal EventType As EventLogEntryType = EventLogEntryType.Information, Optional ByVal LogName As String = "Application") As Boolean
-        Dim objEventLog As New EventLog
-
-        Try
-            'Register The App As An Event Source
-            If Not EventLog.SourceExists(AppName) Then
-                EventLog.CreateEventSource(AppName, LogName)
-            End If
-            objEventLog.Source = AppName
-            objEventLog.WriteEntry(Entry, EventType)
-            Return True
-
-        Catch Ex As Exception
-            Return False
-        End Try
-    End Function
     Public Sub WriteLog(ByVal inDate As Date, ByVal oldDate As Date, ByVal inMilli As String, ByVal oldMilli As String, ByVal ATZSVer As String)
         Dim tFileNum As Integer = FreeFile()
         Dim fH, fN As String

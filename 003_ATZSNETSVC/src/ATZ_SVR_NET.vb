@@ -675,7 +675,7 @@ Module ATZ_SVR_NET
         v = FixB2
         For Boffset = 7 To 4 Step -1
             BotD = 256 ^ Boffset
-            b(Boffset) = mdiv(v, 256)
+            b(Boffset) = Int(mdiv(v, 256))
             v = v / 256
         Next Boffset
         Dim bch(7) As Byte
@@ -902,7 +902,7 @@ Module ATZ_SVR_NET
         v = FixB2
         For Boffset = 7 To 4 Step -1
             BotD = 256 ^ Boffset
-            b(Boffset) = mdiv(v, 256)
+            b(Boffset) = Int(mdiv(v, 256))
             v = v / 256
         Next Boffset
         Dim bch(7) As Byte
