@@ -1669,6 +1669,7 @@ Module ATZ_SVR_NET
                 bKeyEX = PRITEVIK_Reg.bGetRegValue(ATZ_Soft, "EnableLocLogs")
                 If bKeyEX = "" Then
                     bKeyEX = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "EnableLocLogs", "YES")
+                    LocLogs = True
                 ElseIf LCase(bKeyEX) = "yes" Then
                     LocLogs = True
                 End If

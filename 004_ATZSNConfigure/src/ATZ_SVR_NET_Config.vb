@@ -72,6 +72,7 @@ Public Class ATZ_SVR_NET_Config
         Catch ex As Exception
             ' Style 16 is a critical-icon OK box.
             MsgBox("The ATZ Server.NET Service is not installed on this machine." & vbCrLf & vbCrLf & "Please refer to the documention for installing the service.", 16, PRITEVIK_TITLE)
+            ApplyChanges = False
             Application.Exit()
         End Try
 
