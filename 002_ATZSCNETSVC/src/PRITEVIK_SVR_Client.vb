@@ -20,6 +20,8 @@ Module PRITEVIK_SVR_Client
     Public appPath As String
     Public ATZSCT As Date
     Public txt3777 As String
+    Public oldTool As String = ATZ_TITLE
+    Public runStartUp As Boolean
     Public ATZSHost, ntfTTT As String
     Public SecsWaited, SecstoWait, tempMS, tmrNow As Integer
     Public svrPort As Short
@@ -71,6 +73,7 @@ Module PRITEVIK_SVR_Client
             o3777.Connect(CurrentATZHost, svrPort)
         Catch
             WriteToEventLog("Atomic Time Zone Server - Client.NET encountered an error: " & CStr(Err.Number) & " " & Err.Description & " while attempting to connect to ATZ Server: " & CurrentATZHost, ATZ_TITLE, EventLogEntryType.Error, "Application")
+            SyncShow("Error #" & Err.Number & " connecting to " & CurrentATZHost & ": " & Err.Description)
             ATZSwapHosts()
         Finally
             If o3777.Connected Then
@@ -129,6 +132,7 @@ Module PRITEVIK_SVR_Client
         Try
             Dim bytesread As Short = o3777.GetStream.EndRead(arE)
             If bytesread <> 24 Then
+                SyncShow("No time received from " & CurrentATZHost)
                 o3777.Close()
                 Exit Sub
             End If
@@ -136,6 +140,7 @@ Module PRITEVIK_SVR_Client
             o3777.Close()
         Catch E As Exception
             WriteToEventLog("Atomic Time Zone Server - Client.NET encountered an error: " & E.Message & " " & Err().Description & " while in module Receive.", ATZ_TITLE, EventLogEntryType.Error, "Application")
+            SyncShow("Error receiving from " & CurrentATZHost & ": " & E.Message)
             ATZSwapHosts()
             o3777.Close()
             Exit Sub
@@ -184,16 +189,16 @@ Module PRITEVIK_SVR_Client
 
         Dim rTimeMS As Integer = incMS + tmrNow / 2
         If incMS + (tmrNow / 2) >= 1000 Then
-            Dim seccnt As Integer = (incMS + (tmrNow / 2)) / 1000
+            Dim seccnt As Integer = (incMS + (tmrNow / 2)) \ 1000
             newTime = DateAdd(DateInterval.Second, seccnt, newTime)
-            rTimeMS -= rTimeMS \ 1000 * 1000
+            rTimeMS -= (rTimeMS \ 1000) * 1000
         End If
         Dim SysT As New SYSTEMTIME
         SysT.wMilliseconds = rTimeMS
         SysT.wHour = Hour(newTime)
         SysT.wMinute = Minute(newTime)
         SysT.wSecond = Second(newTime)
-        SysT.wDay = Day(newTime)
+        SysT.wDay = DateAndTime.Day(newTime)
         SysT.wMonth = Month(newTime)
         SysT.wYear = Year(newTime)
         If rtDiff <> 0 Then
@@ -207,7 +212,14 @@ Module PRITEVIK_SVR_Client
         End If
 
         nTime = System.TimeZone.CurrentTimeZone.ToLocalTime(nTime)
+        SyncShow("Synchronized with " & CurrentATZHost & vbCrLf & "Time received: " & Format(newTime, "yyyy-MM-dd HH:mm:ss") & "." & Format(rTimeMS, "000") & " UTC")
         If ClientLOGS Then WriteLog(newTime, nTime, CStr(incMS), CStr(tempMS), ATZSP(4).ToString)
+    End Sub
+
+    Private Sub SyncShow(ByVal sResult As String)
+        'What the last synchronisation did, for the window's text box and its tray tip.
+        txt3777 = sResult
+        oldTool = Left(sResult, 63)
     End Sub
 
     Public Function GetATZSM(ByVal offset As Short) As Double

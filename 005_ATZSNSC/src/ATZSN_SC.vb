@@ -145,6 +145,7 @@ Public Class ATZSN_SC
     Private Sub SyncButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SyncButton.Click
 
         PRITEVIK_SVR_Client.ATZSHost = hostAddr.Text
+        PRITEVIK_SVR_Client.CurrentATZHost = hostAddr.Text
         Call PRITEVIK_SVR_Client.InitSync()
         tool1.SetToolTip(SyncTxt, " Current Server: " & PRITEVIK_SVR_Client.CurrentATZHost)
 
