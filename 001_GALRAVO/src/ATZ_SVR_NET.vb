@@ -991,7 +991,7 @@ Module ATZ_SVR_NET
       ssT.wHour = CType(Hour(dLDDTime), Int16)
       ssT.wMinute = CType(Minute(dLDDTime), Int16)
       ssT.wSecond = CType(Second(dLDDTime), Int16)
-      ssT.wDay = CType(Day(dLDDTime), Int16)
+      ssT.wDay = CType(DateAndTime.Day(dLDDTime), Int16)
       ssT.wMonth = CType(Month(dLDDTime), Int16)
       ssT.wYear = CType(Year(dLDDTime), Int16)
       ' SetSystemTime takes UTC, which dLDDTime is, since it derives from the NTP timestamp.
@@ -1147,7 +1147,7 @@ Module ATZ_SVR_NET
           ssT.wHour = CType(Hour(dtServerTime), Int16)
           ssT.wMinute = CType(Minute(dtServerTime), Int16)
           ssT.wSecond = CType(Second(dtServerTime), Int16)
-          ssT.wDay = CType(Day(dtServerTime), Int16)
+          ssT.wDay = CType(DateAndTime.Day(dtServerTime), Int16)
           ssT.wMonth = CType(Month(dtServerTime), Int16)
           ssT.wYear = CType(Year(dtServerTime), Int16)
           Dim sS As Int32 = SetSystemTime(ssT)
@@ -1352,9 +1352,9 @@ Module ATZ_SVR_NET
     fallD = DateAdd(DateInterval.Hour, 2, fallD)
     ' The spring and autumn checks use UTC shifted back 7 and 6 hours.
     springChk = DateAdd(DateInterval.Hour, -7, GAtH)
-    springDif = cintSpringForward - Day(springChk)
+    springDif = cintSpringForward - DateAndTime.Day(springChk)
     fallChk = DateAdd(DateInterval.Hour, -6, GAtH)
-    fallDif = cintFallBack - Day(fallChk)
+    fallDif = cintFallBack - DateAndTime.Day(fallChk)
     tzNow = TimeZone.CurrentTimeZone
     ISDST = tzNow.IsDaylightSavingTime(Date.Now)
 
@@ -1362,7 +1362,7 @@ Module ATZ_SVR_NET
     If springDif + 51 <= 81 And springDif >= 0 Then
       ' On the April change day with DST already in effect the code is 50, the plain summer value;
       ' otherwise it is springDif + 51.
-      If ISDST And Day(springChk) = cintSpringForward And Month(springChk) = 4 Then
+      If ISDST And DateAndTime.Day(springChk) = cintSpringForward And Month(springChk) = 4 Then
         cDSD = 50
       Else
         cDSD = CShort(springDif + 51)
@@ -1370,7 +1370,7 @@ Module ATZ_SVR_NET
       tJul = tJul & " " & cDSD
     ElseIf fallDif <= 31 And fallDif >= 0 Then
       ' Likewise 00 on the October change day once DST has ended; otherwise fallDif + 1.
-      If Not ISDST And Day(fallChk) = cintFallBack And Month(fallChk) = 10 Then
+      If Not ISDST And DateAndTime.Day(fallChk) = cintFallBack And Month(fallChk) = 10 Then
         cDSD = 0
       Else
         cDSD = CShort(fallDif + 1)
@@ -1547,6 +1547,7 @@ Module ATZ_SVR_NET
         regVal = PRITEVIK_Reg.bGetRegValue(ATZ_Soft, "EnableLocLogs")
         If regVal = "" Then
           regVal = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "EnableLocLogs", "YES")
+          LocLogs = True
         ElseIf LCase(regVal) = "yes" Then
           LocLogs = True
         End If

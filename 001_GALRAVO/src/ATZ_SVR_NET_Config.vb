@@ -361,8 +361,8 @@ Public Class ATZ_SVR_NET_Config
         sKey &= SyncV.ToString & ":" & SecStr & ":" & GlobalTZCode & ":" & NTPVer.ToString
 
         sKey = bSetRegValue(ATZ_Soft, "Settings", sKey)
-        ' The SecureTime value is "1:" or "0:" followed by the tolerance, e.g. "1:5". Non-numeric
-        ' text is saved as 5.
+        ' The SystemTimeSecure value is "1:" or "0:" followed by the tolerance, e.g. "1:5".
+        ' Non-numeric text is saved as 5.
         If SSysTime = True Then sKey = "1:" Else sKey = "0:"
         If IsNumeric(eSysVal.Text) Then
             SSysTimeT = CInt(Val(eSysVal.Text))
@@ -370,7 +370,7 @@ Public Class ATZ_SVR_NET_Config
         Else
             sKey &= "5"
         End If
-        sKey = bSetRegValue(ATZ_Soft, "SecureTime", sKey)
+        sKey = bSetRegValue(ATZ_Soft, "SystemTimeSecure", sKey)
         If OpenMinned = True Then assKey = "YES"
         sKey = bSetRegValue(ATZ_Soft, "OpenMinimized", assKey)
         assKey = "NO"
@@ -419,7 +419,7 @@ Public Class ATZ_SVR_NET_Config
         eTCPTool.SetToolTip(prtTxt, " Hit Enter to Register a Port Change! ")
     End Sub
 
-    Private Sub svrRegion_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub svrRegion_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles svrRegion.SelectedIndexChanged
         ' Keeps the two-letter code before " - ", e.g. "EU - Europe [...]" gives "EU", matching
         ' the codes in the Load handler.
         GlobalTZCode = Mid(svrRegion.Text, 1, 2)
@@ -531,7 +531,7 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 #End Region
 
-    Private Sub eLogc_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub eLogc_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles eLogc.CheckedChanged
         ' Local logging can only be changed while extended logging is on.
         If eLogc.Checked = True Then ATZLogs = True : elLogc.Enabled = True Else ATZLogs = False : elLogc.Enabled = False
     End Sub
@@ -640,7 +640,7 @@ Public Class ATZ_SVR_NET_Config
             ' Exact, case-sensitive match against the listed entries.
             If ipBAtxt.Text = svrSecLST.Items(i) Then bEx = True : Exit For
         Next
-        If optButton1.Checked = True Then bAl = True
+        If optButton0.Checked = True Then bAl = True
         If bEx = c Then
             If bAl = True Then
                 MsgBox("The specified Value already exists in your Allow List." & vbCrLf & ipBAtxt.Text, MsgBoxStyle.Exclamation, "Unable to add allow, Already exists!")

@@ -68,7 +68,7 @@ Public Class ATZ_Server_Netf
             ' On a drawing failure the status label is refreshed with the current local and UTC
             ' time.
             Dim dateAtzNow As Date = Date.UtcNow
-            Me.svrCurrent.Text = " " & UCase(Format(Now, "ddd")) & " " & UCase(Format(Now, "MMMM")) & " " & Day(Now) & " " & Year(Now) & " " & Format(Now, "hh:mm:ss tt") & vbCrLf & " UTC " & UCase(Format(dateAtzNow, "MMMM")) & " " & Day(dateAtzNow) & " " & Year(dateAtzNow) & " " & Format(dateAtzNow, "hh:mm:ss tt") & vbCrLf & " - Atomic Time Zone Server.NET 5300"
+            Me.svrCurrent.Text = " " & UCase(Format(Now, "ddd")) & " " & UCase(Format(Now, "MMMM")) & " " & DateAndTime.Day(Now) & " " & Year(Now) & " " & Format(Now, "hh:mm:ss tt") & vbCrLf & " UTC " & UCase(Format(dateAtzNow, "MMMM")) & " " & DateAndTime.Day(dateAtzNow) & " " & Year(dateAtzNow) & " " & Format(dateAtzNow, "hh:mm:ss tt") & vbCrLf & " - Atomic Time Zone Server.NET 5300"
         End Try
 
     End Sub
@@ -127,7 +127,7 @@ Public Class ATZ_Server_Netf
         End If
 
         dateATZNow = Date.UtcNow
-        If ATZ_SVR_NET.forcedSync = False Then Me.svrCurrent.Text = " " & UCase(Format(Now, "ddd")) & " " & UCase(Format(Now, "MMMM")) & " " & Day(Now) & " " & Year(Now) & " " & Format(Now, "hh:mm:ss tt") & vbCrLf & " UTC " & UCase(Format(dateATZNow, "MMMM")) & " " & Day(dateATZNow) & " " & Year(dateATZNow) & " " & Format(dateATZNow, "hh:mm:ss tt") & vbCrLf & " - Atomic Time Zone Server.NET 5300"
+        If ATZ_SVR_NET.forcedSync = False Then Me.svrCurrent.Text = " " & UCase(Format(Now, "ddd")) & " " & UCase(Format(Now, "MMMM")) & " " & DateAndTime.Day(Now) & " " & Year(Now) & " " & Format(Now, "hh:mm:ss tt") & vbCrLf & " UTC " & UCase(Format(dateATZNow, "MMMM")) & " " & DateAndTime.Day(dateATZNow) & " " & Year(dateATZNow) & " " & Format(dateATZNow, "hh:mm:ss tt") & vbCrLf & " - Atomic Time Zone Server.NET 5300"
 
         If srcEnabled = True Then
             LEDs.Image = IML.Images(2)
@@ -456,7 +456,7 @@ Public Class ATZ_Server_Netf
             ' The next tick turns the source LED off again and refreshes its tooltip.
             Me.srcEnabled = bNow
             LEDs.Image = IML.Images(3)
-            If ATZ_SVR_NET.forcedSync = False Then Me.svrCurrent.Text = " " & UCase(Format(Now, "ddd")) & " " & UCase(Format(Now, "MMMM")) & " " & Day(Now) & " " & Year(Now) & " " & Format(Now, "hh:mm:ss tt") & vbCrLf & " UTC " & UCase(Format(dateATZNow, "MMMM")) & " " & Day(dateATZNow) & " " & Year(dateATZNow) & " " & Format(dateATZNow, "hh:mm:ss tt") & vbCrLf & " -Sync: " & TSRemoteHost
+            If ATZ_SVR_NET.forcedSync = False Then Me.svrCurrent.Text = " " & UCase(Format(Now, "ddd")) & " " & UCase(Format(Now, "MMMM")) & " " & DateAndTime.Day(Now) & " " & Year(Now) & " " & Format(Now, "hh:mm:ss tt") & vbCrLf & " UTC " & UCase(Format(dateATZNow, "MMMM")) & " " & DateAndTime.Day(dateATZNow) & " " & Year(dateATZNow) & " " & Format(dateATZNow, "hh:mm:ss tt") & vbCrLf & " -Sync: " & TSRemoteHost
         Catch ex As Exception
 
         End Try
@@ -563,6 +563,42 @@ Public Class ATZ_Server_Netf
     Private Sub ATZSVRT1_CursorChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ATZSVRT1.CursorChanged
         ' Tracks whether Hand is set, assuming the banner starts with the Default cursor.
         ChangeCursor = Not ChangeCursor
+    End Sub
+
+    ''' <summary>
+    ''' Sizes an owner-drawn menu item: "-" is a thin separator, any other item its text beside a
+    ''' 16 px icon column.
+    ''' </summary>
+    Private Sub MeasureItems(ByVal e As System.Windows.Forms.MeasureItemEventArgs, ByVal mItem As MenuItem)
+        If mItem.Text = "-" Then
+            e.ItemHeight = 5
+        Else
+            Dim txtSize As SizeF = e.Graphics.MeasureString(mItem.Text, SystemInformation.MenuFont)
+            e.ItemHeight = Math.Max(20, CInt(txtSize.Height) + 4)
+            e.ItemWidth = CInt(txtSize.Width) + 28
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Draws an owner-drawn menu item: the separator line for "-", else the icon when one is passed
+    ''' and the text, on the highlight colour while the item is selected.
+    ''' </summary>
+    Private Sub DrawItems(ByVal e As System.Windows.Forms.DrawItemEventArgs, ByVal mItem As MenuItem, ByVal ICO As Icon)
+        Dim mBack As Brush = SystemBrushes.Menu
+        Dim mText As Brush = SystemBrushes.MenuText
+        If mItem.Text <> "-" And (e.State And DrawItemState.Selected) = DrawItemState.Selected Then
+            mBack = SystemBrushes.Highlight
+            mText = SystemBrushes.HighlightText
+        End If
+        e.Graphics.FillRectangle(mBack, e.Bounds)
+        If mItem.Text = "-" Then
+            Dim midY As Integer = e.Bounds.Top + e.Bounds.Height \ 2
+            e.Graphics.DrawLine(SystemPens.ControlDark, e.Bounds.Left + 2, midY, e.Bounds.Right - 2, midY)
+            Exit Sub
+        End If
+        If Not ICO Is Nothing Then e.Graphics.DrawIcon(ICO, New Rectangle(e.Bounds.Left + 2, e.Bounds.Top + (e.Bounds.Height - 16) \ 2, 16, 16))
+        Dim mFont As Font = SystemInformation.MenuFont
+        e.Graphics.DrawString(mItem.Text, mFont, mText, e.Bounds.Left + 24, e.Bounds.Top + (e.Bounds.Height - mFont.Height) / 2)
     End Sub
 
     Private Sub MenuItem1_MeasureItem(ByVal sender As Object, ByVal e As System.Windows.Forms.MeasureItemEventArgs) Handles MenuItem1.MeasureItem

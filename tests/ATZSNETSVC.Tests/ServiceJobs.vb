@@ -13,6 +13,7 @@ Public Class ServiceJobs
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Net("STOP")
+        FreshInstall()
     End Sub
 
     Private Function SyncedStart() As Integer
@@ -38,7 +39,7 @@ Public Class ServiceJobs
     <Fact>
     Public Sub FirstStartWritesDefaultsAndRefusesClientsUntilSynchronised()
         Net("START")
-        Assert.True(WaitFor(Function() StoredValue(SoftKey, "Settings") IsNot Nothing))
+        Assert.True(WaitFor(Function() StoredValue(SoftKey, "ATZSNClients") IsNot Nothing))
         Assert.Equal("YES:59:Minutes/s:NA:36", StoredValue(SoftKey, "Settings"))
         Assert.Equal("YES:YES:NO:3777", StoredValue(SoftKey, "ATZ3777"))
         ' The default list is random and names no reachable host, so no synchronisation comes.
@@ -51,12 +52,14 @@ Public Class ServiceJobs
         Dim iSets As Integer = SyncedStart()
         Dim setTo As Date = Date.Parse(ClockSets()(iSets))
         Assert.InRange((setTo - Date.UtcNow).TotalSeconds, -5, 1)
-        Assert.Contains("127.0.0.2 NTP/UDP", TodaysLog("ATZSNSync"))
+        Assert.True(WaitFor(Function() TodaysLog("ATZSNSync").Contains("127.0.0.2 NTP/UDP")))
     End Sub
 
     <Fact>
     Public Sub ServesEveryEnabledTransportAndLogsTheRequests()
         SetSetting("DTS13", "YES:YES:YES:13")
+        SetSetting("NTP37", "YES:YES:YES:37")
+        SetSetting("SNTP123", "YES:NO:YES:123")
         SetSetting("UNIX519", "YES:YES:YES:519")
         SetSetting("ATZ3777", "YES:YES:YES:3777")
         SetSetting("UseJulian", "YES")
@@ -88,6 +91,7 @@ Public Class ServiceJobs
 
     <Fact>
     Public Sub PauseRefusesContinueReloadsTheRulesAndStopClosesTheListeners()
+        SetSetting("NTP37", "YES:YES:NO:37")
         SyncedStart()
         Dim pid As String = File.ReadAllText(LockFile).Trim
         Assert.True(WaitFor(Function() AskTcp(37).Length = 4))

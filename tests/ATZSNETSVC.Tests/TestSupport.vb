@@ -114,8 +114,6 @@ Module TestSupport
     Public Function AskTcp(ByVal iPort As Integer, Optional ByVal bRequest() As Byte = Nothing) As Byte()
         Using tClient As New TcpClient("localhost", iPort)
             tClient.ReceiveTimeout = 3000
-            ' Closing with a reset leaves the server's port free of TIME_WAIT, so the next test's
-            ' service can listen on it again at once.
             tClient.LingerState = New LingerOption(True, 0)
             Dim tStream As NetworkStream = tClient.GetStream()
             If bRequest IsNot Nothing Then tStream.Write(bRequest, 0, bRequest.Length)
@@ -124,6 +122,9 @@ Module TestSupport
                 tStream.CopyTo(mAnswer)
             Catch ex As IOException
             End Try
+            ' Closing with a reset (linger 0) leaves the server's port free of TIME_WAIT, so the
+            ' next test's service can listen on it again at once.
+            tClient.Client.Close(0)
             Return mAnswer.ToArray()
         End Using
     End Function
