@@ -5,7 +5,7 @@
 # With arguments, it runs xunit on them alone (a test assembly, then xunit options).
 set -u
 cd "$(dirname "$0")"
-dotnet build ATZServer.sln -nologo -v:q || exit 1
+dotnet build ATZServer.sln -nologo -v:q -clp:ErrorsOnly || exit 1
 
 work=$(mktemp -d)
 export MONO_IOMAP=all MONO_EVENTLOG_TYPE="local:$work/eventlog" MONO_REGISTRY_PATH="$work/registry" PATH="$PWD/stubs:$PATH"

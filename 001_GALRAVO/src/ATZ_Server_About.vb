@@ -80,9 +80,4 @@ Public Class ATZ_Server_About
         End If
         ShowTrial()
     End Sub
-
-    Private Sub ATZ_Server_About_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
-        ' Once the trial is over this is the only window left open, so closing it ends the program.
-        If AboutLoad Then Application.Exit()
-    End Sub
 End Class

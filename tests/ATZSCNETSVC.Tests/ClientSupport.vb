@@ -9,8 +9,6 @@ Imports Reg = ATZS_NET_SVC.PRITEVIK_Reg
 Module ClientSupport
     Public Const SoftKey As String = "Software\Atomic Time Zone"
     Public Const RunKey As String = "SOFTWARE\MICROSOFT\WINDOWS\CURRENTVERSION\RUN"
-    Public ReadOnly RepoRoot As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", ".."))
-    Public ReadOnly BinDir As String = Path.Combine(RepoRoot, "bin")
     Private iServerPort As Integer
 
     ''' <summary>
@@ -59,39 +57,11 @@ Module ClientSupport
         End Try
     End Function
 
-    Public Function WaitFor(ByVal bCheck As Func(Of Boolean), Optional ByVal iSeconds As Integer = 10) As Boolean
-        Dim tEnd As Date = Date.UtcNow.AddSeconds(iSeconds)
-        Do
-            If bCheck() Then Return True
-            Threading.Thread.Sleep(50)
-        Loop While Date.UtcNow < tEnd
-        Return bCheck()
-    End Function
-
-    ''' <summary>
-    ''' The times the SetSystemTime stand-in was asked to set, oldest first.
-    ''' </summary>
-    Public Function ClockSets() As String()
-        Dim sLog As String = Environment.GetEnvironmentVariable("ATZ_SETTIME_LOG")
-        Return If(File.Exists(sLog), File.ReadAllLines(sLog), New String() {})
-    End Function
-
     Public Function EventCount(ByVal sText As String) As Integer
         If Not EventLog.Exists("Application") Then Return 0
         Return New EventLog("Application").Entries.Cast(Of EventLogEntry)().Count(Function(e) e.Message.Contains(sText))
     End Function
 
-    Public Function Run(ByVal sFile As String, ByVal sArgs As String, Optional ByVal sDir As String = "") As String
-        Dim pInfo As New ProcessStartInfo(sFile, sArgs)
-        pInfo.WorkingDirectory = sDir
-        pInfo.UseShellExecute = False
-        pInfo.RedirectStandardOutput = True
-        Using pRun As Process = Process.Start(pInfo)
-            Dim sOut As String = pRun.StandardOutput.ReadToEnd()
-            pRun.WaitForExit()
-            Return sOut
-        End Using
-    End Function
 End Module
 
 ''' <summary>

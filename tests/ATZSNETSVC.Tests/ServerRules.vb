@@ -253,9 +253,6 @@ Public Class ServerRules
                                     Using client As Socket = timeServer.AcceptSocket()
                                         Dim seconds As Long = DateDiff("s", #1/1/1900#, Date.UtcNow) + 2
                                         client.Send({CByte(seconds >> 24 And 255), CByte(seconds >> 16 And 255), CByte(seconds >> 8 And 255), CByte(seconds And 255)})
-                                        ' Waits for the client to close first, so port 37 is left free of TIME_WAIT
-                                        ' for the services the other tests start.
-                                        client.Receive(New Byte(0) {})
                                     End Using
                                 End Sub)
         serve.Start()

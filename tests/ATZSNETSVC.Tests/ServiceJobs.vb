@@ -28,11 +28,11 @@ Public Class ServiceJobs
     Public Sub InstallWritesTheDescriptionAndUninstallRemovesIt()
         Const ServiceKey As String = "SYSTEM\ControlSet001\Services\ATZ Server.NET Service"
         Dim installUtil As String = "/usr/lib/mono/4.5/installutil.exe"
-        Run("mono", installUtil & " ATZS_NET_SVC.exe")
+        Run("mono", installUtil & " ATZS_NET_SVC.exe", BinDir)
         Assert.Equal("Atomic Time Zone Server.NET Services for Atomic Time.", StoredValue(ServiceKey, "Description"))
         Dim installed As EventLogEntry = New EventLog("Application").Entries.Cast(Of EventLogEntry)().Last()
         Assert.StartsWith("ATZ Server.NET was successfully installed on", installed.Message)
-        Run("mono", installUtil & " /u ATZS_NET_SVC.exe")
+        Run("mono", installUtil & " /u ATZS_NET_SVC.exe", BinDir)
         Assert.Null(StoredValue(ServiceKey, "Description"))
     End Sub
 

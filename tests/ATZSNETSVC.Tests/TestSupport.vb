@@ -1,14 +1,12 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' What the tests of 003 share: the suite's bin/ folder, the service's registry key, the NET and
+''' What the tests of 003 share: the service's registry key, the NET and
 ''' installutil commands, and what the stand-ins record.
 ''' </summary>
 Module TestSupport
     Public Const ServiceName As String = "ATZ Server.NET Service"
     Public Const SoftKey As String = "Software\Atomic Time Zone Server"
-    Public ReadOnly RepoRoot As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", ".."))
-    Public ReadOnly BinDir As String = Path.Combine(RepoRoot, "bin")
 
     ''' <summary>
     ''' Removes every setting, the trial file, the IP rules and the logs, as before a first run.
@@ -56,19 +54,6 @@ Module TestSupport
         xStore.Save(sFile)
     End Sub
 
-    Public Function Run(ByVal sFile As String, ByVal sArgs As String) As String
-        Dim pInfo As New ProcessStartInfo(sFile, sArgs)
-        pInfo.UseShellExecute = False
-        pInfo.WorkingDirectory = BinDir
-        pInfo.RedirectStandardOutput = True
-        pInfo.EnvironmentVariables("PATH") = Path.Combine(RepoRoot, "stubs") & ":" & Environment.GetEnvironmentVariable("PATH")
-        Using pRun As Process = Process.Start(pInfo)
-            Dim sOut As String = pRun.StandardOutput.ReadToEnd()
-            pRun.WaitForExit()
-            Return sOut
-        End Using
-    End Function
-
     Public Function Net(ByVal sVerb As String) As String
         Return Run(Path.Combine(RepoRoot, "stubs", "NET"), sVerb & " """ & ServiceName & """")
     End Function
@@ -86,23 +71,6 @@ Module TestSupport
         End Try
     End Function
 
-    Public Function WaitFor(ByVal bCheck As Func(Of Boolean), Optional ByVal iSeconds As Integer = 10) As Boolean
-        Dim tEnd As Date = Date.UtcNow.AddSeconds(iSeconds)
-        Do
-            If bCheck() Then Return True
-            Threading.Thread.Sleep(100)
-        Loop While Date.UtcNow < tEnd
-        Return bCheck()
-    End Function
-
-    ''' <summary>
-    ''' The times the SetSystemTime stand-in was asked to set, oldest first.
-    ''' </summary>
-    Public Function ClockSets() As String()
-        Dim sLog As String = If(Environment.GetEnvironmentVariable("ATZ_SETTIME_LOG"), "/tmp/ATZ_SetSystemTime.log")
-        Return If(File.Exists(sLog), File.ReadAllLines(sLog), New String() {})
-    End Function
-
     Public Function TodaysLog(ByVal sPrefix As String) As String
         Dim sLog As String = Path.Combine(BinDir, "Logs", sPrefix & Format(Now, "ddMMyy") & ".LOG")
         Return If(File.Exists(sLog), File.ReadAllText(sLog), "")
@@ -114,7 +82,6 @@ Module TestSupport
     Public Function AskTcp(ByVal iPort As Integer, Optional ByVal bRequest() As Byte = Nothing) As Byte()
         Using tClient As New TcpClient("localhost", iPort)
             tClient.ReceiveTimeout = 3000
-            tClient.LingerState = New LingerOption(True, 0)
             Dim tStream As NetworkStream = tClient.GetStream()
             If bRequest IsNot Nothing Then tStream.Write(bRequest, 0, bRequest.Length)
             Dim mAnswer As New MemoryStream
@@ -122,9 +89,6 @@ Module TestSupport
                 tStream.CopyTo(mAnswer)
             Catch ex As IOException
             End Try
-            ' Closing with a reset (linger 0) leaves the server's port free of TIME_WAIT, so the
-            ' next test's service can listen on it again at once.
-            tClient.Client.Close(0)
             Return mAnswer.ToArray()
         End Using
     End Function
