@@ -73,14 +73,7 @@ Public MustInherit Class WindowTest
     End Function
 
     Public Shared Function Net(ByVal sVerb As String) As String
-        Dim pInfo As New ProcessStartInfo("NET", sVerb & " """ & ServiceName & """")
-        pInfo.UseShellExecute = False
-        pInfo.RedirectStandardOutput = True
-        Using pRun As Process = Process.Start(pInfo)
-            Dim sOut As String = pRun.StandardOutput.ReadToEnd()
-            pRun.WaitForExit()
-            Return sOut
-        End Using
+        Return Run("NET", sVerb & " """ & ServiceName & """")
     End Function
 
     Public Shared Function ServiceRunning() As Boolean
