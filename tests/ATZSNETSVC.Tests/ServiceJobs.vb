@@ -42,8 +42,10 @@ Public Class ServiceJobs
         Assert.True(WaitFor(Function() StoredValue(SoftKey, "ATZSNClients") IsNot Nothing))
         Assert.Equal("YES:59:Minutes/s:NA:36", StoredValue(SoftKey, "Settings"))
         Assert.Equal("YES:YES:NO:3777", StoredValue(SoftKey, "ATZ3777"))
-        ' The default list is random and names no reachable host, so no synchronisation comes.
-        Assert.True(WaitFor(Function() AskTcp(37).Length = 0))
+        ' The listeners start once the defaults are written. The default list is random and names
+        ' no reachable host, so no synchronisation comes.
+        Assert.True(WaitFor(Function() NetworkInformation.IPGlobalProperties.GetIPGlobalProperties.GetActiveTcpListeners.Count(Function(l) l.Address.Equals(IPAddress.Any) And (l.Port = 37 Or l.Port = 3777)) = 2))
+        Assert.Empty(AskTcp(37))
         Assert.Empty(AskTcp(3777, ATZRequest()))
     End Sub
 

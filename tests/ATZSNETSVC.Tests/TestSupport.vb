@@ -41,8 +41,13 @@ Module TestSupport
     Public Function StoredValue(ByVal sKey As String, ByVal sName As String) As String
         Dim sFile As String = Path.Combine(StoreDir(sKey), "values.xml")
         If Not File.Exists(sFile) Then Return Nothing
-        Dim xValue As XElement = XDocument.Load(sFile).Root.Elements("value").FirstOrDefault(Function(x) x.Attribute("name").Value = sName)
-        Return If(xValue Is Nothing, Nothing, xValue.Value)
+        Try
+            Dim xValue As XElement = XDocument.Load(sFile).Root.Elements("value").FirstOrDefault(Function(x) x.Attribute("name").Value = sName)
+            Return If(xValue Is Nothing, Nothing, xValue.Value)
+        Catch ex As Xml.XmlException
+            ' Read while the service was writing it: not there yet.
+            Return Nothing
+        End Try
     End Function
 
     Public Sub SetSetting(ByVal sName As String, ByVal sValue As String)
