@@ -17,7 +17,7 @@ sleep 1
 
 status=0
 xunit() {
-  xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe "$@" -parallel none -noshadow | tee -a "$work/results"
+  timeout 900 xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe "$@" -parallel none -noshadow | tee -a "$work/results"
   [ "${PIPESTATUS[0]}" = 0 ] || status=1
 }
 if [ $# -gt 0 ]; then xunit "$@"; else for dll in tests/*/bin/*.Tests.dll; do xunit "$dll"; done; fi
