@@ -16,8 +16,9 @@ python3 stubs/pritevik_server.py 127.0.0.1 3778 "$ATZ_PRITEVIK_LOG" & pritevik=$
 sleep 1
 
 status=0
+runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 xunit() {
-  timeout 900 xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe "$@" -parallel none -noshadow | tee -a "$work/results"
+  timeout 900 xvfb-run -a mono "$runner" "$@" -parallel none -noshadow | tee -a "$work/results"
   [ "${PIPESTATUS[0]}" = 0 ] || status=1
 }
 if [ $# -gt 0 ]; then xunit "$@"; else for dll in tests/*/bin/*.Tests.dll; do xunit "$dll"; done; fi
