@@ -59,7 +59,14 @@ Module ClientSupport
 
     Public Function EventCount(ByVal sText As String) As Integer
         If Not EventLog.Exists("Application") Then Return 0
-        Return New EventLog("Application").Entries.Cast(Of EventLogEntry)().Count(Function(e) e.Message.Contains(sText))
+        Do
+            Try
+                Return New EventLog("Application").Entries.Cast(Of EventLogEntry)().Count(Function(e) e.Message.Contains(sText))
+            Catch ex As NullReferenceException
+                ' Mono's file event log fails on an entry the service is still writing: read again.
+                Threading.Thread.Sleep(50)
+            End Try
+        Loop
     End Function
 
 End Module
