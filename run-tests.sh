@@ -26,6 +26,5 @@ if [ $# -gt 0 ]; then xunit "$@"; else for dll in tests/*/bin/*.Tests.dll; do xu
 awk -F'[:,] *' '/Total:/ { t += $2; f += $4 + $6 } END { print t - f " passed, " f " failed" }' "$work/results"
 NET STOP "ATZ Server.NET Service" >/dev/null; NET STOP "ATZ Server Client.NET" >/dev/null
 kill "$pritevik"; kill "$(cat "$work/chronyd.pid")" 2>/dev/null
-[ -n "${ATZ_KEEP:-}" ] && cp -r "$work" /tmp/atz-lastrun
 rm -rf "$work"
 exit $status
