@@ -117,6 +117,8 @@ Public Class ATZ_SC_NET_Service
         stxt3777 = bGetRegValue(ATZ_Soft, "ATZSCSecondary")
         If stxt3777 <> "" Then
             ATZSSecondary = stxt3777
+        Else
+            ATZSSecondary = ""
         End If
         SecChange()
     End Sub

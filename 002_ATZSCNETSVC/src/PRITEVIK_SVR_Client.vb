@@ -85,6 +85,8 @@ Module PRITEVIK_SVR_Client
                 If tS.CanRead Then
                     tS.BeginRead(ATZSP, 0, 24, AddressOf Grab3777, Nothing)
                 End If
+            Else
+                o3777.Close()
             End If
         End Try
     End Function
@@ -188,7 +190,7 @@ Module PRITEVIK_SVR_Client
         Dim newTime As Date = System.DateTime.FromOADate(fdtDate / 86400 + 37257)
 
         Dim rTimeMS As Integer = incMS + tmrNow / 2
-        If incMS + (tmrNow / 2) >= 1000 Then
+        If rTimeMS >= 1000 Then
             Dim seccnt As Integer = (incMS + (tmrNow / 2)) \ 1000
             newTime = DateAdd(DateInterval.Second, seccnt, newTime)
             rTimeMS -= (rTimeMS \ 1000) * 1000
@@ -309,6 +311,7 @@ GrabATZST_Error:
             PrintLine(tFileNum, Format(Now, "yyyy-MM-dd") & " " & Format(Now, "HH:mm:ss") & " " & Format(inDate, "yyyy-MM-dd") & " " & Format(inDate, "HH:mm:ss") & " " & inMilli & " " & Format(oldDate, "yyyy-MM-dd") & " " & Format(oldDate, "HH:mm:ss") & " " & oldMilli & " " & CurrentATZHost & " ATZSN" & ATZSVer)
             FileClose(tFileNum)
         Catch ex As Exception
+            FileClose(tFileNum)
             txt3777 = "Error #" & Err.Number & " in Log: " & ex.Message
         End Try
     End Sub

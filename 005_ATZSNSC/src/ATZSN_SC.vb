@@ -189,7 +189,7 @@ Public Class ATZSN_SC
         End If
         updatestring = updatestring & ":" & PRITEVIK_SVR_Client.svrPort
 
-        If ATZSHost2.Text <> "" Then success = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZSCSecondary", ATZSHost2.Text)
+        If ATZSHost2.Text <> "" Then success = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZSCSecondary", ATZSHost2.Text) Else PRITEVIK_Reg.DeleteValue(ATZ_Soft, "ATZSCSecondary")
 
         success = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZClient", updatestring)
 

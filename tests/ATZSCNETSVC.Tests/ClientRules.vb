@@ -57,6 +57,16 @@ Public Class ClientRules
     End Sub
 
     <Fact>
+    Public Sub ReadingTheSettingsAgainDropsSecondariesClearedSince()
+        SetValue(SoftKey, "ATZClient", "h:5:Minute/s:YES:3777")
+        SetValue(SoftKey, "ATZSCSecondary", "a;b")
+        NewService().ReadATZInit()
+        SetValue(SoftKey, "ATZSCSecondary", "")
+        NewService().ReadATZInit()
+        Assert.Equal("", PRITEVIK_SVR_Client.ATZSSecondary)
+    End Sub
+
+    <Fact>
     Public Sub SwapsAlternateBetweenTheSecondariesAndTheFifthReturnsToThePrimary()
         PRITEVIK_SVR_Client.ATZSHost = "primary"
         PRITEVIK_SVR_Client.SecstoWait = 300

@@ -70,6 +70,16 @@ Public Class WindowJobs
     End Sub
 
     <Fact>
+    Public Sub ClosingWithTheSecondaryBoxClearedClearsTheSavedSecondaries()
+        SetValue(SoftKey, "ATZSCSecondary", "a;b")
+        Dim f As ATZSN_SC.ATZSN_SC = Opened("127.0.0.1:2:Hour/s:NO:" & AtzServer())
+        Assert.Equal("a;b", f.ATZSHost2.Text)
+        f.ATZSHost2.Text = ""
+        f.Close()
+        Assert.Equal("", GetValue(SoftKey, "ATZSCSecondary"))
+    End Sub
+
+    <Fact>
     Public Sub OpensMinimisedToTheTrayWhoseMenuShowsSynchronisesAndExits()
         SetValue(RunKey, RunName, "C:\ATZ\ATZSN_SC.exe")
         Dim f As ATZSN_SC.ATZSN_SC = Opened("127.0.0.1:2:Hour/s:YES:" & AtzServer())
