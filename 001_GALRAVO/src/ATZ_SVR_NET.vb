@@ -923,18 +923,18 @@ Module ATZ_SVR_NET
     Dim dblSvrTime As Double = CType(secs * 1000 + milli * 1000.0# / (2 ^ 32), Double)
     ' Only offset 40, the server's transmit timestamp, drives the clock update, and it relies on
     ' LocTran, LocRecv and SvrRecv set by the earlier calls. Worked example in milliseconds:
-    ' LocTran 1000, SvrRecv 1060, SvrTran 1070, LocRecv 1020 give RootDelay 30, RootOffset 55 and
-    ' a new clock value of 1000 + 15 + 55 = 1070.
+    ' LocTran 1000, SvrRecv 1060, SvrTran 1070, LocRecv 1020 give RootDelay 10, RootOffset 55 and
+    ' a new clock value of 1070 + 5 = 1075, which is LocRecv + RootOffset.
     If offset = 40 Then
       SvrTran = dblSvrTime
-      RootDelay = SvrTran - LocTran - (SvrRecv - LocRecv)
+      RootDelay = (LocRecv - LocTran) - (SvrTran - SvrRecv)
       RootOffset = ((SvrRecv - LocTran) + (SvrTran - LocRecv)) / 2
-      Dim SvrTLng As Long = CLng((RootDelay / 2) + RootOffset)
+      Dim SvrTLng As Long = CLng(RootDelay / 2)
       Dim dLDDTime As Date
-      dblSvrTime = CType(LocTran + SvrTLng, Double)
+      dblSvrTime = CType(SvrTran + SvrTLng, Double)
       Dim SvrTMilli As Int16
       If InStr(1, Str(dblSvrTime), ".") <> 0 Then
-        SvrTMilli = CType(Val(Right(Str(dblSvrTime), 6)), Int16)
+        SvrTMilli = CType(Val(Right(Str(Int(dblSvrTime + 0.5)), 3)), Int16)
       Else
         SvrTMilli = CType(Val(Right(Str(dblSvrTime), 3)), Int16)
       End If
@@ -960,9 +960,8 @@ Module ATZ_SVR_NET
         End Select
 
         Dim SSDSync As Double = DateDiff(DateInterval.Second, dLDDTime, Date.UtcNow)
-        ' Not on an Int32 is a bitwise complement, giving -(SSysTimeT + 1); with SSysTimeT 5 the
-        ' accepted difference runs from -6 to 5 seconds.
-        Dim nSSysTimeT As Int32 = Not SSysTimeT
+        ' With SSysTimeT 5 the accepted difference runs from -5 to 5 seconds.
+        Dim nSSysTimeT As Int32 = -SSysTimeT
         ' A difference inside that window sets the clock at once; a larger jump is held back and
         ' forces a quicker retry.
         If SSDSync > SSysTimeT Or SSDSync < nSSysTimeT Then
@@ -974,6 +973,7 @@ Module ATZ_SVR_NET
             If SSDSync <= SSysTimeT And SSDSync >= nSSysTimeT Then
               SyncOK = True
               SecsWaited = 0
+              forcedSync = False
             Else
               ' Clearing ATZSNSVRUp makes ATZUserDenied refuse every client until a later sync
               ' sets it back to True.
@@ -1118,7 +1118,7 @@ Module ATZ_SVR_NET
               ATZstries = 0
           End Select
           Dim SSDSync As Double = DateDiff(DateInterval.Second, dtServerTime, Date.UtcNow)
-          Dim nSSysTimeT As Int32 = Not SSysTimeT
+          Dim nSSysTimeT As Int32 = -SSysTimeT
           If SSDSync > SSysTimeT Or SSDSync < nSSysTimeT Then
             forcedSync = True
             SecsWaited = SecsToWait - 3
@@ -1128,6 +1128,7 @@ Module ATZ_SVR_NET
               If SSDSync <= SSysTimeT And SSDSync >= nSSysTimeT Then
                 SyncOK = True
                 SecsWaited = 0
+                forcedSync = False
               Else
                 ATZSNSVRUp = False
               End If
@@ -1272,6 +1273,7 @@ Module ATZ_SVR_NET
         Catch ex As Exception
           SecsWaited = SecsToWait - 10
           ATZSyncErr = ex.Message
+          sATZcs.Close()
         Finally
           ' All three cases end in ATZ_SyncThread.Abort, so nothing placed after the Select runs
           ' when this is called on that thread.
@@ -1295,6 +1297,7 @@ Module ATZ_SVR_NET
         Catch ex As Exception
           ATZSyncErr = ex.Message
           SecsWaited = SecsToWait - 10
+          sATZcs.Close()
         Finally
           ATZ_SyncThread.Abort()
         End Try
@@ -1446,10 +1449,10 @@ Module ATZ_SVR_NET
             If Not IsNumeric(atzS(2)) Then atzS(2) = "2"
             If Left(atzS(0), 1) <> ";" Then
               TotalTimeS += 1
-              ATZ_Svrs(lineN - 6).Host = atzS(0)
-              ATZ_Svrs(lineN - 6).Name = atzS(1)
-              ATZ_Svrs(lineN - 6).Flag = CShort(Val(atzS(2)))
-              ATZ_Svrs(lineN - 6).Serv = atzS(3)
+              ATZ_Svrs(TotalTimeS - 1).Host = atzS(0)
+              ATZ_Svrs(TotalTimeS - 1).Name = atzS(1)
+              ATZ_Svrs(TotalTimeS - 1).Flag = CShort(Val(atzS(2)))
+              ATZ_Svrs(TotalTimeS - 1).Serv = atzS(3)
             End If
           End If
         End If
@@ -1627,7 +1630,7 @@ Module ATZ_SVR_NET
           SecStr = atzS(2)
           GlobalTZCode = Trim(atzS(3))
           If GlobalTZCode = "" Then GlobalTZCode = "NA"
-          If UBound(atzS) < 5 Then
+          If UBound(atzS) < 4 Then
             NTPVer = 36
           ElseIf IsNumeric(atzS(4)) Then
             NTPVer = CShort(Int(Trim(atzS(4))))

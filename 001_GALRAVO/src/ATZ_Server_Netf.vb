@@ -89,12 +89,11 @@ Public Class ATZ_Server_Netf
             ATZ_SVR_NET.ATZSync1D = DateAdd(DateInterval.Second, 1, ATZ_SVR_NET.ATZSync1D)
             ATZ_SVR_NET.ATZSync2D = DateAdd(DateInterval.Second, 1, ATZ_SVR_NET.ATZSync2D)
             dDiff = DateDiff(DateInterval.Second, ATZ_SVR_NET.followSyncD, Date.UtcNow)
-            ' Not on an Integer is bitwise, so tmpT is -(SSysTimeT + 1); with SSysTimeT = 5, tmpT
-            ' = -6 and the clock may run up to 6 seconds behind the tick count before this fires.
-            Dim tmpT As Integer = Not ATZ_SVR_NET.SSysTimeT
-            ' And binds tighter than Or, so forcedSync gates only the backward-jump test; a
-            ' forward jump beyond SSysTimeT triggers on every tick it persists.
-            If dDiff > ATZ_SVR_NET.SSysTimeT Or dDiff < tmpT And ATZ_SVR_NET.forcedSync = False Then
+            ' With SSysTimeT = 5, tmpT = -5 and the clock may run up to 5 seconds behind the tick
+            ' count before this fires.
+            Dim tmpT As Integer = -ATZ_SVR_NET.SSysTimeT
+            ' A jump either way fires once; a forced sync already pending holds it back.
+            If (dDiff > ATZ_SVR_NET.SSysTimeT Or dDiff < tmpT) And ATZ_SVR_NET.forcedSync = False Then
                 Me.svrCurrent.Text = "!! - Unexpected time change: " & CStr(DateDiff(DateInterval.Second, ATZ_SVR_NET.followSyncD, Date.UtcNow)) & " secs.  System TimeSecure(TM) in effect."
                 ATZ_SVR_NET.ATZSNSVRUp = False
                 ATZ_SVR_NET.forcedSync = True

@@ -58,7 +58,7 @@ Imports System.ServiceProcess
 #End Region
 
     Private Sub ProjectInstaller_AfterInstall(ByVal sender As System.Object, ByVal e As System.Configuration.Install.InstallEventArgs) Handles MyBase.AfterInstall
-        bSetRegValue("SYSTEM\ControlSet001\Services\ATZ Server Client.NET", "Description", "Synchronizes Computer Time with the ATZ Server.")
+        bSetRegValue("SYSTEM\CurrentControlSet\Services\ATZ Server Client.NET", "Description", "Synchronizes Computer Time with the ATZ Server.")
         WriteToEventLog("Atomic Time Zone Server - Client.NET was successfully installed on " & Now, ATZ_TITLE, EventLogEntryType.Information, "Application")
     End Sub
 
@@ -67,6 +67,6 @@ Imports System.ServiceProcess
     End Sub
 
     Private Sub ProjectInstaller_BeforeUninstall(ByVal sender As System.Object, ByVal e As System.Configuration.Install.InstallEventArgs) Handles MyBase.BeforeUninstall
-        DeleteValue("SYSTEM\ControlSet001\Services\ATZ Server Client.NET", "Description")
+        DeleteValue("SYSTEM\CurrentControlSet\Services\ATZ Server Client.NET", "Description")
     End Sub
 End Class

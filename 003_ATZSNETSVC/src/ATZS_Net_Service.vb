@@ -147,7 +147,7 @@ Public Class ATZS_Net_Service
             ' Seconds the wall clock has moved away from the one-second tick count, e.g. 3600 if
             ' the clock was set an hour ahead.
             dDiff = DateDiff(DateInterval.Second, followSyncD, Date.UtcNow)
-            If dDiff > SSysTimeT Or dDiff < (Not SSysTimeT) And forcedSync = False Then
+            If (dDiff > SSysTimeT Or dDiff < -SSysTimeT) And forcedSync = False Then
                 ATZSNSVRUp = False
                 ' Setting SecsWaited to SecsToWait makes the check below start a sync on this same
                 ' tick.

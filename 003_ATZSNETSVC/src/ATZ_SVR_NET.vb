@@ -952,20 +952,21 @@ Module ATZ_SVR_NET
         ' that call order must not change.
         If offset = 40 Then
             SvrTran = uFactor
-            ' With T1 = LocTran, T2 = SvrRecv, T3 = SvrTran and T4 = LocRecv, RootDelay works out
-            ' as T3 - T1 - T2 + T4.
-            RootDelay = SvrTran - LocTran - (SvrRecv - LocRecv)
+            ' With T1 = LocTran, T2 = SvrRecv, T3 = SvrTran and T4 = LocRecv, RootDelay is the
+            ' round trip less the server's own time, (T4 - T1) - (T3 - T2).
+            RootDelay = (LocRecv - LocTran) - (SvrTran - SvrRecv)
             ' The clock offset is ((T2 - T1) + (T3 - T4)) / 2. Example: T1 1000, T2 1060, T3 1062,
             ' T4 1010 gives (60 + 52) / 2 = 56 ms.
             RootOffset = ((SvrRecv - LocTran) + (SvrTran - LocRecv)) / 2
             Dim RTT As Long
-            ' Assigning to a Long rounds the correction to whole milliseconds before it is added
-            ' to LocTran.
-            RTT = (RootDelay / 2) + RootOffset
-            uFactor = LocTran + RTT
+            ' The server's time now is T3 plus the reply's transit, half of RootDelay, which is
+            ' T4 plus RootOffset. Assigning to a Long rounds it to whole milliseconds before it is
+            ' added to SvrTran. Example: 1062 + 4 = 1066 = 1010 + 56.
+            RTT = RootDelay / 2
+            uFactor = SvrTran + RTT
             Dim milli5 As Short
             If InStr(1, Str(uFactor), ".") <> 0 Then
-                milli5 = Val(Right(Str(uFactor), 6))
+                milli5 = Val(Right(Str(Int(uFactor + 0.5)), 3))
             Else
                 ''MilliS Not Alined
                 milli5 = Val(Right(Str(uFactor), 3))
@@ -995,9 +996,8 @@ Module ATZ_SVR_NET
                         ATZstries = 0
                 End Select
                 TDiff = DateDiff(DateInterval.Second, SSNTP, DateTime.UtcNow)
-                ' Not on an Integer is a bitwise complement, -(n + 1). A tolerance of 5 gives -6,
-                ' so the accepted drift window is -6 to 5 seconds.
-                SysTNow = Not SSysTimeT
+                ' A tolerance of 5 gives -5, so the accepted drift window is -5 to 5 seconds.
+                SysTNow = -SSysTimeT
                 ' A drift outside the window does not set the clock at once. It schedules a retry
                 ' by moving SecsWaited to 3 short of SecsToWait.
                 If TDiff > SSysTimeT Or TDiff < SysTNow Then
@@ -1012,6 +1012,7 @@ Module ATZ_SVR_NET
                         If TDiff <= SSysTimeT And TDiff >= SysTNow Then
                             bFallBack = True
                             SecsWaited = 0
+                            forcedSync = False
                         Else
                             ATZSNSVRUp = False
                         End If
@@ -1194,7 +1195,7 @@ Module ATZ_SVR_NET
                     End Select
                     iDiff = DateDiff(DateInterval.Second, SNTP, DateTime.UtcNow)
                     Dim SysTNow As Integer
-                    SysTNow = Not SSysTimeT
+                    SysTNow = -SSysTimeT
                     If iDiff > SSysTimeT Or iDiff < SysTNow Then
                         forcedSync = True
                         SecsWaited = SecsToWait - 3
@@ -1203,6 +1204,7 @@ Module ATZ_SVR_NET
                             If iDiff <= SSysTimeT And iDiff >= SysTNow Then
                                 bisRead = True
                                 SecsWaited = 0
+                                forcedSync = False
                             Else
                                 ATZSNSVRUp = False
                             End If
@@ -1361,6 +1363,7 @@ Module ATZ_SVR_NET
                     sATZcs.Close()
                 Catch ex As Exception
                     SecsWaited = SecsToWait - 10
+                    sATZcs.Close()
 
                 Finally
                     ' Ends ATZ_SyncThread in every outcome, so each sync attempt needs a fresh
@@ -1385,6 +1388,7 @@ Module ATZ_SVR_NET
                     sATZcs.Close()
                 Catch ex As Exception
                     SecsWaited = SecsToWait - 10
+                    sATZcs.Close()
                 Finally
                     ATZ_SyncThread.Abort()
                 End Try
@@ -1555,7 +1559,7 @@ Module ATZ_SVR_NET
                 ' The first blank line ends the list.
                 If llbyte = "" Then Exit Do
                 gInt = gInt + 1
-                ' The first five lines are a header, so line six becomes server 0. Fields are
+                ' The first five lines are a header, so the first server after them is 0. Fields are
                 ' "host:::name:::flag:::serv", and a non-numeric flag becomes 2.
                 If gInt > 5 Then
                     ATZSvrInfo = ATZSvrInfo & llbyte & vbCrLf
@@ -1565,14 +1569,14 @@ Module ATZ_SVR_NET
                         If Not IsNumeric(s1bs(2)) Then
                             s1bs(2) = "2"
                         End If
-                        ' Lines starting with ";" are skipped but still use up an index, leaving
-                        ' an empty slot in ATZ_Svrs. The array holds 150 entries.
+                        ' Lines starting with ";" are skipped and use up no index, so servers
+                        ' fill ATZ_Svrs from 0 in file order. The array holds 150 entries.
                         If Left(s1bs(0), 1) <> ";" Then
                             TotalTimeS += 1
-                            ATZ_Svrs(gInt - 6).Host = s1bs(0)
-                            ATZ_Svrs(gInt - 6).Name = s1bs(1)
-                            ATZ_Svrs(gInt - 6).Flag = Val(s1bs(2))
-                            ATZ_Svrs(gInt - 6).Serv = s1bs(3)
+                            ATZ_Svrs(TotalTimeS - 1).Host = s1bs(0)
+                            ATZ_Svrs(TotalTimeS - 1).Name = s1bs(1)
+                            ATZ_Svrs(TotalTimeS - 1).Flag = Val(s1bs(2))
+                            ATZ_Svrs(TotalTimeS - 1).Serv = s1bs(3)
                         End If
                     End If
                 End If
@@ -1761,7 +1765,7 @@ Module ATZ_SVR_NET
                     If GlobalTZCode = "" Then
                         GlobalTZCode = "NA"
                     End If
-                    If UBound(s1bs) < 5 Then
+                    If UBound(s1bs) < 4 Then
                         NTPVer = 36
                     Else
                         If IsNumeric(s1bs(4)) Then

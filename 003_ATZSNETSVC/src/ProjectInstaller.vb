@@ -62,7 +62,7 @@ Imports System.ServiceProcess
         ' ServiceInstaller in .NET Framework 1.1 has no Description property, so the description
         ' is written to the service's registry key after install. The key name must match
         ' SvcINST.ServiceName.
-        PRITEVIK_Reg.bSetRegValue("SYSTEM\ControlSet001\Services\ATZ Server.NET Service", "Description", "Atomic Time Zone Server.NET Services for Atomic Time.")
+        PRITEVIK_Reg.bSetRegValue("SYSTEM\CurrentControlSet\Services\ATZ Server.NET Service", "Description", "Atomic Time Zone Server.NET Services for Atomic Time.")
         PRITEVIK_Reg.WriteToEventLog(PRITEVIK_TITLE & " was successfully installed on " & Now, PRITEVIK_TITLE, EventLogEntryType.Information, "Application")
     End Sub
 
@@ -72,7 +72,7 @@ Imports System.ServiceProcess
 
     Private Sub ProjectInstaller_BeforeUninstall(ByVal sender As System.Object, ByVal e As System.Configuration.Install.InstallEventArgs) Handles MyBase.BeforeUninstall
         ' Removed before uninstall, while the service key still exists.
-        PRITEVIK_Reg.DeleteValue("SYSTEM\ControlSet001\Services\ATZ Server.NET Service", "Description")
+        PRITEVIK_Reg.DeleteValue("SYSTEM\CurrentControlSet\Services\ATZ Server.NET Service", "Description")
     End Sub
 
 End Class

@@ -1,7 +1,7 @@
 ' Stand-in for System.ServiceProcess.ServiceController, which Mono does not implement on Linux.
 ' 004 compiles it in place of Mono's when not building on Windows; it holds only what 004 calls.
 ' A service counts as installed while the Description its installer writes under
-' HKLM\SYSTEM\ControlSet001\Services\<name> is there; it runs while the mono-service lock file
+' HKLM\SYSTEM\CurrentControlSet\Services\<name> is there; it runs while the mono-service lock file
 ' that the NET stand-in of stubs/ gives it names a live process: in ATZ_LOCKDIR (default /tmp),
 ' the name with its spaces as underscores, then ".lock". Start and Stop run that NET stand-in
 ' (NET START|STOP "<name>"), found on PATH.
@@ -27,7 +27,7 @@ Namespace Global.System.ServiceProcess
         ''' </summary>
         Public ReadOnly Property Status As ServiceControllerStatus
             Get
-                If Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\SYSTEM\ControlSet001\Services\" & sName, "Description", Nothing) Is Nothing Then
+                If Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\" & sName, "Description", Nothing) Is Nothing Then
                     Throw New InvalidOperationException("Service " & sName & " was not found on computer '.'.")
                 End If
                 If pNET IsNot Nothing AndAlso Not pNET.HasExited Then

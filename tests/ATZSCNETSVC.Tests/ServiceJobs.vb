@@ -25,7 +25,7 @@ Public Class ServiceJobs
 
     <Fact>
     Public Sub InstallWritesTheDescriptionAndAnEventAndUninstallRemovesTheDescription()
-        Const ServiceKey As String = "SYSTEM\ControlSet001\Services\ATZ Server Client.NET"
+        Const ServiceKey As String = "SYSTEM\CurrentControlSet\Services\ATZ Server Client.NET"
         Const Installed As String = "Atomic Time Zone Server - Client.NET was successfully installed on"
         Dim iEvents As Integer = EventCount(Installed)
         ' Mono's installutil takes a path that starts with "/" for an option: run it in bin/.

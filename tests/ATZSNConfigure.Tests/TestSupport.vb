@@ -14,7 +14,7 @@ Public MustInherit Class WindowTest
 
     Public Const ServiceName As String = "ATZ Server.NET Service"
     Public Const SoftKey As String = "Software\Atomic Time Zone Server"
-    Public Const ServiceKey As String = "SYSTEM\ControlSet001\Services\ATZ Server.NET Service"
+    Public Const ServiceKey As String = "SYSTEM\CurrentControlSet\Services\ATZ Server.NET Service"
     Public Shared ReadOnly RepoRoot As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", ".."))
     Private ReadOnly saved As New Dictionary(Of String, Dictionary(Of String, Object))
     ' The trial files and the logs that the window and the service write.

@@ -234,6 +234,35 @@ Public Class ServerRules
     End Sub
 
     <Fact>
+    Public Sub NtpSyncAddsHalfTheRoundTripToTheUpstreamsTransmitTime()
+        ATZ_SVR_NET.SSysTime = False
+        ' The upstream answers 600 ms after the request came, with a transmit time 100.1 ms past
+        ' a second ending in 5.
+        Dim seconds As Long = (DateDiff("s", #1/1/1900#, Date.UtcNow) \ 10) * 10 + 15
+        Dim server As New UdpClient(New IPEndPoint(IPAddress.Parse("127.0.0.3"), 123))
+        Dim serve As New Thread(Sub()
+                                    Dim clientEP As New IPEndPoint(IPAddress.Any, 0)
+                                    Dim request() As Byte = server.Receive(clientEP)
+                                    Dim reply(47) As Byte
+                                    reply(0) = 28
+                                    reply(1) = 2
+                                    Array.Copy(request, 40, reply, 24, 8)
+                                    Dim stamp() As Byte = {CByte(seconds >> 24 And 255), CByte(seconds >> 16 And 255), CByte(seconds >> 8 And 255), CByte(seconds And 255), &H19, &HA0, &H27, &HBD}
+                                    Array.Copy(stamp, 0, reply, 32, 8)
+                                    Array.Copy(stamp, 0, reply, 40, 8)
+                                    Thread.Sleep(600)
+                                    server.Send(reply, 48, clientEP)
+                                    server.Close()
+                                End Sub)
+        serve.Start()
+        Dim sets() As String = SyncOnce("123", "127.0.0.3")
+        serve.Join()
+        Assert.Single(sets)
+        Dim setTo As Date = Date.ParseExact(sets(0), "yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)
+        Assert.InRange((setTo - #1/1/1900#).TotalMilliseconds - seconds * 1000, 100 + 250, 100 + 750)
+    End Sub
+
+    <Fact>
     Public Sub AnUpstreamBeyondTheToleranceSetsTheClockOnlyWhenASecondSampleAgrees()
         Dim serve As Thread = NtpServerAhead(60, 2)
         Assert.Empty(SyncOnce("123", "127.0.0.3"))

@@ -26,7 +26,7 @@ Public Class ServiceJobs
 
     <Fact>
     Public Sub InstallWritesTheDescriptionAndUninstallRemovesIt()
-        Const ServiceKey As String = "SYSTEM\ControlSet001\Services\ATZ Server.NET Service"
+        Const ServiceKey As String = "SYSTEM\CurrentControlSet\Services\ATZ Server.NET Service"
         Dim installUtil As String = "/usr/lib/mono/4.5/installutil.exe"
         Run("mono", installUtil & " ATZS_NET_SVC.exe", BinDir)
         Assert.Equal("Atomic Time Zone Server.NET Services for Atomic Time.", StoredValue(ServiceKey, "Description"))

@@ -205,6 +205,33 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub SyncAddsHalfTheRoundTripToTheUpstreamsTransmitTime()
+        Begin()
+        f = StartWindow()
+        ATZ_SVR_NET.SSysTime = False
+        ATZ_SVR_NET.TSRemoteHost = "127.0.0.3"
+        ' The upstream answers 600 ms after the request came, with a transmit time 100.1 ms past
+        ' a second ending in 5.
+        Dim secs As Long = (CLng(Now1900()) \ 10) * 10 + 15
+        Using u As New UdpClient(New IPEndPoint(IPAddress.Parse("127.0.0.3"), 123))
+            Dim t As New Threading.Thread(Sub()
+                                              Dim ep As New IPEndPoint(IPAddress.Any, 0)
+                                              Dim req As Byte() = u.Receive(ep)
+                                              Dim rep(47) As Byte : rep(0) = 28 : rep(1) = 2
+                                              Array.Copy(req, 40, rep, 24, 8)
+                                              Dim stamp As Byte() = {CByte(secs >> 24 And 255), CByte(secs >> 16 And 255), CByte(secs >> 8 And 255), CByte(secs And 255), &H19, &HA0, &H27, &HBD}
+                                              Array.Copy(stamp, 0, rep, 32, 8) : Array.Copy(stamp, 0, rep, 40, 8)
+                                              Threading.Thread.Sleep(600)
+                                              u.Send(rep, 48, ep)
+                                          End Sub)
+            t.Start()
+            Assert.True(Synced(AddressOf f.MenuItem4.PerformClick))
+        End Using
+        Dim setTo As Date = Date.ParseExact(File.ReadAllLines(SetTimeLog).Last, "yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)
+        Assert.InRange((setTo - New Date(1900, 1, 1)).TotalMilliseconds - secs * 1000, 100 + 250, 100 + 750)
+    End Sub
+
+    <Fact>
     Public Sub ClockJumpWarnsAndForcesASync()
         Begin()
         f = StartWindow()
