@@ -82,10 +82,10 @@ Partial Module PRITEVIK_Reg
                     If Not IsNumeric(s1bs(2)) Then s1bs(2) = "2"
                     If Left(s1bs(0), 1) <> ";" Then
                         TotalTimeS += 1
-                        ATZ_Svrs(gInt - 6).Host = s1bs(0)
-                        ATZ_Svrs(gInt - 6).Name = s1bs(1)
-                        ATZ_Svrs(gInt - 6).Flag = Val(s1bs(2))
-                        ATZ_Svrs(gInt - 6).Serv = s1bs(3)
+                        ATZ_Svrs(TotalTimeS - 1).Host = s1bs(0)
+                        ATZ_Svrs(TotalTimeS - 1).Name = s1bs(1)
+                        ATZ_Svrs(TotalTimeS - 1).Flag = Val(s1bs(2))
+                        ATZ_Svrs(TotalTimeS - 1).Serv = s1bs(3)
                     End If
                 End If
             End If
