@@ -222,7 +222,8 @@ Module ATZ_SVR_NET
     Try
       If ATZFWRules <> "" Then
         For subV = 0 To ATZFIPNum
-          If Left(ATZFWSpl(subV), Len(ATZFWSpl(subV))) = Left(thisIP, Len(ATZFWSpl(subV))) Then
+          ' The empty entry after a closing colon matches no address.
+          If ATZFWSpl(subV) <> "" And Left(ATZFWSpl(subV), Len(ATZFWSpl(subV))) = Left(thisIP, Len(ATZFWSpl(subV))) Then
             If ATZSBlock = True Then Return True Else FLF = True : Exit For
           End If
         Next
@@ -276,14 +277,19 @@ Module ATZ_SVR_NET
 
   Private Sub Unix_TCPRequest(ByVal client As Object)
     Dim sClient As Socket = CType(client, Socket)
-    Dim rHost As String = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString).ToString
-    l519IP = rHost
-    ' Refused TCP clients are closed without a reply.
-    If ATZUserDenied(rHost) Then sClient.Close() : Exit Sub
-    Dim ShowLog As Boolean = True
-    If ATZLogs = ShowLog Then ATZWLOG("Unix", rHost, prt519, 4, "UnixTime", "TCP")
-    date519 = Now
-    SendUnixRequest(sClient, True, sClient.RemoteEndPoint)
+    Try
+      Dim rHost As String = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString).ToString
+      l519IP = rHost
+      ' Refused TCP clients are closed without a reply.
+      If ATZUserDenied(rHost) Then sClient.Close() : Exit Sub
+      Dim ShowLog As Boolean = True
+      If ATZLogs = ShowLog Then ATZWLOG("Unix", rHost, prt519, 4, "UnixTime", "TCP")
+      date519 = Now
+      SendUnixRequest(sClient, True, sClient.RemoteEndPoint)
+    Catch ex As Exception
+      ' The client reset the connection before it was answered.
+      sClient.Close()
+    End Try
   End Sub
 
   Public Sub SendUnixRequest(ByVal sClient As Socket, ByVal tcpB As Boolean, ByVal tEnd As EndPoint)
@@ -340,7 +346,14 @@ Module ATZ_SVR_NET
   Public Sub udp519RCV(ByVal ar As IAsyncResult)
     Try
       Dim TempEndPoint As EndPoint = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
-      Dim newRead As Int32 = udp519s.EndReceiveFrom(ar, TempEndPoint)
+      Dim newRead As Int32
+      Try
+        newRead = udp519s.EndReceiveFrom(ar, TempEndPoint)
+      Catch ex As SocketException
+        ' An error such as a reset reported for an earlier reply ends only this receive.
+        udp519s.BeginReceiveFrom(udp519b, 0, 4096, SocketFlags.None, TempEndPoint, AddressOf udp519RCV, Nothing)
+        Exit Sub
+      End Try
       Dim rHost As String = IPAddress.Parse(CType(TempEndPoint, IPEndPoint).Address.ToString).ToString
       l519IP = rHost
       frmEvs.RaiseDataIn(False)
@@ -378,13 +391,18 @@ Module ATZ_SVR_NET
 
   Private Sub Time_TCPRequest(ByVal client As Object)
     Dim sClient As Socket = CType(client, Socket)
-    Dim rHost As String = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString).ToString
-    l37IP = rHost
-    If ATZUserDenied(rHost) Then sClient.Close() : Exit Sub
-    date37 = Now
-    Send37Request(sClient, True, sClient.RemoteEndPoint)
-    Dim ShowLog As Boolean = True
-    If ATZLogs = ShowLog Then ATZWLOG("Time", rHost, prt37, 4, "Time Service (868)", "TCP")
+    Try
+      Dim rHost As String = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString).ToString
+      l37IP = rHost
+      If ATZUserDenied(rHost) Then sClient.Close() : Exit Sub
+      date37 = Now
+      Send37Request(sClient, True, sClient.RemoteEndPoint)
+      Dim ShowLog As Boolean = True
+      If ATZLogs = ShowLog Then ATZWLOG("Time", rHost, prt37, 4, "Time Service (868)", "TCP")
+    Catch ex As Exception
+      ' The client reset the connection before it was answered.
+      sClient.Close()
+    End Try
   End Sub
 
   Public Sub Send37Request(ByVal sClient As Socket, ByVal tcpB As Boolean, ByVal tEnd As EndPoint)
@@ -438,7 +456,14 @@ Module ATZ_SVR_NET
   Public Sub udp37RCV(ByVal ar As IAsyncResult)
     Try
       Dim TempEndPoint As EndPoint = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
-      Dim newRead As Int32 = udp37s.EndReceiveFrom(ar, TempEndPoint)
+      Dim newRead As Int32
+      Try
+        newRead = udp37s.EndReceiveFrom(ar, TempEndPoint)
+      Catch ex As SocketException
+        ' An error such as a reset reported for an earlier reply ends only this receive.
+        udp37s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, TempEndPoint, AddressOf udp37RCV, Nothing)
+        Exit Sub
+      End Try
       Dim rHost As String = IPAddress.Parse(CType(TempEndPoint, IPEndPoint).Address.ToString).ToString
       l37IP = rHost
       frmEvs.RaiseDataIn(False)
@@ -474,14 +499,19 @@ Module ATZ_SVR_NET
 
   Private Sub DTS_TCPRequest(ByVal client As Object)
     Dim sClient As Socket = CType(client, Socket)
-    Dim rHost As String = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString).ToString
-    l13IP = rHost
-    If ATZUserDenied(rHost) Then sClient.Close() : Exit Sub
-    Dim buffer() As Byte = New [Byte](1024) {}
-    Dim R As Int32
-    ' Daytime over TCP answers on connect without reading anything; R stays 0 and only feeds the
-    ' log.
-    SendDTSRequest(sClient, True, sClient.RemoteEndPoint, R)
+    Try
+      Dim rHost As String = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString).ToString
+      l13IP = rHost
+      If ATZUserDenied(rHost) Then sClient.Close() : Exit Sub
+      Dim buffer() As Byte = New [Byte](1024) {}
+      Dim R As Int32
+      ' Daytime over TCP answers on connect without reading anything; R stays 0 and only feeds the
+      ' log.
+      SendDTSRequest(sClient, True, sClient.RemoteEndPoint, R)
+    Catch ex As Exception
+      ' The client reset the connection before it was answered.
+      sClient.Close()
+    End Try
   End Sub
 
   Public Sub SendDTSRequest(ByVal sClient As Socket, ByVal tcpB As Boolean, ByVal tEnd As EndPoint, ByVal InByt As Int32)
@@ -537,7 +567,14 @@ Module ATZ_SVR_NET
   Public Sub udp13RCV(ByVal ar As IAsyncResult)
     Try
       Dim TempEndPoint As EndPoint = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
-      Dim newRead As Int32 = udp13s.EndReceiveFrom(ar, TempEndPoint)
+      Dim newRead As Int32
+      Try
+        newRead = udp13s.EndReceiveFrom(ar, TempEndPoint)
+      Catch ex As SocketException
+        ' An error such as a reset reported for an earlier reply ends only this receive.
+        udp13s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, TempEndPoint, AddressOf udp13RCV, Nothing)
+        Exit Sub
+      End Try
       Dim rHost As String = IPAddress.Parse(CType(TempEndPoint, IPEndPoint).Address.ToString).ToString
       l13IP = rHost
       frmEvs.RaiseDataIn(False)
@@ -568,24 +605,29 @@ Module ATZ_SVR_NET
   Private Sub ProcessATZRequest(ByVal client As Object)
     Dim ShowLog As Boolean = True
     Dim sClient As Socket = CType(client, Socket)
-    Dim rHost As String = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString).ToString
-    l3777IP = rHost
-    If ATZUserDenied(rHost) Then sClient.Close() : Exit Sub
-    Dim alBytes(1024) As Byte
-    Dim abRead As Int32
-    ' Only one Receive call is made: a request split across segments arrives short, and the
-    ' connection is closed without a reply.
-    abRead = sClient.Receive(alBytes, 1024, SocketFlags.None)
-    frmEvs.RaiseDataIn(True)
-    ' This is logged before the size check, so rejected requests appear in the log too.
-    If ATZLogs = ShowLog Then ATZWLOG("ATZSP", l3777IP, prt3777, 24, "ATZ Server Client", "TCP", abRead)
-    If abRead = 24 Then
-      Dim bTim(23) As Byte
-      Buffer.BlockCopy(alBytes, 0, bTim, 0, 24)
-      sendATZRequest(bTim, sClient, True, sClient.RemoteEndPoint, abRead)
-    Else
+    Try
+      Dim rHost As String = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString).ToString
+      l3777IP = rHost
+      If ATZUserDenied(rHost) Then sClient.Close() : Exit Sub
+      Dim alBytes(1024) As Byte
+      Dim abRead As Int32
+      ' Only one Receive call is made: a request split across segments arrives short, and the
+      ' connection is closed without a reply.
+      abRead = sClient.Receive(alBytes, 1024, SocketFlags.None)
+      frmEvs.RaiseDataIn(True)
+      ' This is logged before the size check, so rejected requests appear in the log too.
+      If ATZLogs = ShowLog Then ATZWLOG("ATZSP", l3777IP, prt3777, 24, "ATZ Server Client", "TCP", abRead)
+      If abRead = 24 Then
+        Dim bTim(23) As Byte
+        Buffer.BlockCopy(alBytes, 0, bTim, 0, 24)
+        sendATZRequest(bTim, sClient, True, sClient.RemoteEndPoint, abRead)
+      Else
+        sClient.Close()
+      End If
+    Catch ex As Exception
+      ' The client reset or dropped the connection before its request was read.
       sClient.Close()
-    End If
+    End Try
   End Sub
 
 
@@ -708,7 +750,17 @@ Module ATZ_SVR_NET
   Public Sub udp3777RCV(ByVal ar As IAsyncResult)
     Try
       Dim TempEndPoint As EndPoint = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
-      Dim newRead As Int32 = udp3777s.EndReceiveFrom(ar, TempEndPoint)
+      Dim newRead As Int32
+      Try
+        newRead = udp3777s.EndReceiveFrom(ar, TempEndPoint)
+      Catch ex As SocketException
+        ' An error such as a reset reported for an earlier reply ends only this receive.
+        udp3777s.BeginReceiveFrom(udp3777b, 0, 4096, SocketFlags.None, TempEndPoint, AddressOf udp3777RCV, Nothing)
+        Exit Sub
+      End Try
+      ' The request is copied before the next receive can write over the buffer.
+      Dim bTim(23) As Byte
+      Buffer.BlockCopy(udp3777b, 0, bTim, 0, 24)
       Dim rHost As String = IPAddress.Parse(CType(TempEndPoint, IPEndPoint).Address.ToString).ToString
       l3777IP = rHost
       frmEvs.RaiseDataIn(False)
@@ -720,8 +772,6 @@ Module ATZ_SVR_NET
       If ATZLogs = ShowLog Then ATZWLOG("ATZSP", l3777IP, prt3777, 24, "ATZ Server Client", "UDP", newRead)
       If newRead > 0 Then
         If newRead = 24 Then
-          Dim bTim(23) As Byte
-          Buffer.BlockCopy(udp3777b, 0, bTim, 0, 24)
           sendATZRequest(bTim, udp3777s, False, TempEndPoint, newRead)
         End If
       End If
@@ -746,7 +796,17 @@ Module ATZ_SVR_NET
   Public Sub udp123RCV(ByVal ar As IAsyncResult)
     Try
       Dim TempEndPoint As EndPoint = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
-      Dim newRead As Int32 = udp123S.EndReceiveFrom(ar, TempEndPoint)
+      Dim newRead As Int32
+      Try
+        newRead = udp123S.EndReceiveFrom(ar, TempEndPoint)
+      Catch ex As SocketException
+        ' An error such as a reset reported for an earlier reply ends only this receive.
+        udp123S.BeginReceiveFrom(udp123b, 0, 4096, SocketFlags.None, TempEndPoint, AddressOf udp123RCV, Nothing)
+        Exit Sub
+      End Try
+      ' The request is copied before the next receive can write over the buffer.
+      Dim alTRAth(47) As Byte
+      Buffer.BlockCopy(udp123b, 0, alTRAth, 0, 48)
       frmEvs.RaiseDataIn(False)
       Dim rHost As String = IPAddress.Parse(CType(TempEndPoint, IPEndPoint).Address.ToString).ToString
       l123IP = rHost
@@ -760,10 +820,8 @@ Module ATZ_SVR_NET
         ' Only full 48-byte packets are answered; other sizes are logged and dropped.
         If newRead = 48 Then
           date123 = Now
-          Dim alTRAth(47) As Byte
-          Buffer.BlockCopy(udp123b, 0, alTRAth, 0, 48)
-          ' The receive timestamp is taken right after the copy and before the reply is built, so
-          ' it precedes the transmit timestamp set in SendNTP123.
+          ' The receive timestamp is taken before the reply is built, so it precedes the transmit
+          ' timestamp set in SendNTP123.
           Dim alTRATHB() As Byte = GrabTime()
           SendNTP123(alTRAth, alTRATHB, TempEndPoint)
         End If
@@ -824,17 +882,10 @@ Module ATZ_SVR_NET
     For X = 16 To 23
       ATZSByte(X) = LastNTP(X - 16)
     Next
-    'Originate timestamp
+    'Originate timestamp: the request's transmit timestamp (bytes 40 to 47)
     For X = 24 To 31
-      ATZSByte(X) = DataStruc(X)
+      ATZSByte(X) = DataStruc(X + 16)
     Next
-    ' When byte 24 of the request is zero, as in a plain client request, the request's own
-    ' transmit timestamp (bytes 40 to 47) is echoed as originate instead.
-    If DataStruc(24) = 0 Then
-      For X = 24 To 31
-        ATZSByte(X) = DataStruc(X + 16)
-      Next
-    End If
     'Receive timestamp
     For X = 32 To 39
       ATZSByte(X) = TOR_NTP(X - 32)
@@ -1413,7 +1464,7 @@ Module ATZ_SVR_NET
       FileClose(aFile)
     End If
     ' An empty file gives one empty entry and ATZFIPNum 0, and ATZUserDenied skips matching while
-    ' ATZFWRules is empty. A trailing colon leaves an empty last entry, which matches every
+    ' ATZFWRules is empty. A trailing colon leaves an empty last entry, which matches no
     ' address.
     ATZFWSpl = Split(ATZFWRules, ":")
     ATZFIPNum = UBound(ATZFWSpl)
@@ -1884,6 +1935,7 @@ Module ATZ_SVR_NET
 
 #End Region
 
+  Private ATZLogLock As New Object
   ''' <summary>
   ''' Appends one line per request to the daily log, creating it with a header on first write. Any
   ''' file error is skipped, and that line is lost.
@@ -1893,6 +1945,8 @@ Module ATZ_SVR_NET
 
     On Error Resume Next
     '#Software: ATZS Server
+    ' One request's line at a time: a second caller would get the same file number.
+    Monitor.Enter(ATZLogLock)
     Dim aFile As Int16 = FreeFile()
     Dim strPath_File, FDir As String
     ' AppPath itself keeps the added backslash.
@@ -1940,6 +1994,7 @@ Module ATZ_SVR_NET
     PrintLine(aFile, Format(Now, "yyyy-MM-dd") & " " & Format(Now, "HH:mm:ss") & " " & RequestIP & " - ATZSN5 " & ATZHostN & " " & GetUserN & " " & ATZHostIP & " GET TIME - 0 0 " & sentB & " " & bSent & " 0 " & ReqP & " " & ATZCode & " " & ATZType & " - ")
 
     FileClose(aFile)
+    Monitor.Exit(ATZLogLock)
 
   End Sub
 

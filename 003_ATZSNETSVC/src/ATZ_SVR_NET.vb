@@ -192,7 +192,8 @@ Module ATZ_SVR_NET
         Try
             If ATZFWRules <> "" Then
                 For ixB = 0 To ATZFIPNum
-                    If Left(ATZFWSpl(ixB), Len(ATZFWSpl(ixB))) = Left(thisIP, Len(ATZFWSpl(ixB))) Then
+                    ' The empty entry after a closing colon matches no address.
+                    If ATZFWSpl(ixB) <> "" And Left(ATZFWSpl(ixB), Len(ATZFWSpl(ixB))) = Left(thisIP, Len(ATZFWSpl(ixB))) Then
                         ' ATZSBlock True treats the list as a block list. False treats it as an
                         ' allow list, where the first match admits the client.
                         If ATZSBlock Then
@@ -253,19 +254,24 @@ Module ATZ_SVR_NET
     End Sub
     Private Sub Unix_TCPRequest(ByVal client As Object)
         Dim sClient As Socket = CType(client, Socket)
-        Dim sUIP As String
-        Dim sR519 As IPAddress = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString())
-        sUIP = sR519.ToString
-        l519IP = sUIP
+        Try
+            Dim sUIP As String
+            Dim sR519 As IPAddress = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString())
+            sUIP = sR519.ToString
+            l519IP = sUIP
 
-        If ATZUserDenied(sUIP) Then
+            If ATZUserDenied(sUIP) Then
+                sClient.Close()
+                Exit Sub
+            End If
+            If ATZLogs = True Then
+                ATZWLOG("Unix", sUIP, prt519, 4, "UnixTime", "TCP")
+            End If
+            SendUnixRequest(sClient, True, sClient.RemoteEndPoint)
+        Catch ex As Exception
+            ' The client reset the connection before it was answered.
             sClient.Close()
-            Exit Sub
-        End If
-        If ATZLogs = True Then
-            ATZWLOG("Unix", sUIP, prt519, 4, "UnixTime", "TCP")
-        End If
-        SendUnixRequest(sClient, True, sClient.RemoteEndPoint)
+        End Try
     End Sub
     ''' <summary>
     ''' Sends a 4-byte reply counting seconds from 1970, taken from the local clock.
@@ -318,7 +324,13 @@ Module ATZ_SVR_NET
             Dim Length As Integer
             Dim remIP As New IPEndPoint(IPAddress.Any, 0)
             Dim remIPB As EndPoint = remIP
-            Length = udp519s.EndReceiveFrom(ar, remIPB)
+            Try
+                Length = udp519s.EndReceiveFrom(ar, remIPB)
+            Catch ex As SocketException
+                ' An error such as a reset reported for an earlier reply ends only this receive.
+                udp519s.BeginReceiveFrom(udp519b, 0, 4096, SocketFlags.None, remIPB, AddressOf udp519RCV, Nothing)
+                Exit Sub
+            End Try
             Dim sR519 As IPAddress = IPAddress.Parse(CType(remIPB, System.Net.IPEndPoint).Address.ToString())
             Dim sUIP As String = sR519.ToString
             l519IP = sUIP
@@ -358,21 +370,26 @@ Module ATZ_SVR_NET
     End Sub
     Private Sub Time_TCPRequest(ByVal client As Object)
         Dim sClient As Socket = CType(client, Socket)
-        Dim sUIP As String
-        Dim sR37 As IPAddress = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString())
-        sUIP = sR37.ToString
-        l37IP = sUIP
+        Try
+            Dim sUIP As String
+            Dim sR37 As IPAddress = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString())
+            sUIP = sR37.ToString
+            l37IP = sUIP
 
-        If ATZUserDenied(sUIP) Then
+            If ATZUserDenied(sUIP) Then
+                sClient.Close()
+                Exit Sub
+            End If
+
+            ''Force Time from Computer No Synchronized Time.
+            Send37Request(sClient, True, sClient.RemoteEndPoint)
+            If ATZLogs = True Then
+                ATZWLOG("Time", sUIP, prt37, 4, "Time Service (868)", "TCP")
+            End If
+        Catch ex As Exception
+            ' The client reset the connection before it was answered.
             sClient.Close()
-            Exit Sub
-        End If
-
-        ''Force Time from Computer No Synchronized Time.
-        Send37Request(sClient, True, sClient.RemoteEndPoint)
-        If ATZLogs = True Then
-            ATZWLOG("Time", sUIP, prt37, 4, "Time Service (868)", "TCP")
-        End If
+        End Try
     End Sub
     Public Sub Send37Request(ByVal sClient As Socket, ByVal tcpB As Boolean, ByVal tEnd As EndPoint)
         ''Force Time from Computer No Synchronized Time.
@@ -417,7 +434,13 @@ Module ATZ_SVR_NET
             Dim Length As Integer
             Dim remIP As New IPEndPoint(IPAddress.Any, 0)
             Dim remIPB As EndPoint = remIP
-            Length = udp37s.EndReceiveFrom(ar, remIPB)
+            Try
+                Length = udp37s.EndReceiveFrom(ar, remIPB)
+            Catch ex As SocketException
+                ' An error such as a reset reported for an earlier reply ends only this receive.
+                udp37s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, remIPB, AddressOf udp37RCV, Nothing)
+                Exit Sub
+            End Try
             Dim sR37 As IPAddress = IPAddress.Parse(CType(remIPB, System.Net.IPEndPoint).Address.ToString())
             Dim sUIP As String = sR37.ToString
             l37IP = sUIP
@@ -454,18 +477,23 @@ Module ATZ_SVR_NET
     End Sub
     Private Sub DTS_TCPRequest(ByVal client As Object)
         Dim sClient As Socket = CType(client, Socket)
-        Dim sUIP As String
-        Dim sR13 As IPAddress = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString())
-        sUIP = sR13.ToString
-        l13IP = sUIP
+        Try
+            Dim sUIP As String
+            Dim sR13 As IPAddress = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString())
+            sUIP = sR13.ToString
+            l13IP = sUIP
 
-        If ATZUserDenied(sUIP) Then
+            If ATZUserDenied(sUIP) Then
+                sClient.Close()
+                Exit Sub
+            End If
+            Dim DTSBuf(1024) As Byte
+            Dim InByte1 As Integer
+            SendDTSRequest(sClient, True, sClient.RemoteEndPoint, InByte1)
+        Catch ex As Exception
+            ' The client reset the connection before it was answered.
             sClient.Close()
-            Exit Sub
-        End If
-        Dim DTSBuf(1024) As Byte
-        Dim InByte1 As Integer
-        SendDTSRequest(sClient, True, sClient.RemoteEndPoint, InByte1)
+        End Try
     End Sub
     Public Sub SendDTSRequest(ByVal sClient As Socket, ByVal tcpB As Boolean, ByVal tEnd As EndPoint, ByVal InByt As Integer)
         Dim Now13s As String
@@ -524,7 +552,13 @@ Module ATZ_SVR_NET
             Dim Length As Integer
             Dim remIP As New IPEndPoint(IPAddress.Any, 0)
             Dim remIPB As EndPoint = remIP
-            Length = udp13s.EndReceiveFrom(ar, remIPB)
+            Try
+                Length = udp13s.EndReceiveFrom(ar, remIPB)
+            Catch ex As SocketException
+                ' An error such as a reset reported for an earlier reply ends only this receive.
+                udp13s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, remIPB, AddressOf udp13RCV, Nothing)
+                Exit Sub
+            End Try
             Dim sR13 As IPAddress = IPAddress.Parse(CType(remIPB, System.Net.IPEndPoint).Address.ToString())
             Dim sUIP As String = sR13.ToString
             l13IP = sUIP
@@ -557,32 +591,37 @@ Module ATZ_SVR_NET
     End Sub
     Private Sub ProcessATZRequest(ByVal client As Object)
         Dim sClient As Socket = CType(client, Socket)
-        Dim sUIP As String
-        Dim sR3777 As IPAddress = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString())
-        sUIP = sR3777.ToString
-        l3777IP = sUIP
+        Try
+            Dim sUIP As String
+            Dim sR3777 As IPAddress = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString())
+            sUIP = sR3777.ToString
+            l3777IP = sUIP
 
-        If ATZUserDenied(sUIP) Then
-            sClient.Close()
-            Exit Sub
-        End If
+            If ATZUserDenied(sUIP) Then
+                sClient.Close()
+                Exit Sub
+            End If
 
-        ' Now read the Bytes from the Request step through the Request datagram.
-        Dim ByteBuf(1024) As Byte
-        Dim InByte2 As Integer
-        InByte2 = sClient.Receive(ByteBuf, 1024, SocketFlags.None)
-        If ATZLogs = True Then
-            ATZWLOG("ATZSP", l3777IP, prt3777, 24, "ATZ Server Client", "TCP", InByte2)
-        End If
-        ' Only a first Receive of exactly 24 bytes is answered; any other count closes the
-        ' connection.
-        If InByte2 = 24 Then
-            Dim ATZSPByte(23) As Byte
-            Buffer.BlockCopy(ByteBuf, 0, ATZSPByte, 0, 24)
-            sendATZRequest(ATZSPByte, sClient, True, sClient.RemoteEndPoint)
-        Else
+            ' Now read the Bytes from the Request step through the Request datagram.
+            Dim ByteBuf(1024) As Byte
+            Dim InByte2 As Integer
+            InByte2 = sClient.Receive(ByteBuf, 1024, SocketFlags.None)
+            If ATZLogs = True Then
+                ATZWLOG("ATZSP", l3777IP, prt3777, 24, "ATZ Server Client", "TCP", InByte2)
+            End If
+            ' Only a first Receive of exactly 24 bytes is answered; any other count closes the
+            ' connection.
+            If InByte2 = 24 Then
+                Dim ATZSPByte(23) As Byte
+                Buffer.BlockCopy(ByteBuf, 0, ATZSPByte, 0, 24)
+                sendATZRequest(ATZSPByte, sClient, True, sClient.RemoteEndPoint)
+            Else
+                sClient.Close()
+            End If
+        Catch ex As Exception
+            ' The client reset or dropped the connection before its request was read.
             sClient.Close()
-        End If
+        End Try
     End Sub
     ''' <summary>
     ''' Answers a 24-byte ATZ request. Bytes 0, 1 and 3 must be 65, 84 and 67; byte 2 is not
@@ -709,7 +748,16 @@ Module ATZ_SVR_NET
             Dim Length As Integer
             Dim remIP As New IPEndPoint(IPAddress.Any, 0)
             Dim remIPB As EndPoint = remIP
-            Length = udp3777s.EndReceiveFrom(ar, remIPB)
+            Try
+                Length = udp3777s.EndReceiveFrom(ar, remIPB)
+            Catch ex As SocketException
+                ' An error such as a reset reported for an earlier reply ends only this receive.
+                udp3777s.BeginReceiveFrom(udp3777b, 0, 4096, SocketFlags.None, remIPB, AddressOf udp3777RCV, Nothing)
+                Exit Sub
+            End Try
+            ' The request is copied before the next receive can write over the buffer.
+            Dim ATZSPByte(23) As Byte
+            Buffer.BlockCopy(udp3777b, 0, ATZSPByte, 0, 24)
             Dim sR3777 As IPAddress = IPAddress.Parse(CType(remIPB, System.Net.IPEndPoint).Address.ToString())
             Dim sUIP As String = sR3777.ToString
             l3777IP = sUIP
@@ -721,8 +769,6 @@ Module ATZ_SVR_NET
             End If
             If Length > 0 Then
                 If Length = 24 Then
-                    Dim ATZSPByte(23) As Byte
-                    Buffer.BlockCopy(udp3777b, 0, ATZSPByte, 0, 24)
                     sendATZRequest(ATZSPByte, udp3777s, False, remIPB)
                 End If
             End If
@@ -749,7 +795,16 @@ Module ATZ_SVR_NET
             Dim Length As Integer
             Dim remIP As New IPEndPoint(IPAddress.Any, 0)
             Dim remIPB As EndPoint = remIP
-            Length = udp123S.EndReceiveFrom(ar, remIPB)
+            Try
+                Length = udp123S.EndReceiveFrom(ar, remIPB)
+            Catch ex As SocketException
+                ' An error such as a reset reported for an earlier reply ends only this receive.
+                udp123S.BeginReceiveFrom(udp123b, 0, 4096, SocketFlags.None, remIPB, AddressOf udp123RCV, Nothing)
+                Exit Sub
+            End Try
+            ' The request is copied before the next receive can write over the buffer.
+            Dim SNTPB(47) As Byte
+            Buffer.BlockCopy(udp123b, 0, SNTPB, 0, 48)
             Dim sR123 As IPAddress = IPAddress.Parse(CType(remIPB, System.Net.IPEndPoint).Address.ToString())
             Dim sUIP As String = sR123.ToString
             l123IP = sUIP
@@ -761,8 +816,6 @@ Module ATZ_SVR_NET
             End If
             If Length > 0 Then
                 If Length = 48 Then
-                    Dim SNTPB(47) As Byte
-                    Buffer.BlockCopy(udp123b, 0, SNTPB, 0, 48)
                     Dim TOR_NTP() As Byte
                     TOR_NTP = GrabTime()
                     SendNTP123(SNTPB, TOR_NTP, remIPB)
@@ -826,16 +879,10 @@ Module ATZ_SVR_NET
         For ixB = 16 To 23 Step 1
             NTPD(ixB) = LastNTP(ixB - 16)
         Next
-        ' The originate field normally echoes the client's bytes 24-31. When byte 24 is zero, the
-        ' client's transmit timestamp (bytes 40-47) is echoed instead.
+        ' The originate field echoes the client's transmit timestamp (bytes 40-47).
         For ixB = 24 To 31 Step 1
-            NTPD(ixB) = DataStruc(ixB)
+            NTPD(ixB) = DataStruc(ixB + 16)
         Next
-        If DataStruc(24) = 0 Then
-            For ixB = 24 To 31 Step 1
-                NTPD(ixB) = DataStruc(ixB + 16)
-            Next
-        End If
         'TOR_NTP/TimeNow Was its own Receive Time Variable.
         For ixB = 32 To 39 Step 1
             NTPD(ixB) = TOR_NTP(ixB - 32)    'Server Receive
@@ -2020,6 +2067,7 @@ Module ATZ_SVR_NET
             End If
         End Try
     End Function
+    Private ATZLogLock As New Object
     ''' <summary>
     ''' Appends one line per request to a daily file named ATZSN plus ddMMyy. The header is written
     ''' only when the file is new. On Error Resume Next keeps logging failures from reaching the
@@ -2029,6 +2077,8 @@ Module ATZ_SVR_NET
         If ATZLogs = False Then Exit Sub
         On Error Resume Next
 
+        ' One request's line at a time: a second caller would get the same file number.
+        Monitor.Enter(ATZLogLock)
         Dim aFnum As Integer = FreeFile()
         Dim sDay As String
         sDay = Format(Now(), "dd")
@@ -2071,6 +2121,7 @@ Module ATZ_SVR_NET
         PrintLine(aFnum, Format(Now(), "yyyy-MM-dd") & " " & Format(Now(), "HH:mm:ss") & " " & RequestIP & " - ATZSN5 " & ATZHostN & " " & GetUserN & " " & ATZHostIP & " GET TIME - 0 0 " & sentB & " " & BsentA & " 0 " & ReqP & " " & ATZCode & " " & ATZType & " - ")
 
         FileClose(aFnum)
+        Monitor.Exit(ATZLogLock)
     End Sub
 #End Region
 End Module

@@ -93,6 +93,14 @@ Public Class ServerRules
     End Sub
 
     <Fact>
+    Public Sub ARulesFileEndingInItsColonMatchesOnlyItsRules()
+        UseRules("10.1.:", True)
+        Assert.False(ATZ_SVR_NET.ATZUserDenied("10.2.1.1"))
+        ATZ_SVR_NET.ATZSBlock = False
+        Assert.True(ATZ_SVR_NET.ATZUserDenied("10.2.1.1"))
+    End Sub
+
+    <Fact>
     Public Sub ClientLimitRefusesNewAddressesButNotKnownOnes()
         UseRules("", True)
         ATZ_SVR_NET.ATZ_MClients = 2
@@ -149,8 +157,31 @@ Public Class ServerRules
             reply = udpClient.Receive(remoteEP)
             Assert.Equal(36, reply(0))
             Assert.Equal("ATZS", Text.Encoding.ASCII.GetString(reply, 12, 4))
-            Assert.Equal(request.Skip(24).Take(8), reply.Skip(24).Take(8))
+            Assert.Equal(request.Skip(40), reply.Skip(24).Take(8))
             ATZ_SVR_NET.udp123S.Close()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NtpRequestsArrivingTogetherEachGetTheirOwnReply()
+        UseRules("", True)
+        ATZ_SVR_NET.ATZLogs = True
+        ATZ_SVR_NET.prt123 = 21123
+        ATZ_SVR_NET.udp123Start()
+        Using udpClient As New UdpClient(AddressFamily.InterNetwork)
+            udpClient.Client.ReceiveTimeout = 2000
+            Dim request(47) As Byte
+            For ix As Integer = 1 To 20
+                request(47) = CByte(ix)
+                udpClient.Send(request, 48, New IPEndPoint(Dns.Resolve(Dns.GetHostName).AddressList(0), 21123))
+            Next
+            Dim echoed As New HashSet(Of Byte)
+            For ix As Integer = 1 To 20
+                echoed.Add(udpClient.Receive(New IPEndPoint(IPAddress.Any, 0))(31))
+            Next
+            ATZ_SVR_NET.UDP123Stop()
+            ATZ_SVR_NET.ATZLogs = False
+            Assert.Equal(20, echoed.Count)
         End Using
     End Sub
 

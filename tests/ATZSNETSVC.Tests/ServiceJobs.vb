@@ -86,10 +86,27 @@ Public Class ServiceJobs
             Assert.Equal("ATZS", Text.Encoding.ASCII.GetString(atzReply, 0, 4))
             Assert.Equal(ATZRequest().Skip(8).Take(8), atzReply.Skip(8).Take(8))
         Next
-        ' The ATZ requests are logged before they are answered, so no other request's line is being
-        ' written at the same time (the log drops a line written while another is).
+        ' The ATZ requests are logged before they are answered.
         Assert.True(WaitFor(Function() TodaysLog("ATZSN").Contains(" 3777 ATZ Server Client UDP")))
         Assert.Contains(" 3777 ATZ Server Client TCP", TodaysLog("ATZSN"))
+    End Sub
+
+    <Fact>
+    Public Sub ClientsThatResetBeforeTheirRequestLeaveTheServiceServing()
+        SetSetting("NTP37", "YES:YES:NO:37")
+        SetSetting("ATZ3777", "YES:YES:NO:3777")
+        SyncedStart()
+        ' At once, before the service reads the client's address, then while it waits for the request.
+        For Each iWait As Integer In {0, 500}
+            For Each iPort As Integer In {37, 3777}
+                Dim tClient As New TcpClient("localhost", iPort)
+                Threading.Thread.Sleep(iWait)
+                tClient.Client.LingerState = New LingerOption(True, 0)
+                tClient.Client.Close()
+            Next
+        Next
+        Threading.Thread.Sleep(500)
+        Assert.Equal(24, AskTcp(3777, ATZRequest()).Length)
     End Sub
 
     <Fact>

@@ -150,6 +150,28 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub AnAtzClientThatResetsBeforeItsRequestLeavesTheServerServing()
+        Begin()
+        ' The program runs on its own here: what fails on a thread-pool thread ends its process.
+        Dim server As Process = Process.Start("mono", """" & IO.Path.Combine(Bin, "GALRAVO.exe") & """")
+        Try
+            Assert.True(Pump(Function() AskTcp(21037) IsNot Nothing, 10000))
+            ' At once, before the server reads the client's address, then while it waits for the request.
+            For Each wait As Integer In {0, 500}
+                Dim c As New TcpClient("127.0.0.1", 23777)
+                Threading.Thread.Sleep(wait)
+                c.Client.LingerState = New LingerOption(True, 0)
+                c.Client.Close()
+            Next
+            Threading.Thread.Sleep(500)
+            Assert.False(server.HasExited)
+        Finally
+            If Not server.HasExited Then server.Kill()
+            server.WaitForExit()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ShutdownSummarisesClosesListenersAndSaves()
         Begin()
         f = StartWindow()
