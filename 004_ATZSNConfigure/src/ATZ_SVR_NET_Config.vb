@@ -111,14 +111,15 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 
     Private Sub ATZ_TV_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles ATZ_TV.AfterSelect
-        ATZSelected(ATZ_TV.SelectedNode.Index)
+        ATZSelected(ATZ_TV.SelectedNode.Index, True)
     End Sub
 
     ''' <summary>
     ''' Maps a tree node index 0..4 to cSVR 1..5 and loads that service's port, flags and counters
-    ''' into the frame. Indexes 5 and 8 return with nothing changed.
+    ''' into the frame. Indexes 5 and 8 return with nothing changed. bTree is True only when the
+    ''' tree's selection calls it.
     ''' </summary>
-    Sub ATZSelected(ByVal isel As Short)
+    Sub ATZSelected(ByVal isel As Short, Optional ByVal bTree As Boolean = False)
         ' take care of obvious tv clicks block
         If ATZ_TV.SelectedNode Is Nothing Then Exit Sub
         'initialize the controls and set them
@@ -140,9 +141,9 @@ Public Class ATZ_SVR_NET_Config
                 SVR_Frame.Text = "Daytime Service Server"
             Case 1 ' ATZ TM
                 ' Node Index counts only among siblings, so an About/Registration node at index 1
-                ' also lands here. It opens the About form and then still loads the Time service
-                ' settings.
-                If ATZ_TV.SelectedNode.Text = "About/Registration" Then
+                ' also lands here. Selected in the tree, it opens the About form; either way the Time
+                ' service settings are loaded.
+                If bTree And ATZ_TV.SelectedNode.Text = "About/Registration" Then
                     Me.WindowState = System.Windows.Forms.FormWindowState.Minimized
                     openABT()
                 End If
@@ -521,15 +522,23 @@ Public Class ATZ_SVR_NET_Config
                 Try
                     ATZ_Svc.Stop()
                     ' Each wait blocks until the service reaches that state, so stop must fully
-                    ' finish before Start is called.
-                    ATZ_Svc.WaitForStatus(ServiceControllerStatus.StopPending)
+                    ' finish before Start is called. A wait gives up after 30 seconds and throws.
+                    ' A quick stop or start can pass its pending state between two looks, so those
+                    ' waits give up after 2 seconds and go on.
+                    Try
+                        ATZ_Svc.WaitForStatus(ServiceControllerStatus.StopPending, TimeSpan.FromSeconds(2))
+                    Catch
+                    End Try
                     svrStat.Text = ATZ_IS & "Stopping"
-                    ATZ_Svc.WaitForStatus(ServiceControllerStatus.Stopped)
+                    ATZ_Svc.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30))
                     svrStat.Text = ATZ_IS & ATZ_Svc.Status.ToString
                     ATZ_Svc.Start()
-                    ATZ_Svc.WaitForStatus(ServiceControllerStatus.StartPending)
+                    Try
+                        ATZ_Svc.WaitForStatus(ServiceControllerStatus.StartPending, TimeSpan.FromSeconds(2))
+                    Catch
+                    End Try
                     svrStat.Text = ATZ_IS & "ReStarting"
-                    ATZ_Svc.WaitForStatus(ServiceControllerStatus.Running)
+                    ATZ_Svc.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
                     svrStat.Text = ATZ_IS & ATZ_Svc.Status.ToString
                 Catch ex As Exception
                     MsgBox("ATZSN SVC Service Error: #RS " & ex.Message)
@@ -540,6 +549,8 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 
     Private Sub ATZ_SVR_NET_Config_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Activated
+        ' Clears what filling the controls at Load marked; changes made since keep Apply on.
+        If ApplyC.Enabled = True Then Exit Sub
         ApplyC.Enabled = False
         ApplyChanges = False
     End Sub
@@ -585,7 +596,9 @@ Public Class ATZ_SVR_NET_Config
         Catch ex As Exception
             MsgBox("Unable to stop the service!")
         End Try
-        ' Runs whether or not Stop succeeded, so the label shows the real state.
+        ' Runs whether or not Stop succeeded, so the label shows the real state. Status keeps
+        ' what it last read until Refresh.
+        ATZ_Svc.Refresh()
         svrStat.Text = ATZ_IS & ATZ_Svc.Status.ToString
     End Sub
 
@@ -594,8 +607,8 @@ Public Class ATZ_SVR_NET_Config
             ATZ_Svc.Start()
             startSVC.Enabled = False
             stopSVC.Enabled = True
-            ' Blocks the form until the service reports Running.
-            ATZ_Svc.WaitForStatus(ServiceControllerStatus.Running)
+            ' Blocks the form until the service reports Running; after 30 seconds the wait throws.
+            ATZ_Svc.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
             svrStat.Text = ATZ_IS & ATZ_Svc.Status.ToString
         Catch ex As Exception
             MsgBox(ex.Message)

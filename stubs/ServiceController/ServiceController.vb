@@ -66,10 +66,21 @@ Namespace Global.System.ServiceProcess
             pNET = Process.Start(psi)
         End Sub
 
-        Public Sub WaitForStatus(ByVal desiredStatus As ServiceControllerStatus)
+        ''' <summary>
+        ''' Throws once the timeout has passed without the service in that state.
+        ''' </summary>
+        Public Sub WaitForStatus(ByVal desiredStatus As ServiceControllerStatus, ByVal timeout As TimeSpan)
+            Dim tEnd As Date = Date.UtcNow + timeout
             Do While Status <> desiredStatus
+                If Date.UtcNow > tEnd Then Throw New TimeoutException("Time out has expired and the operation has not been completed.")
                 Threading.Thread.Sleep(250)
             Loop
+        End Sub
+
+        ''' <summary>
+        ''' Status is read anew on every call here, so there is nothing kept to drop.
+        ''' </summary>
+        Public Sub Refresh()
         End Sub
     End Class
 End Namespace

@@ -155,4 +155,18 @@ Public MustInherit Class WindowTest
         If failure IsNot Nothing Then Throw New Exception("in the window: " & failure.ToString)
         Return asked
     End Function
+
+    ''' <summary>
+    ''' WithWindow while NET finds no service program, so that a start fails. A window still
+    ''' waiting after 90 seconds fails the test, once a start that works has let it go on.
+    ''' </summary>
+    Public Shared Function WithFailingStarts(ByVal job As Action(Of ATZ_SVR_NET_Config), ByVal ParamArray answers() As DialogResult) As List(Of String)
+        Environment.SetEnvironmentVariable("ATZ_BIN", Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "atz004-nobin")).FullName)
+        Dim tWindow As Task(Of List(Of String)) = Task.Run(Function() WithWindow(job, answers))
+        Dim bDone As Boolean = tWindow.Wait(90000)
+        Environment.SetEnvironmentVariable("ATZ_BIN", Nothing)
+        If Not bDone Then Net("START") : tWindow.Wait(30000)
+        Assert.True(bDone, "the window was still waiting for the service")
+        Return tWindow.Result
+    End Function
 End Class

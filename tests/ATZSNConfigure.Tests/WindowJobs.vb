@@ -97,4 +97,32 @@ Public Class WindowJobs
         Assert.StartsWith("The ATZ Server.NET Service is not installed on this machine.", asked.Single)
         Assert.False(bOpen)
     End Sub
+
+    <Fact>
+    Public Sub ChangesStayPendingWhenTheWindowIsActivatedAgain()
+        Dim asked As List(Of String) = WithWindow(
+            Sub(frm)
+                frm.RandomCheck.Checked = True
+                ' Back from another window.
+                Raise(frm, "OnActivated", EventArgs.Empty)
+                Assert.True(frm.ApplyC.Enabled)
+            End Sub)
+        Assert.Equal("Would you like to save your Changes?", asked.Single)
+    End Sub
+
+    <Fact>
+    Public Sub AStartThatFailsEndsTheWaitWithAMessage()
+        Assert.StartsWith("Time out has expired", WithFailingStarts(Sub(frm) frm.startSVC.PerformClick()).Single)
+    End Sub
+
+    <Fact>
+    Public Sub ARestartWhoseStartFailsEndsTheWaitWithAMessage()
+        Net("START")
+        Dim asked As List(Of String) = WithFailingStarts(
+            Sub(frm)
+                frm.RandomCheck.Checked = True
+                frm.ApplyC.PerformClick()
+            End Sub, DialogResult.Yes)
+        Assert.StartsWith("ATZSN SVC Service Error: #RS Time out has expired", asked(1))
+    End Sub
 End Class
