@@ -358,22 +358,23 @@ Public Class ATZ_Server_Netf
     End Sub
 
     ''' <summary>
-    ''' Snaps to an edge when within 10 px of it; e.g. Top = 7 becomes 0.
+    ''' Snaps to an edge of the working area of its screen when within 10 px of it; e.g. Top = 7
+    ''' becomes 0 on a working area that starts at the top of the screen.
     ''' </summary>
     Public Sub OnScreen()
         Dim PrimaryMon As Rectangle = Screen.GetWorkingArea(Me)
         With Me
-            If .Top < 10 Then
-                .Top = 0
+            If .Top < PrimaryMon.Top + 10 Then
+                .Top = PrimaryMon.Top
             End If
-            If .Left < 10 Then
-                .Left = 0
+            If .Left < PrimaryMon.Left + 10 Then
+                .Left = PrimaryMon.Left
             End If
-            If .Top > (PrimaryMon.Height - .Height - 10) Then
-                .Top = PrimaryMon.Height - .Height
+            If .Top > (PrimaryMon.Bottom - .Height - 10) Then
+                .Top = PrimaryMon.Bottom - .Height
             End If
-            If .Left > (PrimaryMon.Width - .Width - 10) Then
-                .Left = PrimaryMon.Width - .Width
+            If .Left > (PrimaryMon.Right - .Width - 10) Then
+                .Left = PrimaryMon.Right - .Width
             End If
         End With
     End Sub
@@ -609,6 +610,7 @@ Public Class ATZ_Server_Netf
         ' The icon is loaded from embedded resources on every draw.
         Dim ICO As New Icon(GetType(ATZ_Server_Netf), "ATZ_Atomic16.ico")
         DrawItems(e, MenuItem1, ICO)
+        ICO.Dispose()
     End Sub
 
     Private Sub MenuItem2_MeasureItem(ByVal sender As Object, ByVal e As System.Windows.Forms.MeasureItemEventArgs) Handles MenuItem2.MeasureItem
@@ -634,6 +636,7 @@ Public Class ATZ_Server_Netf
     Private Sub MenuItem4_DrawItem(ByVal sender As Object, ByVal e As System.Windows.Forms.DrawItemEventArgs) Handles MenuItem4.DrawItem
         Dim ICO As New Icon(GetType(ATZ_Server_Netf), "time.ico")
         DrawItems(e, MenuItem4, ICO)
+        ICO.Dispose()
     End Sub
 
     Private Sub MenuItem5_MeasureItem(ByVal sender As Object, ByVal e As System.Windows.Forms.MeasureItemEventArgs) Handles MenuItem5.MeasureItem
@@ -752,12 +755,14 @@ Public Class ATZ_Server_Netf
     End Function
 
     Private Sub ATZ_Server_Netf_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Activated
-        ' Keeps the window hidden while the trial has expired or when the app is set to start
-        ' minimized; only the second case restores the tray icon.
-        If ATZ_SVR_NET.AboutLoad = True Or ATZ_SVR_NET.OpenMinned Then
+        ' Keeps the window hidden while the trial has expired, or hides it at its first activation
+        ' when the app is set to start minimized; only the second case restores the tray icon.
+        Static bActivated As Boolean
+        If ATZ_SVR_NET.AboutLoad = True Or (ATZ_SVR_NET.OpenMinned And Not bActivated) Then
             Me.Hide()
             If OpenMinned Then Me.svrTray.Visible = True
         End If
+        bActivated = True
     End Sub
 
     Private Sub LEDrx_DClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles LEDrx.DoubleClick

@@ -217,4 +217,18 @@ Public Class JobTests
         Assert.True(ATZ_SVR_NET.ATZSNSVRUp)
         Assert.False(ATZ_SVR_NET.forcedSync)
     End Sub
+
+    <Fact>
+    Public Sub StartedMinimisedTheTrayIconShowsTheWindowAgain()
+        Begin()
+        PRITEVIK_Reg.bSetRegValue(ATZ_SVR_NET.ATZ_Soft, "OpenMinimized", "YES")
+        f = StartWindow()
+        Raise(f, "OnActivated", EventArgs.Empty)
+        Assert.False(f.Visible)
+        Assert.True(f.svrTray.Visible)
+        Raise(f.svrTray, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+        ' Shown, the window is activated.
+        Raise(f, "OnActivated", EventArgs.Empty)
+        Assert.True(f.Visible)
+    End Sub
 End Class
