@@ -17,8 +17,12 @@ sleep 1
 
 status=0
 runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
+# Each assembly's X server takes a display number of its own: the last one's Xvfb may still be
+# going away when the next starts.
+display=99
 xunit() {
-  timeout 900 xvfb-run -a mono "$runner" "$@" -parallel none -noshadow | tee -a "$work/results"
+  display=$((display + 1))
+  timeout 900 xvfb-run -a -n $display mono "$runner" "$@" -parallel none -noshadow | tee -a "$work/results"
   [ "${PIPESTATUS[0]}" = 0 ] || status=1
 }
 if [ $# -gt 0 ]; then xunit "$@"; else for dll in tests/*/bin/*.Tests.dll; do xunit "$dll"; done; fi
