@@ -72,8 +72,15 @@ Public MustInherit Class WindowTest
         Return PRITEVIK_Reg.bGetRegValue(SoftKey, sName)
     End Function
 
+    ''' <summary>
+    ''' NET START waits on until the service has counted its start in the registry: Mono writes a
+    ''' key's whole file at each change, and a process that reads it meanwhile finds it empty.
+    ''' </summary>
     Public Shared Function Net(ByVal sVerb As String) As String
-        Return Run("NET", sVerb & " """ & ServiceName & """")
+        Dim sUses As String = Soft("ATZSVRUses")
+        Dim sOut As String = Run("NET", sVerb & " """ & ServiceName & """")
+        If sVerb = "START" Then WaitFor(Function() Not {"", sUses}.Contains(Soft("ATZSVRUses")))
+        Return sOut
     End Function
 
     Public Shared Function ServiceRunning() As Boolean

@@ -30,6 +30,7 @@ Public Class WindowJobs
     <Fact>
     Public Sub AServerAppliedWithARestartIsServedAsSaved()
         Net("START")
+        Dim sUses As String = Soft("ATZSVRUses")
         Dim asked As List(Of String) = WithWindow(
             Sub(frm)
                 frm.ATZ_TV.SelectedNode = frm.ATZ_TV.Nodes(0).Nodes(0)
@@ -43,6 +44,8 @@ Public Class WindowJobs
                 Assert.EndsWith("Running", frm.svrStat.Text)
             End Sub, DialogResult.Yes)
         Assert.StartsWith("You have made changes to the ATZ Server.NET Service.", asked.Single)
+        ' The restarted service has counted its start: no write of its is under way.
+        Assert.True(WaitFor(Function() Not {"", sUses}.Contains(Soft("ATZSVRUses"))))
         Assert.Equal("YES:YES:NO:21013", Soft("DTS13"))
         Assert.True(WaitFor(Function() TcpAnswer(21013) <> ""), "no Daytime answer on the saved port")
     End Sub
