@@ -230,6 +230,21 @@ Public Class ServerRules
     ''' An NTP server on 127.0.0.3 whose clock runs iAhead seconds ahead of this machine's.
     ''' </summary>
     Private Function NtpServerAhead(ByVal iAhead As Integer, ByVal iReplies As Integer) As Thread
+        Return NtpServer(Function()
+                             Dim stamp() As Byte = ATZ_SVR_NET.GrabTime()
+                             Dim seconds As Long = ((CLng(stamp(0)) * 256 + stamp(1)) * 256 + stamp(2)) * 256 + stamp(3) + iAhead
+                             For iByte As Integer = 0 To 3
+                                 stamp(iByte) = CByte((seconds >> (8 * (3 - iByte))) And 255)
+                             Next
+                             Return stamp
+                         End Function, iReplies)
+    End Function
+
+    ''' <summary>
+    ''' An NTP server on 127.0.0.3 that answers iReplies requests with the timestamp stamp gives,
+    ''' each iDelay milliseconds after it came.
+    ''' </summary>
+    Private Function NtpServer(ByVal stamp As Func(Of Byte()), ByVal iReplies As Integer, Optional ByVal iDelay As Integer = 0) As Thread
         Dim server As New UdpClient(New IPEndPoint(IPAddress.Parse("127.0.0.3"), 123))
         Dim serve As New Thread(Sub()
                                     For ix As Integer = 1 To iReplies
@@ -239,13 +254,10 @@ Public Class ServerRules
                                         reply(0) = 28
                                         reply(1) = 2
                                         Array.Copy(request, 40, reply, 24, 8)
-                                        Dim stamp() As Byte = ATZ_SVR_NET.GrabTime()
-                                        Dim seconds As Long = ((CLng(stamp(0)) * 256 + stamp(1)) * 256 + stamp(2)) * 256 + stamp(3) + iAhead
-                                        For iByte As Integer = 0 To 3
-                                            stamp(iByte) = CByte((seconds >> (8 * (3 - iByte))) And 255)
-                                        Next
-                                        Array.Copy(stamp, 0, reply, 32, 8)
-                                        Array.Copy(stamp, 0, reply, 40, 8)
+                                        Dim stampNow() As Byte = stamp()
+                                        Array.Copy(stampNow, 0, reply, 32, 8)
+                                        Array.Copy(stampNow, 0, reply, 40, 8)
+                                        Thread.Sleep(iDelay)
                                         server.Send(reply, 48, clientEP)
                                     Next
                                     server.Close()
@@ -270,22 +282,7 @@ Public Class ServerRules
         ' The upstream answers 600 ms after the request came, with a transmit time 100.1 ms past
         ' a second ending in 5.
         Dim seconds As Long = (DateDiff("s", #1/1/1900#, Date.UtcNow) \ 10) * 10 + 15
-        Dim server As New UdpClient(New IPEndPoint(IPAddress.Parse("127.0.0.3"), 123))
-        Dim serve As New Thread(Sub()
-                                    Dim clientEP As New IPEndPoint(IPAddress.Any, 0)
-                                    Dim request() As Byte = server.Receive(clientEP)
-                                    Dim reply(47) As Byte
-                                    reply(0) = 28
-                                    reply(1) = 2
-                                    Array.Copy(request, 40, reply, 24, 8)
-                                    Dim stamp() As Byte = {CByte(seconds >> 24 And 255), CByte(seconds >> 16 And 255), CByte(seconds >> 8 And 255), CByte(seconds And 255), &H19, &HA0, &H27, &HBD}
-                                    Array.Copy(stamp, 0, reply, 32, 8)
-                                    Array.Copy(stamp, 0, reply, 40, 8)
-                                    Thread.Sleep(600)
-                                    server.Send(reply, 48, clientEP)
-                                    server.Close()
-                                End Sub)
-        serve.Start()
+        Dim serve As Thread = NtpServer(Function() New Byte() {CByte(seconds >> 24 And 255), CByte(seconds >> 16 And 255), CByte(seconds >> 8 And 255), CByte(seconds And 255), &H19, &HA0, &H27, &HBD}, 1, 600)
         Dim sets() As String = SyncOnce("123", "127.0.0.3")
         serve.Join()
         Assert.Single(sets)
