@@ -503,7 +503,6 @@ Module ATZ_SVR_NET
       Dim rHost As String = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString).ToString
       l13IP = rHost
       If ATZUserDenied(rHost) Then sClient.Close() : Exit Sub
-      Dim buffer() As Byte = New [Byte](1024) {}
       Dim R As Int32
       ' Daytime over TCP answers on connect without reading anything; R stays 0 and only feeds the
       ' log.
@@ -718,7 +717,6 @@ Module ATZ_SVR_NET
     Next
     arTmp = r2
     For X = 7 To 4 Step -1
-      Dim num1 As Double = 256 ^ X
       arrTime(X) = CByte(Int(mdiv(arTmp, 256)))
       arTmp /= 256
     Next
@@ -932,11 +930,8 @@ Module ATZ_SVR_NET
       arrTime(X) = CByte(Int(arTmp / num1))
       arTmp -= arrTime(X) * num1
     Next
-    X = 7
-    atzTime = r2
     arTmp = r2
     For X = 7 To 4 Step -1
-      Dim num1 As Double = 256 ^ X
       arrTime(X) = CByte(Int(mdiv(arTmp, 256)))
       arTmp /= 256
     Next
@@ -1046,7 +1041,7 @@ Module ATZ_SVR_NET
       ssT.wMonth = CType(Month(dLDDTime), Int16)
       ssT.wYear = CType(Year(dLDDTime), Int16)
       ' SetSystemTime takes UTC, which dLDDTime is, since it derives from the NTP timestamp.
-      Dim sS As Int32 = SetSystemTime(ssT)
+      SetSystemTime(ssT)
       LastUpdate = "ATZ Server.NET is now Synchronized to Atomic Time."
       LastUpdateD = Now
       ' LastNTP is read after the clock is set, so the reference timestamp sent to SNTP clients
@@ -1202,7 +1197,7 @@ Module ATZ_SVR_NET
           ssT.wDay = CType(DateAndTime.Day(dtServerTime), Int16)
           ssT.wMonth = CType(Month(dtServerTime), Int16)
           ssT.wYear = CType(Year(dtServerTime), Int16)
-          Dim sS As Int32 = SetSystemTime(ssT)
+          SetSystemTime(ssT)
         End If
         If ATZSNSVRUp = False Then
           ATZSNSVRUp = True
@@ -1287,8 +1282,6 @@ Module ATZ_SVR_NET
         sATZcs = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
         Try
           Dim SenT As Int32
-          Dim RemoteEndPoint As New IPEndPoint(IPAddress.Any, 0)
-          Dim Remote As EndPoint = CType(RemoteEndPoint, EndPoint)
           ' The remote port is always 123 here and 37 in the other case; prt123 and prt37 only set
           ' the listening ports.
           Dim SvrEndPoint As New IPEndPoint(Dns.Resolve(TSRemoteHost).AddressList(0), 123)
@@ -1313,7 +1306,6 @@ Module ATZ_SVR_NET
 
           sATZcs.BeginSendTo(NTPData, 0, 48, SocketFlags.None, SvrEndPoint, AddressOf OnUDPSend, sATZcs)
           frmEvs.RaiseDataOu(False)
-          Dim LocalTimeSyncStart As Date = Now
           sATZcs.BeginReceiveFrom(newNTP, 0, 48, SocketFlags.None, RemIPE, AddressOf OnUDPReceive, sATZcs)
           ' The reply has 1500 ms to arrive. Closing the socket after that makes a still-pending
           ' receive end with an exception in its callback, which aborts the sync thread.
@@ -1333,8 +1325,6 @@ Module ATZ_SVR_NET
       Case "37"
         Try
           sATZcs = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-          Dim TendPoint As New IPEndPoint(IPAddress.Any, 0)
-          Dim Remote As EndPoint = CType(TendPoint, EndPoint)
           Dim SvrEndPoint As New IPEndPoint(Dns.Resolve(TSRemoteHost).AddressList(0), 37)
 
           sATZcs.Connect(SvrEndPoint)
@@ -1368,7 +1358,6 @@ Module ATZ_SVR_NET
   ''' </summary>
   Public Function GrabMJulian() As String
     Dim calmexV As Long
-    Dim springD As Date
     Dim cintSpringForward As Long
     Dim springChk As Date
     Dim springDif As Long
@@ -1384,7 +1373,6 @@ Module ATZ_SVR_NET
     calmexV = 1000 - Now.Millisecond
     GAtH = DateAdd(DateInterval.Second, 1, GAtH)
     Dim ntpWarn As String
-    Dim fallD As Date
     Dim cintFallBack As Long
     Dim fallChk As Date
     Dim fallDif As Long
@@ -1400,10 +1388,6 @@ Module ATZ_SVR_NET
     'Days of the daylight saving changes in April and October
     cintSpringForward = CLng((2 + 6 * Year(Now) - Math.Round(Year(Now) / 4)) Mod 7 + 1)
     cintFallBack = CLng(31 - (Math.Round(Year(Now) * 5 / 4) + 1) Mod 7 + 1)
-    springD = DateSerial(Year(Now), 4, CInt(cintSpringForward))
-    springD = DateAdd(DateInterval.Hour, 2, springD)
-    fallD = DateSerial(Year(Now), 10, CInt(cintFallBack))
-    fallD = DateAdd(DateInterval.Hour, 2, fallD)
     ' The spring and autumn checks use UTC shifted back 7 and 6 hours.
     springChk = DateAdd(DateInterval.Hour, -7, GAtH)
     springDif = cintSpringForward - DateAndTime.Day(springChk)

@@ -487,7 +487,6 @@ Module ATZ_SVR_NET
                 sClient.Close()
                 Exit Sub
             End If
-            Dim DTSBuf(1024) As Byte
             Dim InByte1 As Integer
             SendDTSRequest(sClient, True, sClient.RemoteEndPoint, InByte1)
         Catch ex As Exception
@@ -713,7 +712,6 @@ Module ATZ_SVR_NET
         Next Boffset
         v = FixB2
         For Boffset = 7 To 4 Step -1
-            BotD = 256 ^ Boffset
             b(Boffset) = Int(mdiv(v, 256))
             v = v / 256
         Next Boffset
@@ -918,7 +916,6 @@ Module ATZ_SVR_NET
         Dim CNow() As Byte
         ReDim CNow(7)
         FixB1 = DateDiff(DateInterval.Second, #1/1/1900#, DateTime.UtcNow)
-        Dim ATZ_TimeO As DateTime = DateTime.UtcNow()
         Dim ATZ_TimeMil As Integer
         Dim ns As String
         ATZ_TimeMil = (Date.Now.Millisecond)
@@ -945,10 +942,8 @@ Module ATZ_SVR_NET
 
         Next Boffset
 
-        FixB1 = FixB2
         v = FixB2
         For Boffset = 7 To 4 Step -1
-            BotD = 256 ^ Boffset
             b(Boffset) = Int(mdiv(v, 256))
             v = v / 256
         Next Boffset
@@ -1080,7 +1075,7 @@ Module ATZ_SVR_NET
             nSystemTime.wMonth = DateAndTime.Month(SSNTP)
             nSystemTime.wYear = DateAndTime.Year(SSNTP)
 
-            Dim myVar As Integer = SetSystemTime(nSystemTime)
+            SetSystemTime(nSystemTime)
             LastUpdate = "ATZ Server.NET is now Synchronized to Atomic Time."
             LastUpdateD = Now
             ' The time of this clock set becomes the reference timestamp, bytes 16-23, in later
@@ -1273,7 +1268,7 @@ Module ATZ_SVR_NET
                     nSystemTime.wDay = DateAndTime.Day(SNTP)
                     nSystemTime.wMonth = DateAndTime.Month(SNTP)
                     nSystemTime.wYear = DateAndTime.Year(SNTP)
-                    Dim myVar As Integer = SetSystemTime(nSystemTime)
+                    SetSystemTime(nSystemTime)
                 End If
                 If ATZSNSVRUp = False Then
                     ATZSNSVRUp = True
@@ -1371,9 +1366,6 @@ Module ATZ_SVR_NET
             Case "123"
                 sATZcs = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
                 Try
-                    Dim RemIPERem As New IPEndPoint(IPAddress.Any, 0)
-
-                    Dim RemIPERem2 As EndPoint = RemIPERem
                     Dim EndpointIP As IPHostEntry
                     EndpointIP = Dns.Resolve(TSRemoteHost)         ' target the remote server
                     Dim TimeRemote As New IPEndPoint(EndpointIP.AddressList(0), 123)   ' the time port
@@ -1421,8 +1413,6 @@ Module ATZ_SVR_NET
                 Try
                     sATZcs = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
-                    Dim RemIPERem As New IPEndPoint(IPAddress.Any, 0)
-                    Dim RemIPERem2 As EndPoint = RemIPERem
                     Dim EndpointIP As IPHostEntry
                     EndpointIP = Dns.Resolve(TSRemoteHost)         ' target the remote server
                     Dim TimeRemote As New IPEndPoint(EndpointIP.AddressList(0), 37)   ' the time port
@@ -1474,9 +1464,7 @@ Module ATZ_SVR_NET
     Public Function GrabMJulian() As String
         Dim vVerse5 As Long
         Dim WeRollbackDST As String
-        Dim DST_CME As Date
         Dim CME As Long
-        Dim DST_PRP As Date
         Dim BTD As Long
         Dim DST_BTN As Date
         Dim DST_BTF As Date
@@ -1505,10 +1493,6 @@ Module ATZ_SVR_NET
         'Daylight Savings Time in United States.
         CME = (2 + 6 * Year(Now()) - Math.Round(Year(Now()) / 4)) Mod 7 + 1
         BTD = 31 - (Math.Round(Year(Now()) * 5 / 4) + 1) Mod 7 + 1
-        DST_CME = DateSerial(Year(Now()), 4, CME)
-        DST_CME = DateAdd(DateInterval.Day, 2, DST_CME)
-        DST_PRP = DateSerial(Year(Now()), 10, BTD)
-        DST_PRP = DateAdd(DateInterval.Day, 2, DST_PRP)
         DST_BTN = DateAdd(DateInterval.Day, -7, LocTime)
         DST_ATD = CME - DateAndTime.Day(DST_BTN) 'Spring
         DST_BTF = DateAdd(DateInterval.Day, -6, LocTime)
