@@ -278,7 +278,7 @@ Module ATZ_SVR_NET
   Private Sub Unix_TCPRequest(ByVal client As Object)
     Dim sClient As Socket = CType(client, Socket)
     Try
-      Dim rHost As String = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString).ToString
+      Dim rHost As String = CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString
       l519IP = rHost
       ' Refused TCP clients are closed without a reply.
       If ATZUserDenied(rHost) Then sClient.Close() : Exit Sub
@@ -345,7 +345,7 @@ Module ATZ_SVR_NET
 
   Public Sub udp519RCV(ByVal ar As IAsyncResult)
     Try
-      Dim TempEndPoint As EndPoint = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
+      Dim TempEndPoint As EndPoint = New IPEndPoint(IPAddress.Any, 0)
       Dim newRead As Int32
       Try
         newRead = udp519s.EndReceiveFrom(ar, TempEndPoint)
@@ -354,10 +354,10 @@ Module ATZ_SVR_NET
         udp519s.BeginReceiveFrom(udp519b, 0, 4096, SocketFlags.None, TempEndPoint, AddressOf udp519RCV, Nothing)
         Exit Sub
       End Try
-      Dim rHost As String = IPAddress.Parse(CType(TempEndPoint, IPEndPoint).Address.ToString).ToString
+      Dim rHost As String = CType(TempEndPoint, IPEndPoint).Address.ToString
       l519IP = rHost
       frmEvs.RaiseDataIn(False)
-      Dim Remote As EndPoint = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
+      Dim Remote As EndPoint = New IPEndPoint(IPAddress.Any, 0)
       ' The next receive is posted before the access check and reply, so a refused or failing
       ' request leaves the socket listening. Closing the socket makes the pending EndReceiveFrom
       ' throw, and the empty Catch ends the chain.
@@ -392,7 +392,7 @@ Module ATZ_SVR_NET
   Private Sub Time_TCPRequest(ByVal client As Object)
     Dim sClient As Socket = CType(client, Socket)
     Try
-      Dim rHost As String = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString).ToString
+      Dim rHost As String = CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString
       l37IP = rHost
       If ATZUserDenied(rHost) Then sClient.Close() : Exit Sub
       date37 = Now
@@ -455,7 +455,7 @@ Module ATZ_SVR_NET
 
   Public Sub udp37RCV(ByVal ar As IAsyncResult)
     Try
-      Dim TempEndPoint As EndPoint = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
+      Dim TempEndPoint As EndPoint = New IPEndPoint(IPAddress.Any, 0)
       Dim newRead As Int32
       Try
         newRead = udp37s.EndReceiveFrom(ar, TempEndPoint)
@@ -464,10 +464,10 @@ Module ATZ_SVR_NET
         udp37s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, TempEndPoint, AddressOf udp37RCV, Nothing)
         Exit Sub
       End Try
-      Dim rHost As String = IPAddress.Parse(CType(TempEndPoint, IPEndPoint).Address.ToString).ToString
+      Dim rHost As String = CType(TempEndPoint, IPEndPoint).Address.ToString
       l37IP = rHost
       frmEvs.RaiseDataIn(False)
-      Dim Remote As EndPoint = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
+      Dim Remote As EndPoint = New IPEndPoint(IPAddress.Any, 0)
       ' Re-armed before the request is handled, as in udp519RCV.
       udp37s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, Remote, AddressOf udp37RCV, Nothing)
       If ATZUserDenied(rHost) Then Exit Sub
@@ -500,7 +500,7 @@ Module ATZ_SVR_NET
   Private Sub DTS_TCPRequest(ByVal client As Object)
     Dim sClient As Socket = CType(client, Socket)
     Try
-      Dim rHost As String = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString).ToString
+      Dim rHost As String = CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString
       l13IP = rHost
       If ATZUserDenied(rHost) Then sClient.Close() : Exit Sub
       Dim R As Int32
@@ -527,13 +527,12 @@ Module ATZ_SVR_NET
 
     Dim sendBytes As [Byte]() = Encoding.ASCII.GetBytes(bytesD)
     Dim rHost As String = CType(tEnd, System.Net.IPEndPoint).Address.ToString
-    rHost = IPAddress.Parse(rHost).ToString
     If tcpB = True Then
       Try
         frmEvs.RaiseDataOu(True)
         sClient.Send(sendBytes)
         Total13T = Total13T + 1
-        If ATZLogs = ShowLog Then ATZWLOG("DTS", rHost, prt13, CType(bytesD.Length, Long), "DayTime Service", "TCP", InByt)
+        If ATZLogs = ShowLog Then ATZWLOG("DTS", rHost, prt13, bytesD.Length, "DayTime Service", "TCP", InByt)
       Catch ex As Exception
       Finally
         sClient.Close()
@@ -544,7 +543,7 @@ Module ATZ_SVR_NET
         frmEvs.RaiseDataOu(False)
         udp13s.SendTo(sendBytes, 0, sendBytes.Length, SocketFlags.None, tEnd)
         Total13U = Total13U + 1
-        If ATZLogs = ShowLog Then ATZWLOG("DTS", rHost, prt13, CType(bytesD.Length, Long), "DayTime Service", "UDP", InByt)
+        If ATZLogs = ShowLog Then ATZWLOG("DTS", rHost, prt13, bytesD.Length, "DayTime Service", "UDP", InByt)
       Catch ex As Exception
       End Try
     End If
@@ -565,7 +564,7 @@ Module ATZ_SVR_NET
 
   Public Sub udp13RCV(ByVal ar As IAsyncResult)
     Try
-      Dim TempEndPoint As EndPoint = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
+      Dim TempEndPoint As EndPoint = New IPEndPoint(IPAddress.Any, 0)
       Dim newRead As Int32
       Try
         newRead = udp13s.EndReceiveFrom(ar, TempEndPoint)
@@ -574,10 +573,10 @@ Module ATZ_SVR_NET
         udp13s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, TempEndPoint, AddressOf udp13RCV, Nothing)
         Exit Sub
       End Try
-      Dim rHost As String = IPAddress.Parse(CType(TempEndPoint, IPEndPoint).Address.ToString).ToString
+      Dim rHost As String = CType(TempEndPoint, IPEndPoint).Address.ToString
       l13IP = rHost
       frmEvs.RaiseDataIn(False)
-      Dim Remote As EndPoint = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
+      Dim Remote As EndPoint = New IPEndPoint(IPAddress.Any, 0)
       ' Re-armed before the request is handled, as in udp519RCV.
       udp13s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, Remote, AddressOf udp13RCV, Nothing)
       If ATZUserDenied(rHost) Then Exit Sub
@@ -605,7 +604,7 @@ Module ATZ_SVR_NET
     Dim ShowLog As Boolean = True
     Dim sClient As Socket = CType(client, Socket)
     Try
-      Dim rHost As String = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString).ToString
+      Dim rHost As String = CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString
       l3777IP = rHost
       If ATZUserDenied(rHost) Then sClient.Close() : Exit Sub
       Dim alBytes(1024) As Byte
@@ -747,7 +746,7 @@ Module ATZ_SVR_NET
   'This allows for security checks before the ATZSP.
   Public Sub udp3777RCV(ByVal ar As IAsyncResult)
     Try
-      Dim TempEndPoint As EndPoint = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
+      Dim TempEndPoint As EndPoint = New IPEndPoint(IPAddress.Any, 0)
       Dim newRead As Int32
       Try
         newRead = udp3777s.EndReceiveFrom(ar, TempEndPoint)
@@ -759,10 +758,10 @@ Module ATZ_SVR_NET
       ' The request is copied before the next receive can write over the buffer.
       Dim bTim(23) As Byte
       Buffer.BlockCopy(udp3777b, 0, bTim, 0, 24)
-      Dim rHost As String = IPAddress.Parse(CType(TempEndPoint, IPEndPoint).Address.ToString).ToString
+      Dim rHost As String = CType(TempEndPoint, IPEndPoint).Address.ToString
       l3777IP = rHost
       frmEvs.RaiseDataIn(False)
-      Dim Remote As EndPoint = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
+      Dim Remote As EndPoint = New IPEndPoint(IPAddress.Any, 0)
       ' Re-armed before the request is handled, as in udp519RCV.
       udp3777s.BeginReceiveFrom(udp3777b, 0, 4096, SocketFlags.None, Remote, AddressOf udp3777RCV, Nothing)
       If ATZUserDenied(rHost) Then Exit Sub
@@ -793,7 +792,7 @@ Module ATZ_SVR_NET
 
   Public Sub udp123RCV(ByVal ar As IAsyncResult)
     Try
-      Dim TempEndPoint As EndPoint = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
+      Dim TempEndPoint As EndPoint = New IPEndPoint(IPAddress.Any, 0)
       Dim newRead As Int32
       Try
         newRead = udp123S.EndReceiveFrom(ar, TempEndPoint)
@@ -806,9 +805,9 @@ Module ATZ_SVR_NET
       Dim alTRAth(47) As Byte
       Buffer.BlockCopy(udp123b, 0, alTRAth, 0, 48)
       frmEvs.RaiseDataIn(False)
-      Dim rHost As String = IPAddress.Parse(CType(TempEndPoint, IPEndPoint).Address.ToString).ToString
+      Dim rHost As String = CType(TempEndPoint, IPEndPoint).Address.ToString
       l123IP = rHost
-      Dim Remote As EndPoint = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
+      Dim Remote As EndPoint = New IPEndPoint(IPAddress.Any, 0)
       ' Re-armed before the request is handled, as in udp519RCV.
       udp123S.BeginReceiveFrom(udp123b, 0, 4096, SocketFlags.None, Remote, AddressOf udp123RCV, Nothing)
       If ATZUserDenied(rHost) Then Exit Sub
@@ -966,7 +965,7 @@ Module ATZ_SVR_NET
       milli = 256 * milli + Val(thisNTP(offset + X))
       LastFra(X - 4) = thisNTP(offset + X)
     Next
-    Dim dblSvrTime As Double = CType(secs * 1000 + milli * 1000.0# / (2 ^ 32), Double)
+    Dim dblSvrTime As Double = secs * 1000 + milli * 1000.0# / (2 ^ 32)
     ' Only offset 40, the server's transmit timestamp, drives the clock update, and it relies on
     ' LocTran, LocRecv and SvrRecv set by the earlier calls. Worked example in milliseconds:
     ' LocTran 1000, SvrRecv 1060, SvrTran 1070, LocRecv 1020 give RootDelay 10, RootOffset 55 and
@@ -977,7 +976,7 @@ Module ATZ_SVR_NET
       RootOffset = ((SvrRecv - LocTran) + (SvrTran - LocRecv)) / 2
       Dim SvrTLng As Long = CLng(RootDelay / 2)
       Dim dLDDTime As Date
-      dblSvrTime = CType(SvrTran + SvrTLng, Double)
+      dblSvrTime = SvrTran + SvrTLng
       Dim SvrTMilli As Int16
       If InStr(1, Str(dblSvrTime), ".") <> 0 Then
         SvrTMilli = CType(Val(Right(Str(Int(dblSvrTime + 0.5)), 3)), Int16)
@@ -989,7 +988,7 @@ Module ATZ_SVR_NET
       Dim ndfStop As Int16 = Date.UtcNow.Millisecond
       ' FromOADate counts days from an epoch two days before the 1900 base, hence the added 2;
       ' dividing seconds by 86400 gives days.
-      dLDDTime = CType(DateTime.FromOADate((dblSvrTime / 86400) + 2), Date)
+      dLDDTime = DateTime.FromOADate((dblSvrTime / 86400) + 2)
       followSyncD = dLDDTime
 
       If SSysTime = True Then
@@ -1031,7 +1030,7 @@ Module ATZ_SVR_NET
         End If
       End If
 
-      LastSyncM = " LS: " & Format(dLDDTime, "Short Date") & " " & Format(dLDDTime, "hh:mm:ss") & "." & Format(Math.Round(CDec(SvrTMilli)), "0##") & " " & Format(dLDDTime, "tt")
+      LastSyncM = " LS: " & Format(dLDDTime, "Short Date") & " " & Format(dLDDTime, "hh:mm:ss") & "." & Format(SvrTMilli, "0##") & " " & Format(dLDDTime, "tt")
       Dim ssT As New SYSTEMTIME
       ssT.wMilliseconds = SvrTMilli
       ssT.wHour = CType(Hour(dLDDTime), Int16)
@@ -1239,7 +1238,7 @@ Module ATZ_SVR_NET
         LocRecv = GoMilli(0, RecSNTP, False)
         LocTran = GoMilli(0, TransMTS, False)
         SvrRecv = GoMilli(32, newNTP, False)
-        srctime = IPAddress.Parse(RemIPE.Address.ToString).ToString
+        srctime = RemIPE.Address.ToString
         Dim ATZTI() As String = Split(srctime, ".")
         ' These octets become the reference ID served to version-3 SNTP clients.
         ATZSvrSync(0) = CByte(Val(ATZTI(0)))

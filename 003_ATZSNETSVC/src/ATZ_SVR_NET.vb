@@ -255,9 +255,7 @@ Module ATZ_SVR_NET
     Private Sub Unix_TCPRequest(ByVal client As Object)
         Dim sClient As Socket = CType(client, Socket)
         Try
-            Dim sUIP As String
-            Dim sR519 As IPAddress = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString())
-            sUIP = sR519.ToString
+            Dim sUIP As String = CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString()
             l519IP = sUIP
 
             If ATZUserDenied(sUIP) Then
@@ -331,8 +329,7 @@ Module ATZ_SVR_NET
                 udp519s.BeginReceiveFrom(udp519b, 0, 4096, SocketFlags.None, remIPB, AddressOf udp519RCV, Nothing)
                 Exit Sub
             End Try
-            Dim sR519 As IPAddress = IPAddress.Parse(CType(remIPB, System.Net.IPEndPoint).Address.ToString())
-            Dim sUIP As String = sR519.ToString
+            Dim sUIP As String = CType(remIPB, System.Net.IPEndPoint).Address.ToString()
             l519IP = sUIP
             Dim remIPC As EndPoint = remIP
             ' The next receive is started before the access check and the reply, so a refused or
@@ -371,9 +368,7 @@ Module ATZ_SVR_NET
     Private Sub Time_TCPRequest(ByVal client As Object)
         Dim sClient As Socket = CType(client, Socket)
         Try
-            Dim sUIP As String
-            Dim sR37 As IPAddress = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString())
-            sUIP = sR37.ToString
+            Dim sUIP As String = CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString()
             l37IP = sUIP
 
             If ATZUserDenied(sUIP) Then
@@ -441,8 +436,7 @@ Module ATZ_SVR_NET
                 udp37s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, remIPB, AddressOf udp37RCV, Nothing)
                 Exit Sub
             End Try
-            Dim sR37 As IPAddress = IPAddress.Parse(CType(remIPB, System.Net.IPEndPoint).Address.ToString())
-            Dim sUIP As String = sR37.ToString
+            Dim sUIP As String = CType(remIPB, System.Net.IPEndPoint).Address.ToString()
             l37IP = sUIP
             Dim remIPC As EndPoint = remIP
             udp37s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, remIPC, AddressOf udp37RCV, Nothing)
@@ -478,9 +472,7 @@ Module ATZ_SVR_NET
     Private Sub DTS_TCPRequest(ByVal client As Object)
         Dim sClient As Socket = CType(client, Socket)
         Try
-            Dim sUIP As String
-            Dim sR13 As IPAddress = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString())
-            sUIP = sR13.ToString
+            Dim sUIP As String = CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString()
             l13IP = sUIP
 
             If ATZUserDenied(sUIP) Then
@@ -507,8 +499,7 @@ Module ATZ_SVR_NET
         End If
 
         sbuff = Encoding.ASCII.GetBytes(Now13s)
-        Dim sR13 As IPAddress = IPAddress.Parse(CType(tEnd, System.Net.IPEndPoint).Address.ToString())
-        Dim sUIP As String = sR13.ToString
+        Dim sUIP As String = CType(tEnd, System.Net.IPEndPoint).Address.ToString()
 
         If tcpB Then
             Try
@@ -558,8 +549,7 @@ Module ATZ_SVR_NET
                 udp13s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, remIPB, AddressOf udp13RCV, Nothing)
                 Exit Sub
             End Try
-            Dim sR13 As IPAddress = IPAddress.Parse(CType(remIPB, System.Net.IPEndPoint).Address.ToString())
-            Dim sUIP As String = sR13.ToString
+            Dim sUIP As String = CType(remIPB, System.Net.IPEndPoint).Address.ToString()
             l13IP = sUIP
             Dim remIPC As EndPoint = remIP
             udp13s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, remIPC, AddressOf udp13RCV, Nothing)
@@ -591,9 +581,7 @@ Module ATZ_SVR_NET
     Private Sub ProcessATZRequest(ByVal client As Object)
         Dim sClient As Socket = CType(client, Socket)
         Try
-            Dim sUIP As String
-            Dim sR3777 As IPAddress = IPAddress.Parse(CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString())
-            sUIP = sR3777.ToString
+            Dim sUIP As String = CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString()
             l3777IP = sUIP
 
             If ATZUserDenied(sUIP) Then
@@ -633,7 +621,7 @@ Module ATZ_SVR_NET
         ReDim ATZSPByte(23)
         ATZSPServ = GrabATZST()
 
-        If CBool(ATZSP(0) = 65 And ATZSP(1) = 84 And ATZSP(3) = 67) = False Then
+        If (ATZSP(0) = 65 And ATZSP(1) = 84 And ATZSP(3) = 67) = False Then
             If tcpB Then
                 sClient.Close()
             End If
@@ -756,8 +744,7 @@ Module ATZ_SVR_NET
             ' The request is copied before the next receive can write over the buffer.
             Dim ATZSPByte(23) As Byte
             Buffer.BlockCopy(udp3777b, 0, ATZSPByte, 0, 24)
-            Dim sR3777 As IPAddress = IPAddress.Parse(CType(remIPB, System.Net.IPEndPoint).Address.ToString())
-            Dim sUIP As String = sR3777.ToString
+            Dim sUIP As String = CType(remIPB, System.Net.IPEndPoint).Address.ToString()
             l3777IP = sUIP
             Dim remIPC As EndPoint = remIP
             udp3777s.BeginReceiveFrom(udp3777b, 0, 4096, SocketFlags.None, remIPC, AddressOf udp3777RCV, Nothing)
@@ -803,8 +790,7 @@ Module ATZ_SVR_NET
             ' The request is copied before the next receive can write over the buffer.
             Dim SNTPB(47) As Byte
             Buffer.BlockCopy(udp123b, 0, SNTPB, 0, 48)
-            Dim sR123 As IPAddress = IPAddress.Parse(CType(remIPB, System.Net.IPEndPoint).Address.ToString())
-            Dim sUIP As String = sR123.ToString
+            Dim sUIP As String = CType(remIPB, System.Net.IPEndPoint).Address.ToString()
             l123IP = sUIP
             Dim remIPC As EndPoint = remIP
             udp123S.BeginReceiveFrom(udp123b, 0, 4096, SocketFlags.None, remIPC, AddressOf udp123RCV, Nothing)
@@ -1063,7 +1049,7 @@ Module ATZ_SVR_NET
                     If bFallBack = False Then Return uFactor
                 End If
             End If
-            LastSyncM = " LS: " & Format(SSNTP, "Short Date") & " " & Format(SSNTP, "hh:mm:ss") & "." & CType(New Decimal(LoadTime), String) & " " & Format(SSNTP, "tt")
+            LastSyncM = " LS: " & Format(SSNTP, "Short Date") & " " & Format(SSNTP, "hh:mm:ss") & "." & LoadTime & " " & Format(SSNTP, "tt")
             ' SetSystemTime takes UTC fields. SSNTP was built from UTC, so no zone conversion is
             ' applied, and wDayOfWeek is left zero.
             Dim nSystemTime As SYSTEMTIME
@@ -1317,9 +1303,7 @@ Module ATZ_SVR_NET
 
                 SvrRecv = GoMilli(32, newNTP, False)
                 'Storing the New Server Reference IP.
-                Dim IPsRemote As String
-                Dim remIP As IPAddress = IPAddress.Parse(CType(RemIPE, System.Net.IPEndPoint).Address.ToString())
-                IPsRemote = CType(remIP, System.Net.IPAddress).ToString
+                Dim IPsRemote As String = RemIPE.Address.ToString()
                 ' The upstream socket is IPv4 only, so the address always splits into four octets.
                 ' These octets become the reference ID sent to version 3 clients.
                 Dim SvrIP() As String = Split(IPsRemote, ".")
