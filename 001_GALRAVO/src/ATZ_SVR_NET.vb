@@ -282,8 +282,7 @@ Module ATZ_SVR_NET
       l519IP = rHost
       ' Refused TCP clients are closed without a reply.
       If ATZUserDenied(rHost) Then sClient.Close() : Exit Sub
-      Dim ShowLog As Boolean = True
-      If ATZLogs = ShowLog Then ATZWLOG("Unix", rHost, prt519, 4, "UnixTime", "TCP")
+      If ATZLogs = True Then ATZWLOG("Unix", rHost, prt519, 4, "UnixTime", "TCP")
       date519 = Now
       SendUnixRequest(sClient, True, sClient.RemoteEndPoint)
     Catch ex As Exception
@@ -338,8 +337,7 @@ Module ATZ_SVR_NET
     Dim Ip519endPoint As New IPEndPoint(Dns.Resolve(Dns.GetHostName()).AddressList(0), prt519)
     udp519s = New Socket(Ip519endPoint.AddressFamily, SocketType.Dgram, ProtocolType.Udp)
     udp519s.Bind(Ip519endPoint)
-    Dim thisIP As New IPEndPoint(IPAddress.Any, 0)
-    Dim Remote As EndPoint = CType(thisIP, EndPoint)
+    Dim Remote As EndPoint = New IPEndPoint(IPAddress.Any, 0)
     udp519s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, Remote, AddressOf udp519RCV, Nothing)
   End Sub
 
@@ -362,13 +360,12 @@ Module ATZ_SVR_NET
       ' request leaves the socket listening. Closing the socket makes the pending EndReceiveFrom
       ' throw, and the empty Catch ends the chain.
       udp519s.BeginReceiveFrom(udp519b, 0, 4096, SocketFlags.None, Remote, AddressOf udp519RCV, Nothing)
-      Dim ShowLog As Boolean = True
       If ATZUserDenied(rHost) Then Exit Sub
       ' Empty datagrams get no reply.
       If newRead > 0 Then
         date519 = Now
         SendUnixRequest(udp519s, False, TempEndPoint)
-        If ATZLogs = ShowLog Then ATZWLOG("Unix", rHost, prt519, 4, "UnixTime", "UDP", newRead)
+        If ATZLogs = True Then ATZWLOG("Unix", rHost, prt519, 4, "UnixTime", "UDP", newRead)
       End If
     Catch ex As Exception
     End Try
@@ -397,8 +394,7 @@ Module ATZ_SVR_NET
       If ATZUserDenied(rHost) Then sClient.Close() : Exit Sub
       date37 = Now
       Send37Request(sClient, True, sClient.RemoteEndPoint)
-      Dim ShowLog As Boolean = True
-      If ATZLogs = ShowLog Then ATZWLOG("Time", rHost, prt37, 4, "Time Service (868)", "TCP")
+      If ATZLogs = True Then ATZWLOG("Time", rHost, prt37, 4, "Time Service (868)", "TCP")
     Catch ex As Exception
       ' The client reset the connection before it was answered.
       sClient.Close()
@@ -448,8 +444,7 @@ Module ATZ_SVR_NET
     Dim Ip37endPoint As New IPEndPoint(Dns.Resolve(Dns.GetHostName()).AddressList(0), prt37)
     udp37s = New Socket(Ip37endPoint.AddressFamily, SocketType.Dgram, ProtocolType.Udp)
     udp37s.Bind(Ip37endPoint)
-    Dim thisIP As New IPEndPoint(IPAddress.Any, 0)
-    Dim Remote As EndPoint = CType(thisIP, EndPoint)
+    Dim Remote As EndPoint = New IPEndPoint(IPAddress.Any, 0)
     udp37s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, Remote, AddressOf udp37RCV, Nothing)
   End Sub
 
@@ -474,8 +469,7 @@ Module ATZ_SVR_NET
       If newRead > 0 Then
         date37 = Now
         Send37Request(udp37s, False, TempEndPoint)
-        Dim ShowLog As Boolean = True
-        If ATZLogs = ShowLog Then ATZWLOG("Time", rHost, prt37, 4, "Time Service (868)", "UDP", newRead)
+        If ATZLogs = True Then ATZWLOG("Time", rHost, prt37, 4, "Time Service (868)", "UDP", newRead)
       End If
     Catch ex As Exception
     End Try
@@ -514,7 +508,6 @@ Module ATZ_SVR_NET
   End Sub
 
   Public Sub SendDTSRequest(ByVal sClient As Socket, ByVal tcpB As Boolean, ByVal tEnd As EndPoint, ByVal InByt As Int32)
-    Dim ShowLog As Boolean = True
     date13 = Now
     Dim bytesD As String = ""
     'With UseJulian the server sends the Julian Day Number format
@@ -532,7 +525,7 @@ Module ATZ_SVR_NET
         frmEvs.RaiseDataOu(True)
         sClient.Send(sendBytes)
         Total13T = Total13T + 1
-        If ATZLogs = ShowLog Then ATZWLOG("DTS", rHost, prt13, bytesD.Length, "DayTime Service", "TCP", InByt)
+        If ATZLogs = True Then ATZWLOG("DTS", rHost, prt13, bytesD.Length, "DayTime Service", "TCP", InByt)
       Catch ex As Exception
       Finally
         sClient.Close()
@@ -543,7 +536,7 @@ Module ATZ_SVR_NET
         frmEvs.RaiseDataOu(False)
         udp13s.SendTo(sendBytes, 0, sendBytes.Length, SocketFlags.None, tEnd)
         Total13U = Total13U + 1
-        If ATZLogs = ShowLog Then ATZWLOG("DTS", rHost, prt13, bytesD.Length, "DayTime Service", "UDP", InByt)
+        If ATZLogs = True Then ATZWLOG("DTS", rHost, prt13, bytesD.Length, "DayTime Service", "UDP", InByt)
       Catch ex As Exception
       End Try
     End If
@@ -557,8 +550,7 @@ Module ATZ_SVR_NET
     Dim Ip13endPoint As New IPEndPoint(Dns.Resolve(Dns.GetHostName()).AddressList(0), prt13)
     udp13s = New Socket(Ip13endPoint.AddressFamily, SocketType.Dgram, ProtocolType.Udp)
     udp13s.Bind(Ip13endPoint)
-    Dim thisIP As New IPEndPoint(IPAddress.Any, 0)
-    Dim Remote As EndPoint = CType(thisIP, EndPoint)
+    Dim Remote As EndPoint = New IPEndPoint(IPAddress.Any, 0)
     udp13s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, Remote, AddressOf udp13RCV, Nothing)
   End Sub
 
@@ -601,7 +593,6 @@ Module ATZ_SVR_NET
   End Sub
 
   Private Sub ProcessATZRequest(ByVal client As Object)
-    Dim ShowLog As Boolean = True
     Dim sClient As Socket = CType(client, Socket)
     Try
       Dim rHost As String = CType(sClient.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString
@@ -614,7 +605,7 @@ Module ATZ_SVR_NET
       abRead = sClient.Receive(alBytes, 1024, SocketFlags.None)
       frmEvs.RaiseDataIn(True)
       ' This is logged before the size check, so rejected requests appear in the log too.
-      If ATZLogs = ShowLog Then ATZWLOG("ATZSP", l3777IP, prt3777, 24, "ATZ Server Client", "TCP", abRead)
+      If ATZLogs = True Then ATZWLOG("ATZSP", l3777IP, prt3777, 24, "ATZ Server Client", "TCP", abRead)
       If abRead = 24 Then
         Dim bTim(23) As Byte
         Buffer.BlockCopy(alBytes, 0, bTim, 0, 24)
@@ -697,7 +688,7 @@ Module ATZ_SVR_NET
     Dim arrTime() As Byte
     Dim atzTime As Double
     'Milliseconds since 01-01-2002 UTC
-    Dim TempB(7), sendArray(7) As Byte
+    Dim TempB(7) As Byte
     ReDim arrTime(7)
     Dim X As Integer
     atzTime = DateDiff(DateInterval.Second, DateSerial(2002, 1, 1), Date.UtcNow)
@@ -727,8 +718,7 @@ Module ATZ_SVR_NET
     TempB(5) = arrTime(5)
     TempB(6) = arrTime(6)
     TempB(7) = arrTime(7)
-    sendArray = TempB
-    Return sendArray
+    Return TempB
   End Function
 
   Public Sub UDP3777Stop()
@@ -739,8 +729,7 @@ Module ATZ_SVR_NET
     Dim Ip3777endPoint As New IPEndPoint(Dns.Resolve(Dns.GetHostName()).AddressList(0), prt3777)
     udp3777s = New Socket(Ip3777endPoint.AddressFamily, SocketType.Dgram, ProtocolType.Udp)
     udp3777s.Bind(Ip3777endPoint)
-    Dim thisIP As New IPEndPoint(IPAddress.Any, 0)
-    Dim Remote As EndPoint = CType(thisIP, EndPoint)
+    Dim Remote As EndPoint = New IPEndPoint(IPAddress.Any, 0)
     udp3777s.BeginReceiveFrom(udp3777b, 0, 4096, SocketFlags.None, Remote, AddressOf udp3777RCV, Nothing)
   End Sub
   'This allows for security checks before the ATZSP.
@@ -765,8 +754,7 @@ Module ATZ_SVR_NET
       ' Re-armed before the request is handled, as in udp519RCV.
       udp3777s.BeginReceiveFrom(udp3777b, 0, 4096, SocketFlags.None, Remote, AddressOf udp3777RCV, Nothing)
       If ATZUserDenied(rHost) Then Exit Sub
-      Dim ShowLog As Boolean = True
-      If ATZLogs = ShowLog Then ATZWLOG("ATZSP", l3777IP, prt3777, 24, "ATZ Server Client", "UDP", newRead)
+      If ATZLogs = True Then ATZWLOG("ATZSP", l3777IP, prt3777, 24, "ATZ Server Client", "UDP", newRead)
       If newRead > 0 Then
         If newRead = 24 Then
           sendATZRequest(bTim, udp3777s, False, TempEndPoint, newRead)
@@ -785,8 +773,7 @@ Module ATZ_SVR_NET
     Dim Iptendtime123endPoint As New IPEndPoint(Dns.Resolve(Dns.GetHostName()).AddressList(0), prt123)
     udp123S = New Socket(Iptendtime123endPoint.AddressFamily, SocketType.Dgram, ProtocolType.Udp)
     udp123S.Bind(Iptendtime123endPoint)
-    Dim thisIP As New IPEndPoint(IPAddress.Any, 0)
-    Dim Remote As EndPoint = CType(thisIP, EndPoint)
+    Dim Remote As EndPoint = New IPEndPoint(IPAddress.Any, 0)
     udp123S.BeginReceiveFrom(udp123b, 0, 4096, SocketFlags.None, Remote, AddressOf udp123RCV, Nothing)
   End Sub
 
@@ -811,8 +798,7 @@ Module ATZ_SVR_NET
       ' Re-armed before the request is handled, as in udp519RCV.
       udp123S.BeginReceiveFrom(udp123b, 0, 4096, SocketFlags.None, Remote, AddressOf udp123RCV, Nothing)
       If ATZUserDenied(rHost) Then Exit Sub
-      Dim ShowLog As Boolean = True
-      If ATZLogs = ShowLog Then ATZWLOG("SNTP", l123IP, prt123, 48, "SNTP v4", "UDP", newRead)
+      If ATZLogs = True Then ATZWLOG("SNTP", l123IP, prt123, 48, "SNTP v4", "UDP", newRead)
       If newRead > 0 Then
         ' Only full 48-byte packets are answered; other sizes are logged and dropped.
         If newRead = 48 Then
@@ -911,7 +897,7 @@ Module ATZ_SVR_NET
   Public Function GrabTime() As Byte()
     Dim arrTime() As Byte
     Dim atzTime As Double 'NTP time: milliseconds since 01-01-1900
-    Dim TempB(7), sendArray(7) As Byte
+    Dim TempB(7) As Byte
     ReDim arrTime(7)
     Dim X As Int16
     atzTime = DateDiff(DateInterval.Second, DateSerial(1900, 1, 1), Date.UtcNow)
@@ -944,8 +930,7 @@ Module ATZ_SVR_NET
     TempB(5) = arrTime(5)
     TempB(6) = arrTime(6)
     TempB(7) = arrTime(7)
-    sendArray = TempB
-    Return sendArray
+    Return TempB
   End Function
 
   ''' <summary>
@@ -1123,9 +1108,7 @@ Module ATZ_SVR_NET
   ''' VB Mod on a Double keeps the fraction: mdiv(1234.5, 1000) is 234.5.
   ''' </summary>
   Public Function mdiv(ByVal dividend As Double, ByVal divisor As Int32) As Double
-    Dim modularg As Double
-    modularg = dividend Mod divisor
-    Return modularg
+    Return dividend Mod divisor
   End Function
 
   ''' <summary>
@@ -1362,7 +1345,7 @@ Module ATZ_SVR_NET
     Dim springDif As Long
     Dim GAtH As Date = Date.UtcNow
     Dim cDSD As Int16
-    Dim newT, tJul As String
+    Dim tJul As String
     'Julian day number of the current UTC date
     Dim JD As Double = 1721058.0 + DateDiff("d", DateSerial(100, 1, 1), GAtH) + 36525 + 1
     ' Str adds a leading space; Right keeps the last five digits of the rounded day number.
@@ -1423,8 +1406,7 @@ Module ATZ_SVR_NET
       tJul &= " 00"
     End If
 
-    newT = vbLf & tJul & " 0 0 " & ntpWarn & " UTC(ATZS) *" & vbLf
-    Return newT
+    Return vbLf & tJul & " 0 0 " & ntpWarn & " UTC(ATZS) *" & vbLf
   End Function
 
 #End Region

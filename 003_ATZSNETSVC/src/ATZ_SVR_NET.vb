@@ -312,9 +312,7 @@ Module ATZ_SVR_NET
         Dim udp519lip As IPEndPoint = New IPEndPoint(Dns.Resolve(Dns.GetHostName).AddressList(0), prt519)
         udp519s = New Socket(udp519lip.AddressFamily, SocketType.Dgram, ProtocolType.Udp)
         udp519s.Bind(udp519lip)
-        Dim udp519ep As IPEndPoint = New IPEndPoint(IPAddress.Any, 0)
-        Dim udp519p As EndPoint
-        udp519p = udp519ep
+        Dim udp519p As EndPoint = New IPEndPoint(IPAddress.Any, 0)
         udp519s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, udp519p, AddressOf udp519RCV, Nothing)
     End Sub
     Public Sub udp519RCV(ByVal ar As IAsyncResult)
@@ -419,9 +417,7 @@ Module ATZ_SVR_NET
         Dim udp37lip As IPEndPoint = New IPEndPoint(Dns.Resolve(Dns.GetHostName).AddressList(0), prt37)
         udp37s = New Socket(udp37lip.AddressFamily, SocketType.Dgram, ProtocolType.Udp)
         udp37s.Bind(udp37lip)
-        Dim udp37ep As IPEndPoint = New IPEndPoint(IPAddress.Any, 0)
-        Dim udp37p As EndPoint
-        udp37p = udp37ep
+        Dim udp37p As EndPoint = New IPEndPoint(IPAddress.Any, 0)
         udp37s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, udp37p, AddressOf udp37RCV, Nothing)
     End Sub
     Public Sub udp37RCV(ByVal ar As IAsyncResult)
@@ -532,9 +528,7 @@ Module ATZ_SVR_NET
         Dim udp13lip As IPEndPoint = New IPEndPoint(Dns.Resolve(Dns.GetHostName).AddressList(0), prt13)
         udp13s = New Socket(udp13lip.AddressFamily, SocketType.Dgram, ProtocolType.Udp)
         udp13s.Bind(udp13lip)
-        Dim udp13ep As IPEndPoint = New IPEndPoint(IPAddress.Any, 0)
-        Dim udp13p As EndPoint
-        udp13p = udp13ep
+        Dim udp13p As EndPoint = New IPEndPoint(IPAddress.Any, 0)
         udp13s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, udp13p, AddressOf udp13RCV, Nothing)
     End Sub
     Public Sub udp13RCV(ByVal ar As IAsyncResult)
@@ -683,8 +677,6 @@ Module ATZ_SVR_NET
         Dim FixB1 As Double
         Dim FixB2 As Double
         Dim b(7) As Byte
-        Dim CNow() As Byte
-        ReDim CNow(7)
 
         FixB1 = DateDiff(DateInterval.Second, DateSerial(2002, 1, 1), DateTime.UtcNow)
         ATZ_TimeS = DateTime.UtcNow
@@ -713,8 +705,7 @@ Module ATZ_SVR_NET
         bch(5) = b(5)
         bch(6) = b(6)
         bch(7) = b(7)
-        CNow = bch
-        Return CNow
+        Return bch
 
     End Function
     Public Sub UDP3777Stop()
@@ -724,9 +715,7 @@ Module ATZ_SVR_NET
         Dim udp3777lip As IPEndPoint = New IPEndPoint(Dns.Resolve(Dns.GetHostName).AddressList(0), prt3777)
         udp3777s = New Socket(udp3777lip.AddressFamily, SocketType.Dgram, ProtocolType.Udp)
         udp3777s.Bind(udp3777lip)
-        Dim udp3777ep As IPEndPoint = New IPEndPoint(IPAddress.Any, 0)
-        Dim udp3777p As EndPoint
-        udp3777p = udp3777ep
+        Dim udp3777p As EndPoint = New IPEndPoint(IPAddress.Any, 0)
         udp3777s.BeginReceiveFrom(udp3777b, 0, 4096, SocketFlags.None, udp3777p, AddressOf udp3777RCV, Nothing)
     End Sub
     Public Sub udp3777RCV(ByVal ar As IAsyncResult)
@@ -770,9 +759,7 @@ Module ATZ_SVR_NET
         Dim udp123lip As IPEndPoint = New IPEndPoint(Dns.Resolve(Dns.GetHostName).AddressList(0), prt123)
         udp123S = New Socket(udp123lip.AddressFamily, SocketType.Dgram, ProtocolType.Udp)
         udp123S.Bind(udp123lip)
-        Dim udp123ep As IPEndPoint = New IPEndPoint(IPAddress.Any, 0)
-        Dim udp123p As EndPoint
-        udp123p = udp123ep
+        Dim udp123p As EndPoint = New IPEndPoint(IPAddress.Any, 0)
         udp123S.BeginReceiveFrom(udp123b, 0, 4096, SocketFlags.None, udp123p, AddressOf udp123RCV, Nothing)
     End Sub
     Public Sub udp123RCV(ByVal ar As IAsyncResult)
@@ -899,15 +886,11 @@ Module ATZ_SVR_NET
         Dim FixB1 As Double
         Dim FixB2 As Double
         Dim b(7) As Byte
-        Dim CNow() As Byte
-        ReDim CNow(7)
         FixB1 = DateDiff(DateInterval.Second, #1/1/1900#, DateTime.UtcNow)
         Dim ATZ_TimeMil As Integer
-        Dim ns As String
         ATZ_TimeMil = (Date.Now.Millisecond)
-        ns = ATZ_TimeMil.ToString
 
-        ATZ_SentS = ns
+        ATZ_SentS = ATZ_TimeMil.ToString
         ' Milliseconds since the 1900 epoch. Example: 3000000000 s and 250 ms give 3000000000250.
         FixB1 = FixB1 * 1000 + Int(ATZ_SentS)
         TopD = FixB1 / 1000
@@ -946,9 +929,7 @@ Module ATZ_SVR_NET
         bch(6) = b(6)
         bch(7) = b(7)
 
-        CNow = bch
-
-        Return CNow
+        Return bch
 
     End Function
 
@@ -1143,10 +1124,7 @@ Module ATZ_SVR_NET
     ''' </summary>
     Public Function mdiv(ByVal dividend As Double, ByVal divisor As Integer) As Double
         ' returns the remainder of DIVIDEND/divisor  where DIVISOR < 65536
-        Dim int1 As Double
-
-        int1 = dividend Mod divisor
-        mdiv = int1
+        mdiv = dividend Mod divisor
     End Function
 
 #End Region
@@ -1447,7 +1425,6 @@ Module ATZ_SVR_NET
     End Function
     Public Function GrabMJulian() As String
         Dim vVerse5 As Long
-        Dim WeRollbackDST As String
         Dim CME As Long
         Dim BTD As Long
         Dim DST_BTN As Date
@@ -1516,8 +1493,7 @@ Module ATZ_SVR_NET
         End If
 
         ' The line is wrapped in line feeds.
-        WeRollbackDST = vbLf & JulianD & " 0 0 " & vXMilli & " UTC(ATZS) *" & vbLf
-        Return WeRollbackDST
+        Return vbLf & JulianD & " 0 0 " & vXMilli & " UTC(ATZS) *" & vbLf
 
     End Function
 #End Region
