@@ -818,7 +818,7 @@ Module ATZ_SVR_NET
   ''' request arrived; the transmit timestamp is taken here, as late as possible, just before
   ''' sending.
   ''' </summary>
-  Public Function SendNTP123(ByVal DataStruc() As Byte, ByVal TOR_NTP() As Byte, ByVal ipeSend As EndPoint)
+  Public Sub SendNTP123(ByVal DataStruc() As Byte, ByVal TOR_NTP() As Byte, ByVal ipeSend As EndPoint)
     Dim ATZSByte(47) As Byte
     'Protocol version of the request
     Dim bBits As String = ToBits(DataStruc(0))
@@ -885,7 +885,7 @@ Module ATZ_SVR_NET
       Total123U = Total123U + 1
     Catch ex As Exception
     End Try
-  End Function
+  End Sub
 #End Region
 
 #Region "Change PRITEVIK LOG to InVB"
@@ -1042,7 +1042,7 @@ Module ATZ_SVR_NET
     Return dblSvrTime
   End Function
 
-  Public Function ATZSyncLog(ByVal svrHost As String, ByVal svrMilli As String, ByVal svrDate As Date, ByVal oldDate As Date, ByVal oMilli As String)
+  Public Sub ATZSyncLog(ByVal svrHost As String, ByVal svrMilli As String, ByVal svrDate As Date, ByVal oldDate As Date, ByVal oMilli As String)
     'Writes one line per clock synchronization to the daily sync log.
     Dim aFile As Int32 = FreeFile()
     Dim strPath_File, FDir As String
@@ -1079,7 +1079,7 @@ Module ATZ_SVR_NET
 
     FileClose(aFile)
 
-  End Function
+  End Sub
 
   ''' <summary>
   ''' Returns eight characters, most significant bit first: &amp;H1B gives "00011011".
@@ -1804,7 +1804,7 @@ Module ATZ_SVR_NET
   ''' aborts and clears the thread so LoadATZServers may start a new one. UDP services just close
   ''' their socket.
   ''' </summary>
-  Public Function StopATZServers(ByVal SVRType As String, ByVal tcpB As Boolean)
+  Public Sub StopATZServers(ByVal SVRType As String, ByVal tcpB As Boolean)
     Try
       Select Case SVRType
         Case "ATZ"
@@ -1847,13 +1847,13 @@ Module ATZ_SVR_NET
       SUBM = "Failed to Stop: " & SVRType & " " & tcpB & " " & ex.Message
       MsgBox(SUBM, MsgBoxStyle.OkOnly)
     End Try
-  End Function
+  End Sub
 
   ''' <summary>
   ''' TCP listener threads start only when none exists. UDP starts are not guarded, so starting one
   ''' twice fails at Bind and shows the message box.
   ''' </summary>
-  Public Function LoadATZServers(ByVal SVRType As String, ByVal tcpB As Boolean)
+  Public Sub LoadATZServers(ByVal SVRType As String, ByVal tcpB As Boolean)
     Try
       Select Case SVRType
         Case "ATZ"
@@ -1897,7 +1897,7 @@ Module ATZ_SVR_NET
       If tcpB = True Then SUBM = "Protocol: TCP"
       MsgBox("Failed to Load: " & SVRType & " " & SUBM & vbCrLf & "Error Message: " & ex.Message, MsgBoxStyle.OkOnly)
     End Try
-  End Function
+  End Sub
 
 #End Region
 

@@ -799,7 +799,7 @@ Module ATZ_SVR_NET
     ''' Builds the 48-byte NTP server reply. TOR_NTP is the receive time taken when the request
     ''' arrived; the transmit time is read just before sending.
     ''' </summary>
-    Public Function SendNTP123(ByVal DataStruc() As Byte, ByVal TOR_NTP() As Byte, ByVal ipeSend As EndPoint)
+    Public Sub SendNTP123(ByVal DataStruc() As Byte, ByVal TOR_NTP() As Byte, ByVal ipeSend As EndPoint)
         Dim ixB As Short
 
         Dim BtoS As String, NTPD(47) As Byte, T4NTP() As Byte
@@ -868,7 +868,7 @@ Module ATZ_SVR_NET
         Catch ex As Exception
 
         End Try
-    End Function
+    End Sub
     Public LastUpdate As String
     Public LastUpdateD As DateTime
     ''' <summary>
@@ -1083,7 +1083,7 @@ Module ATZ_SVR_NET
     ''' Follows the same daily file pattern with the prefix ATZSNSync. The protocol tag follows
     ''' ATZDSP.
     ''' </summary>
-    Public Function ATZSyncLog(ByVal svrHost As String, ByVal svrMilli As String, ByVal svrDate As DateTime, ByVal oldDate As DateTime, ByVal oMilli As String)
+    Public Sub ATZSyncLog(ByVal svrHost As String, ByVal svrMilli As String, ByVal svrDate As DateTime, ByVal oldDate As DateTime, ByVal oMilli As String)
 
         Dim aFnum As Integer = FreeFile()
         Dim sDay As String
@@ -1118,7 +1118,7 @@ Module ATZ_SVR_NET
         PrintLine(aFnum, Format(svrDate, "yyyy-MM-dd") & " " & Format(svrDate, "HH:mm:ss") & " " & svrMilli & " " & Format(oldDate, "yyyy-MM-dd") & " " & Format(oldDate, "HH:mm:ss") & " " & oMilli & " " & ATZHostIP & " " & ATZHostN & " " & GetUserN & " " & svrHost & stEND)
 
         FileClose(aFnum)
-    End Function
+    End Sub
     ''' <summary>
     ''' Mod on a Double keeps the fraction. Example: mdiv(1234567.5, 1000) = 567.5.
     ''' </summary>
@@ -1907,7 +1907,7 @@ Module ATZ_SVR_NET
     ''' Stopping a TCP listener makes AcceptSocket throw, which ends its loop. The thread field is
     ''' then set to Nothing so LoadATZServers can start it again.
     ''' </summary>
-    Public Function StopATZServers(ByVal SVRType As String, ByVal tcpB As Boolean)
+    Public Sub StopATZServers(ByVal SVRType As String, ByVal tcpB As Boolean)
         Try
             Select Case SVRType
                 Case "ATZ"
@@ -1952,13 +1952,13 @@ Module ATZ_SVR_NET
                 PRITEVIK_Reg.WriteToEventLog("Unable to Stop UDP " & SVRType & " Protocol Service: " & ex.Message, PRITEVIK_TITLE, EventLogEntryType.Error, "Application")
             End If
         End Try
-    End Function
+    End Sub
     ''' <summary>
     ''' Each TCP listener runs on its own thread and is created only when its thread field is
     ''' Nothing, so a repeated call does not start a second listener. UDP starts bind a new socket
     ''' on every call; binding a port already in use throws, and the error is logged.
     ''' </summary>
-    Public Function LoadATZServers(ByVal SVRType As String, ByVal tcpB As Boolean)
+    Public Sub LoadATZServers(ByVal SVRType As String, ByVal tcpB As Boolean)
         Try
             Select Case SVRType
                 Case "ATZ"
@@ -2014,7 +2014,7 @@ Module ATZ_SVR_NET
                 PRITEVIK_Reg.WriteToEventLog("Unable to Start UDP " & SVRType & " Protocol Service: " & ex.Message, PRITEVIK_TITLE, EventLogEntryType.Error, "Application")
             End If
         End Try
-    End Function
+    End Sub
     Private ATZLogLock As New Object
     ''' <summary>
     ''' Appends one line per request to a daily file named ATZSN plus ddMMyy. The header is written
