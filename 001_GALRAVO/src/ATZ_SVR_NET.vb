@@ -1339,41 +1339,41 @@ Module ATZ_SVR_NET
   ''' feeds.
   ''' </summary>
   Public Function GrabMJulian() As String
-    Dim calmexV As Long
+    Dim msToNextSecond As Long
     Dim cintSpringForward As Long
     Dim springChk As Date
     Dim springDif As Long
-    Dim GAtH As Date = Date.UtcNow
-    Dim cDSD As Int16
+    Dim utcTime As Date = Date.UtcNow
+    Dim dstCode As Int16
     Dim tJul As String
     'Julian day number of the current UTC date
-    Dim JD As Double = 1721058.0 + DateDiff("d", DateSerial(100, 1, 1), GAtH) + 36525 + 1
+    Dim JD As Double = 1721058.0 + DateDiff("d", DateSerial(100, 1, 1), utcTime) + 36525 + 1
     ' Str adds a leading space; Right keeps the last five digits of the rounded day number.
     tJul = Right(Str(Math.Round(JD, 0)), 5)
-    ' calmexV is the milliseconds until the next whole second, the one the advanced time below
-    ' shows; a millisecond of 250 gives 750.
-    calmexV = 1000 - Now.Millisecond
-    GAtH = DateAdd(DateInterval.Second, 1, GAtH)
-    Dim ntpWarn As String
+    ' msToNextSecond is the milliseconds until the next whole second, the one the advanced time
+    ' below shows; a millisecond of 250 gives 750.
+    msToNextSecond = 1000 - Now.Millisecond
+    utcTime = DateAdd(DateInterval.Second, 1, utcTime)
+    Dim msText As String
     Dim cintFallBack As Long
     Dim fallChk As Date
     Dim fallDif As Long
     Dim tzNow As TimeZone
     Dim ISDST As Boolean
-    tJul = tJul & " " & Format(GAtH, "yy-MM-dd") & " " & Format(GAtH, "HH:mm:ss")
+    tJul = tJul & " " & Format(utcTime, "yy-MM-dd") & " " & Format(utcTime, "HH:mm:ss")
     ' "##0.0" turns 750 into "750.0" and 1 into "1.0".
-    ntpWarn = Format(calmexV, "##0.0")
+    msText = Format(msToNextSecond, "##0.0")
 
     'Pad to five characters.
-    If Len(ntpWarn) < 5 Then ntpWarn = Space(5 - Len(ntpWarn)) & ntpWarn
+    If Len(msText) < 5 Then msText = Space(5 - Len(msText)) & msText
 
     'Days of the daylight saving changes in April and October
     cintSpringForward = CLng((2 + 6 * Year(Now) - Math.Round(Year(Now) / 4)) Mod 7 + 1)
     cintFallBack = CLng(31 - (Math.Round(Year(Now) * 5 / 4) + 1) Mod 7 + 1)
     ' The spring and autumn checks use UTC shifted back 7 and 6 hours.
-    springChk = DateAdd(DateInterval.Hour, -7, GAtH)
+    springChk = DateAdd(DateInterval.Hour, -7, utcTime)
     springDif = cintSpringForward - DateAndTime.Day(springChk)
-    fallChk = DateAdd(DateInterval.Hour, -6, GAtH)
+    fallChk = DateAdd(DateInterval.Hour, -6, utcTime)
     fallDif = cintFallBack - DateAndTime.Day(fallChk)
     tzNow = TimeZone.CurrentTimeZone
     ISDST = tzNow.IsDaylightSavingTime(Date.Now)
@@ -1383,22 +1383,22 @@ Module ATZ_SVR_NET
       ' On the April change day with DST already in effect the code is 50, the plain summer value;
       ' otherwise it is springDif + 51.
       If ISDST And DateAndTime.Day(springChk) = cintSpringForward And Month(springChk) = 4 Then
-        cDSD = 50
+        dstCode = 50
       Else
-        cDSD = CShort(springDif + 51)
+        dstCode = CShort(springDif + 51)
       End If
-      tJul = tJul & " " & cDSD
+      tJul = tJul & " " & dstCode
     ElseIf fallDif <= 31 And fallDif >= 0 Then
       ' Likewise 00 on the October change day once DST has ended; otherwise fallDif + 1.
       If Not ISDST And DateAndTime.Day(fallChk) = cintFallBack And Month(fallChk) = 10 Then
-        cDSD = 0
+        dstCode = 0
       Else
-        cDSD = CShort(fallDif + 1)
+        dstCode = CShort(fallDif + 1)
       End If
-      If cDSD < 10 Then
-        tJul = tJul & " 0" & cDSD
+      If dstCode < 10 Then
+        tJul = tJul & " 0" & dstCode
       Else
-        tJul = tJul & " " & cDSD
+        tJul = tJul & " " & dstCode
       End If
     ElseIf Month(Now) <= 10 And Month(Now) >= 4 Then
       tJul &= " 50"
@@ -1406,7 +1406,7 @@ Module ATZ_SVR_NET
       tJul &= " 00"
     End If
 
-    Return vbLf & tJul & " 0 0 " & ntpWarn & " UTC(ATZS) *" & vbLf
+    Return vbLf & tJul & " 0 0 " & msText & " UTC(ATZS) *" & vbLf
   End Function
 
 #End Region

@@ -939,7 +939,7 @@ Module ATZ_SVR_NET
         Dim uFactor As Double
         Dim uXpart As Double      'bytes 0-3
         Dim uYpart As Double      'bytes 4-7
-        Dim bFallBack As Boolean
+        Dim SyncOK As Boolean
 
         'Get the seconds and Calculate them.
 
@@ -973,12 +973,12 @@ Module ATZ_SVR_NET
             ' added to SvrTran. Example: 1062 + 4 = 1066 = 1010 + 56.
             RTT = RootDelay / 2
             uFactor = SvrTran + RTT
-            Dim milli5 As Short
+            Dim SvrTMilli As Short
             If InStr(1, Str(uFactor), ".") <> 0 Then
-                milli5 = Val(Right(Str(Int(uFactor + 0.5)), 3))
+                SvrTMilli = Val(Right(Str(Int(uFactor + 0.5)), 3))
             Else
                 ''MilliS Not Alined
-                milli5 = Val(Right(Str(uFactor), 3))
+                SvrTMilli = Val(Right(Str(uFactor), 3))
             End If
 
             uFactor = uFactor / 1000
@@ -1019,7 +1019,7 @@ Module ATZ_SVR_NET
                     If ATZstries >= 2 Then
                         TDiff = DateDiff(DateInterval.Second, ATZSync1D, ATZSync2D)
                         If TDiff <= SSysTimeT And TDiff >= SysTNow Then
-                            bFallBack = True
+                            SyncOK = True
                             SecsWaited = 0
                             forcedSync = False
                         Else
@@ -1027,14 +1027,14 @@ Module ATZ_SVR_NET
                         End If
                     End If
                     ' Leaves the system clock untouched when the drift check fails.
-                    If bFallBack = False Then Return uFactor
+                    If SyncOK = False Then Return uFactor
                 End If
             End If
             LastSyncM = " LS: " & Format(SSNTP, "Short Date") & " " & Format(SSNTP, "hh:mm:ss") & "." & LoadTime & " " & Format(SSNTP, "tt")
             ' SetSystemTime takes UTC fields. SSNTP was built from UTC, so no zone conversion is
             ' applied, and wDayOfWeek is left zero.
             Dim nSystemTime As SYSTEMTIME
-            nSystemTime.wMilliseconds = milli5
+            nSystemTime.wMilliseconds = SvrTMilli
             nSystemTime.wHour = DateAndTime.Hour(SSNTP)
             nSystemTime.wMinute = DateAndTime.Minute(SSNTP)
             nSystemTime.wSecond = DateAndTime.Second(SSNTP)
@@ -1058,7 +1058,7 @@ Module ATZ_SVR_NET
                 If ATZSVRUpTime = "" Then ATZSVRUpTime = Now()
             End If
             If LocLogs Then
-                ATZSyncLog(TSRemoteHost, milli5, SSNTP, Tget3, LoadTime)
+                ATZSyncLog(TSRemoteHost, SvrTMilli, SSNTP, Tget3, LoadTime)
             End If
 
         End If
@@ -1163,7 +1163,7 @@ Module ATZ_SVR_NET
                 Dim INT32B As Integer
                 Dim bConv As Long
                 Dim iSecDiff As Integer
-                Dim bisRead As Boolean
+                Dim SyncOK As Boolean
                 Dim Buf32(3) As Byte
                 ' Network order is big-endian, and BitConverter reads in host order, which is
                 ' little-endian on Windows, so the bytes are reversed first.
@@ -1208,14 +1208,14 @@ Module ATZ_SVR_NET
                         If ATZstries >= 2 Then
                             iDiff = DateDiff(DateInterval.Second, ATZSync1D, ATZSync2D)
                             If iDiff <= SSysTimeT And iDiff >= SysTNow Then
-                                bisRead = True
+                                SyncOK = True
                                 SecsWaited = 0
                                 forcedSync = False
                             Else
                                 ATZSNSVRUp = False
                             End If
                         End If
-                        If bisRead = False Then Exit Sub
+                        If SyncOK = False Then Exit Sub
                     End If
                 End If
                 LastSyncM = " LS: " & Format(SNTP, "Short Date") & " " & Format(SNTP, "hh:mm:ss") & "." & LoadTime & " " & Format(SNTP, "tt")
@@ -1424,65 +1424,65 @@ Module ATZ_SVR_NET
 
     End Function
     Public Function GrabMJulian() As String
-        Dim vVerse5 As Long
-        Dim CME As Long
-        Dim BTD As Long
-        Dim DST_BTN As Date
-        Dim DST_BTF As Date
-        Dim DST_ATD As Long
-        Dim DST_BTD As Long
-        Dim LocTime As DateTime = DateTime.UtcNow()
-        Dim Zoner As Short
-        Const VerseL As Double = 36525
+        Dim msToNextSecond As Long
+        Dim cintSpringForward As Long
+        Dim cintFallBack As Long
+        Dim springChk As Date
+        Dim fallChk As Date
+        Dim springDif As Long
+        Dim fallDif As Long
+        Dim utcTime As DateTime = DateTime.UtcNow()
+        Dim dstCode As Short
+        Const DaysPerCentury As Double = 36525
         ' Only the last five digits of this day count are sent. Str adds a leading space to
         ' positive numbers, which Right(..., 5) drops. Example: 2460311 becomes "60311".
-        Dim Dtime As Double = 1721058 + DateDiff("d", DateSerial(100, 1, 1), LocTime) + VerseL + 1
+        Dim Dtime As Double = 1721058 + DateDiff("d", DateSerial(100, 1, 1), utcTime) + DaysPerCentury + 1
         Dim JulianD As String
-        Dim vXMilli As String
+        Dim msText As String
         JulianD = Right(Str(Math.Round(Dtime, 0)), 5)
         ' One second is added below, so the line shows the next whole second and the milliseconds
         ' left until it. Example: at 250 ms the advance is 750, formatted "750.0" and padded to
         ' five characters.
-        vVerse5 = 1000 - Date.Now.Millisecond
-        LocTime = DateAdd(DateInterval.Second, 1, LocTime)
-        JulianD = JulianD & " " & Format(LocTime, "yy-MM-dd") & " " & Format(LocTime, "HH:mm:ss")
-        vXMilli = Format(vVerse5, "##0.0")
-        If Len(vXMilli) < 5 Then
-            vXMilli = Space(5 - Len(vXMilli)) & vXMilli
+        msToNextSecond = 1000 - Date.Now.Millisecond
+        utcTime = DateAdd(DateInterval.Second, 1, utcTime)
+        JulianD = JulianD & " " & Format(utcTime, "yy-MM-dd") & " " & Format(utcTime, "HH:mm:ss")
+        msText = Format(msToNextSecond, "##0.0")
+        If Len(msText) < 5 Then
+            msText = Space(5 - Len(msText)) & msText
         End If
 
         'Daylight Savings Time in United States.
-        CME = (2 + 6 * Year(Now()) - Math.Round(Year(Now()) / 4)) Mod 7 + 1
-        BTD = 31 - (Math.Round(Year(Now()) * 5 / 4) + 1) Mod 7 + 1
-        DST_BTN = DateAdd(DateInterval.Day, -7, LocTime)
-        DST_ATD = CME - DateAndTime.Day(DST_BTN) 'Spring
-        DST_BTF = DateAdd(DateInterval.Day, -6, LocTime)
-        DST_BTD = BTD - DateAndTime.Day(DST_BTF)  'Fall
+        cintSpringForward = (2 + 6 * Year(Now()) - Math.Round(Year(Now()) / 4)) Mod 7 + 1
+        cintFallBack = 31 - (Math.Round(Year(Now()) * 5 / 4) + 1) Mod 7 + 1
+        springChk = DateAdd(DateInterval.Day, -7, utcTime)
+        springDif = cintSpringForward - DateAndTime.Day(springChk) 'Spring
+        fallChk = DateAdd(DateInterval.Day, -6, utcTime)
+        fallDif = cintFallBack - DateAndTime.Day(fallChk)  'Fall
         '' Checking against Timezone of Server
         Dim TimeZone As System.TimeZone = System.TimeZone.CurrentTimeZone
         Dim DST_Test As Boolean = TimeZone.IsDaylightSavingTime(Date.Now())
 
         ' Two-digit daylight saving code: 50 while in effect and 00 while not. In the spring
-        ' window it is DST_ATD + 51; in the fall window it is DST_BTD + 1, zero-padded. Outside
+        ' window it is springDif + 51; in the fall window it is fallDif + 1, zero-padded. Outside
         ' both windows, April through October counts as 50.
-        If (DST_ATD + 51) <= 81 And DST_ATD >= 0 Then
-            If DST_Test = True And DateAndTime.Day(DST_BTN) = CME And DateAndTime.Month(DST_BTN) = 4 Then
-                Zoner = 50
+        If (springDif + 51) <= 81 And springDif >= 0 Then
+            If DST_Test = True And DateAndTime.Day(springChk) = cintSpringForward And DateAndTime.Month(springChk) = 4 Then
+                dstCode = 50
             Else
-                Zoner = DST_ATD + 51
+                dstCode = springDif + 51
             End If
-            JulianD = JulianD & " " & Zoner
-        ElseIf DST_BTD <= 31 And DST_BTD >= 0 Then
+            JulianD = JulianD & " " & dstCode
+        ElseIf fallDif <= 31 And fallDif >= 0 Then
 
-            If DST_Test = False And DateAndTime.Day(DST_BTF) = BTD And DateAndTime.Month(DST_BTF) = 10 Then
-                Zoner = 0
+            If DST_Test = False And DateAndTime.Day(fallChk) = cintFallBack And DateAndTime.Month(fallChk) = 10 Then
+                dstCode = 0
             Else
-                Zoner = DST_BTD + 1
+                dstCode = fallDif + 1
             End If
-            If Zoner < 10 Then
-                JulianD = JulianD & " 0" & Zoner
+            If dstCode < 10 Then
+                JulianD = JulianD & " 0" & dstCode
             Else
-                JulianD = JulianD & " " & Zoner
+                JulianD = JulianD & " " & dstCode
             End If
         Else
             If Month(Now()) <= 10 And Month(Now()) >= 4 Then
@@ -1493,7 +1493,7 @@ Module ATZ_SVR_NET
         End If
 
         ' The line is wrapped in line feeds.
-        Return vbLf & JulianD & " 0 0 " & vXMilli & " UTC(ATZS) *" & vbLf
+        Return vbLf & JulianD & " 0 0 " & msText & " UTC(ATZS) *" & vbLf
 
     End Function
 #End Region
@@ -1894,10 +1894,10 @@ Module ATZ_SVR_NET
     ''' slots hold 0, so server 0 is used.
     ''' </summary>
     Public Sub GrabRandom()
-        Dim TFix As Integer = ATZ_Count - 1
+        Dim randLimit As Integer = ATZ_Count - 1
         Rnd(-1)
         Randomize()
-        TimeStat = ((Rnd() * TFix) + 1)
+        TimeStat = ((Rnd() * randLimit) + 1)
         TimeStat = ATZ_Regions(TimeStat)
         TSRemoteHost = ATZ_Svrs(TimeStat).Host
         ATZDSyncH = TSRemoteHost
