@@ -95,7 +95,6 @@ Module ATZ_SVR_NET
   Public ATZ_Uses As Int32
   Public svrStamp As String
   Private SvrRecv, SvrTran, LocRecv, LocTran, RootDelay, RootOffset As Double
-  Private FallBack As Boolean
 
   Public ATZ_Soft As Object = "Software\Atomic Time Zone Server"
   Public ATZ_Root As Object = "Atomic Time Zone Server.NET"
@@ -140,46 +139,38 @@ Module ATZ_SVR_NET
   Public tcp3777s As TcpListener
   Public tcp3777c As Socket
   Public tcp3777T As Thread
-  Private tcp3777b(4096) As Byte
 #End Region
 #Region "UDP3777"
   Public udp3777s, udp3777c As Socket
   Private udp3777b(4096) As Byte
-  Private udp3777e As EndPoint
 #End Region
 #Region "TCP13"
   'Daytime Set
   Public tcp13s As TcpListener
   Public tcp13c As Socket
   Public tcp13T As Thread
-  Private tcp13b(4096) As Byte
 #End Region
 #Region "UDP13"
   Public udp13s, udp13c As Socket
   Private udp13b(4096) As Byte
-  Private udp13e As EndPoint
 #End Region
 #Region "TCP37"
   Public tcp37s As TcpListener
   Public tcp37c As Socket
   Public tcp37T As Thread
-  Private tcp37b(4096) As Byte
 #End Region
 #Region "UDP37"
   Public udp37s, udp37c As Socket
   Private udp37b(4096) As Byte
-  Private udp37e As EndPoint
 #End Region
 #Region "TCP519"
   Public tcp519s As TcpListener
   Public tcp519c As Socket
   Public tcp519T As Thread
-  Private tcp519b(4096) As Byte
 #End Region
 #Region "UDP519"
   Public udp519s, udp519c As Socket
   Private udp519b(4096) As Byte
-  Private udp519e As EndPoint
 #End Region
 
   Public ATZSvrInfo As String

@@ -38,9 +38,6 @@ Module ATZ_SVR_NET
     Public ATZFWRules As String
     Public ATZFIPNum As Short
     Public ATZFWSpl() As String
-    Private ATZBlocks As String
-    Private ATZBNum As Short
-    Private ATZBSpl() As String
     Public ATZSVRUpTime As String
     'Counts Number of System Synchronizations since last reboot.
     Public ATZstries As Short
@@ -62,7 +59,6 @@ Module ATZ_SVR_NET
     Public ATZHostName As String
     Dim TimeStat As Short
     Public followSyncD As DateTime
-    Dim FallBack As Boolean
 
     Public ATZ_SyncThread As Thread
     Public ATZ_MClients As Integer
@@ -147,34 +143,26 @@ Module ATZ_SVR_NET
     Public tcp3777s As TcpListener
     Public tcp3777c As Socket
     Public tcp3777T As Thread
-    Dim tcp3777b(4096) As Byte
     Public udp3777s As Socket
     Public udp3777c As Socket
-    Private udp3777e As EndPoint
     Dim udp3777b(4096) As Byte
     Public tcp13s As TcpListener
     Public tcp13c As Socket
     Public tcp13T As Thread
-    Dim tcp13b(4096) As Byte
     Public udp13s As Socket
     Public udp13c As Socket
-    Private udp13e As EndPoint
     Dim udp13b(4096) As Byte
     Public tcp37s As TcpListener
     Public tcp37c As Socket
     Public tcp37T As Thread
-    Dim tcp37b(4096) As Byte
     Public udp37s As Socket
     Public udp37c As Socket
-    Private udp37e As EndPoint
     Dim udp37b(4096) As Byte
     Public tcp519s As TcpListener
     Public tcp519c As Socket
     Public tcp519T As Thread
-    Dim tcp519b(4096) As Byte
     Public udp519s As Socket
     Public udp519c As Socket
-    Private udp519e As EndPoint
     Dim udp519b(4096) As Byte
 
     Public Declare Function SetSystemTime Lib "KERNEL32.DLL" (ByRef lpSystemTime As SYSTEMTIME) As Integer
