@@ -1258,7 +1258,7 @@ Module ATZ_SVR_NET
           ' The remote port is always 123 here and 37 in the other case; prt123 and prt37 only set
           ' the listening ports.
           Dim SvrEndPoint As New IPEndPoint(Dns.Resolve(TSRemoteHost).AddressList(0), 123)
-          For SenT = 1 To CInt(SenT < 48)
+          For SenT = 1 To 47
             NTPData(SenT) = 0
           Next
 

@@ -1320,7 +1320,7 @@ Module ATZ_SVR_NET
                     EndpointIP = Dns.Resolve(TSRemoteHost)         ' target the remote server
                     Dim TimeRemote As New IPEndPoint(EndpointIP.AddressList(0), 123)   ' the time port
 
-                    For i = 1 To i < 48
+                    For i = 1 To 47
                         NTPData(i) = 0
                     Next
                     ' T1. The same bytes go into the request's transmit field and are kept in
