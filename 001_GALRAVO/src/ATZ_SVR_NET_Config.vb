@@ -11,7 +11,6 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 
     Private cSVR As Int16
-    Private iSeled As Int16
     ''' <summary>
     ''' Stays False until the first Activated event, so ATZSelected does nothing while the form is
     ''' still loading.
@@ -534,11 +533,6 @@ Public Class ATZ_SVR_NET_Config
     Private Sub eLogc_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles eLogc.CheckedChanged
         ' Local logging can only be changed while extended logging is on.
         If eLogc.Checked = True Then ATZLogs = True : elLogc.Enabled = True Else ATZLogs = False : elLogc.Enabled = False
-    End Sub
-
-    Private Sub eMinc_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
-    End Sub
-    Private Sub eRunAtc_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
     End Sub
 
     Private Sub LKU_Update_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LKU_Update.Tick

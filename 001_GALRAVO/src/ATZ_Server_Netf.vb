@@ -37,15 +37,11 @@ Public Class ATZ_Server_Netf
     Dim dDiff As Double
     Dim atzsnLoad As Date
     Dim atzsnClose As Date
-    Public tst As String
     Private tMenu As Boolean
     Private Stopping As Boolean
 
     Private wasLoading As Boolean = True
-    Dim Source_g As Graphics
     Dim Destination_g As Graphics
-    Dim Source_hdc As Integer
-    Dim Destination_hdc As Integer
     Private isClosing As Boolean
 
     ''' <summary>

@@ -5,7 +5,7 @@ Public Class ATZ_SVR_NET_Config
     ''' cSVR is the 1-based service code: 1 Daytime, 2 Time, 3 SNTP, 4 UnixTime, 5 ATZ Server
     ''' Client. The matching tree node index is cSVR - 1.
     ''' </summary>
-    Dim cSVR As Short, iSeled As Short
+    Dim cSVR As Short
     Dim lABT As System.Windows.Forms.Form
     Dim ApplyChanges As Boolean
     Dim ATZ_Svc As ServiceController
@@ -328,9 +328,6 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 
 
-    Private Sub svrStatlbl_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs)
-        ATZSelected(cSVR - 1)
-    End Sub
     Sub InitSVRCombo()
         'This function will initialize the servers combo box with the servers set up Avail at the 
         'ATZ_IS Registered SyncServers/ DIR
