@@ -359,7 +359,7 @@ Public Class ATZ_SVR_NET_Config
         If RandomSync = True Then sKey = "YES:" Else sKey = "NO:"
         sKey &= SyncV.ToString & ":" & SecStr & ":" & GlobalTZCode & ":" & NTPVer.ToString
 
-        sKey = bSetRegValue(ATZ_Soft, "Settings", sKey)
+        bSetRegValue(ATZ_Soft, "Settings", sKey)
         ' The SystemTimeSecure value is "1:" or "0:" followed by the tolerance, e.g. "1:5".
         ' Non-numeric text is saved as 5.
         If SSysTime = True Then sKey = "1:" Else sKey = "0:"
@@ -369,16 +369,16 @@ Public Class ATZ_SVR_NET_Config
         Else
             sKey &= "5"
         End If
-        sKey = bSetRegValue(ATZ_Soft, "SystemTimeSecure", sKey)
+        bSetRegValue(ATZ_Soft, "SystemTimeSecure", sKey)
         If OpenMinned = True Then assKey = "YES"
-        sKey = bSetRegValue(ATZ_Soft, "OpenMinimized", assKey)
+        bSetRegValue(ATZ_Soft, "OpenMinimized", assKey)
         assKey = "NO"
         If ATZLogs = True Then assKey = "YES"
-        sKey = bSetRegValue(ATZ_Soft, "EnableLogging", assKey)
+        bSetRegValue(ATZ_Soft, "EnableLogging", assKey)
         ' RunStartup tracks whether the Run value is present. The value is written only when newly
         ' turned on and deleted only when newly turned off.
         If RunatStart = c And RunStartup = False Then
-            sKey = bSetRegValue("SOFTWARE\MICROSOFT\WINDOWS\CURRENTVERSION\RUN", ATZ_Root, AppPath & "\GALRAVO.exe")
+            bSetRegValue("SOFTWARE\MICROSOFT\WINDOWS\CURRENTVERSION\RUN", ATZ_Root, AppPath & "\GALRAVO.exe")
             RunStartup = True
         ElseIf RunStartup = c And RunatStart = False Then
             DeleteValue("SOFTWARE\MICROSOFT\WINDOWS\CURRENTVERSION\RUN", ATZ_Root)
@@ -389,28 +389,28 @@ Public Class ATZ_SVR_NET_Config
         If s123e = True Then vKey = "YES:" Else vKey = "NO:"
         ' Each server is saved as enabled:TCP:UDP:port, e.g. "YES:YES:NO:13".
         vKey &= "NO:" : If s123u = True Then vKey &= "YES:" Else vKey &= "NO:" ' TCP Not Used for NTP Protocol.
-        vKey &= prt123.ToString : sKey = bSetRegValue(ATZ_Soft, "SNTP123", vKey)
+        vKey &= prt123.ToString : bSetRegValue(ATZ_Soft, "SNTP123", vKey)
 
 
         If s13e = True Then vKey = "YES:" Else vKey = "NO:"
         If s13t = True Then vKey &= "YES:" Else vKey &= "NO:"
         If s13u = True Then vKey &= "YES:" Else vKey &= "NO:"
-        vKey &= prt13.ToString : sKey = bSetRegValue(ATZ_Soft, "DTS13", vKey)
+        vKey &= prt13.ToString : bSetRegValue(ATZ_Soft, "DTS13", vKey)
 
         If s37e = True Then vKey = "YES:" Else vKey = "NO:"
         If s37t = True Then vKey &= "YES:" Else vKey &= "NO:"
         If s37u = True Then vKey &= "YES:" Else vKey &= "NO:"
-        vKey &= prt37.ToString : sKey = bSetRegValue(ATZ_Soft, "NTP37", vKey)
+        vKey &= prt37.ToString : bSetRegValue(ATZ_Soft, "NTP37", vKey)
 
         If s519e = True Then vKey = "YES:" Else vKey = "NO:"
         If s519t = True Then vKey &= "YES:" Else vKey &= "NO:"
         If s519u = True Then vKey &= "YES:" Else vKey &= "NO:"
-        vKey &= prt519.ToString : sKey = bSetRegValue(ATZ_Soft, "UNIX519", vKey)
+        vKey &= prt519.ToString : bSetRegValue(ATZ_Soft, "UNIX519", vKey)
 
         If s3777e = True Then vKey = "YES:" Else vKey = "NO:"
         If s3777t = True Then vKey &= "YES:" Else vKey &= "NO:"
         If s3777u = True Then vKey &= "YES:" Else vKey &= "NO:"
-        vKey &= prt3777.ToString : sKey = bSetRegValue(ATZ_Soft, "ATZ3777", vKey)
+        vKey &= prt3777.ToString : bSetRegValue(ATZ_Soft, "ATZ3777", vKey)
     End Sub
 
 #Region " Port Changes Handlers "
@@ -428,10 +428,9 @@ Public Class ATZ_SVR_NET_Config
 
     Private Sub selTZButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles selTZButton.Click
         Try
-            Dim hwnd As Double
             ' Opens the Windows Date and Time control panel. With Wait set to False, the call
             ' returns without waiting for it to close.
-            hwnd = Shell("rundll32.exe shell32.dll,Control_RunDLL timedate.cpl", CType(5, AppWinStyle), False)
+            Shell("rundll32.exe shell32.dll,Control_RunDLL timedate.cpl", CType(5, AppWinStyle), False)
         Catch
             MsgBox(Err.Description)
         End Try
@@ -656,7 +655,7 @@ Public Class ATZ_SVR_NET_Config
     Public Sub WriteNewIPRules(ByVal addtoRule As Boolean, ByVal IPremAdd As String)
         ATZFWRules = ""
         Dim a As Int16
-        Dim fline As String, flname As String, reSt As String, i As Int16
+        Dim flname As String, reSt As String, i As Int16
         If addtoRule = True Then reSt = IPremAdd & ":"
         For i = 0 To ATZFIPNum
             If IPremAdd <> ATZFWSpl(i) Then
@@ -674,7 +673,7 @@ Public Class ATZ_SVR_NET_Config
         ATZFIPNum = UBound(ATZFWSpl)
         MsgBox(reSt & vbCrLf & ATZFIPNum)
         a = FreeFile()
-        flname = AppPath & "\ATZSNIPrules.ATZ" : fline = Dir(flname)
+        flname = AppPath & "\ATZSNIPrules.ATZ"
         ' Output mode replaces the file's previous contents.
         FileOpen(a, flname, OpenMode.Output, OpenAccess.Write)
         PrintLine(a, ATZFWRules)

@@ -321,7 +321,7 @@ Public Class ATZ_SVR_NET_Config
     Private Sub selTZButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles selTZButton.Click
         Try
             ' Opens the Windows Date and Time applet. Failure to launch is only reported.
-            Dim shellRet As Double = Shell("rundll32.exe shell32.dll,Control_RunDLL timedate.cpl", 5)
+            Shell("rundll32.exe shell32.dll,Control_RunDLL timedate.cpl", 5)
         Catch
             MsgBox(Err.Description)
         End Try
@@ -388,7 +388,6 @@ Public Class ATZ_SVR_NET_Config
     Sub ApplyCNow()
         ' Cleared first so that Closing does not ask again once this save has run.
         ApplyChanges = False
-        Dim ret As String
         Dim outs As String, oyE As String
 
         Dim outs2 As String
@@ -401,7 +400,7 @@ Public Class ATZ_SVR_NET_Config
         outs2 = outs2 & PRITEVIK_Reg.SyncV.ToString & ":" & PRITEVIK_Reg.SecStr & ":" & _
                 PRITEVIK_Reg.GlobalTZCode & ":" & PRITEVIK_Reg.NTPVer.ToString
 
-        ret = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "Settings", outs2)
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "Settings", outs2)
 
         'service specific settings
         'SNTP
@@ -419,7 +418,7 @@ Public Class ATZ_SVR_NET_Config
             outs = outs & "NO:"
         End If
         outs = outs & PRITEVIK_Reg.prt123.ToString
-        ret = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "SNTP123", outs)
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "SNTP123", outs)
 
         'Daytime
 
@@ -439,7 +438,7 @@ Public Class ATZ_SVR_NET_Config
             outs = outs & "NO:"
         End If
         outs = outs & PRITEVIK_Reg.prt13.ToString
-        ret = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "DTS13", outs)
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "DTS13", outs)
 
         'Time
 
@@ -459,7 +458,7 @@ Public Class ATZ_SVR_NET_Config
             outs = outs & "NO:"
         End If
         outs = outs & PRITEVIK_Reg.prt37.ToString
-        ret = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "NTP37", outs)
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "NTP37", outs)
 
 
         'UnixTime
@@ -480,7 +479,7 @@ Public Class ATZ_SVR_NET_Config
             outs = outs & "NO:"
         End If
         outs = outs & PRITEVIK_Reg.prt519.ToString
-        ret = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "UNIX519", outs)
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "UNIX519", outs)
 
         'ATZ Server Client
 
@@ -500,7 +499,7 @@ Public Class ATZ_SVR_NET_Config
             outs = outs & "NO:"
         End If
         outs = outs & PRITEVIK_Reg.prt3777.ToString
-        ret = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZ3777", outs)
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZ3777", outs)
 
 
         ' config application settings etc.
@@ -509,7 +508,7 @@ Public Class ATZ_SVR_NET_Config
         PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZDSyncH", PRITEVIK_Reg.ATZDSyncH)
         oyE = "NO"
         If PRITEVIK_Reg.ATZLogs = True Then oyE = "YES"
-        ret = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "EnableLogging", oyE)
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "EnableLogging", oyE)
 
         ' CanStop is false when the service is stopped, so the settings are saved without a
         ' restart prompt. They take effect on the next start.
