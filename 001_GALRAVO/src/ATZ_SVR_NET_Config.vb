@@ -378,10 +378,10 @@ Public Class ATZ_SVR_NET_Config
         ' RunStartup tracks whether the Run value is present. The value is written only when newly
         ' turned on and deleted only when newly turned off.
         If RunatStart = c And RunStartup = False Then
-            bSetRegValue("SOFTWARE\MICROSOFT\WINDOWS\CURRENTVERSION\RUN", ATZ_Root, AppPath & "\GALRAVO.exe")
+            bSetRegValue(SURegistry, ATZ_Root, AppPath & "\GALRAVO.exe")
             RunStartup = True
         ElseIf RunStartup = c And RunatStart = False Then
-            DeleteValue("SOFTWARE\MICROSOFT\WINDOWS\CURRENTVERSION\RUN", ATZ_Root)
+            DeleteValue(SURegistry, ATZ_Root)
             RunStartup = False
         End If
 
