@@ -56,18 +56,17 @@ Public Class ATZ_SVR_NET_Config
 
 #Region " Change Server Status "
     Private Sub eSVRc_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles eSVRc.CheckedChanged
-        Dim c As Boolean = True
         Try
             ' Each case sets the enabled flag before starting listeners and clears it before
             ' stopping them. The TCP and UDP flags are left as they are when a server is disabled,
             ' so enabling it again restores the same transports.
             Select Case cSVR
                 Case 1 ' DT'
-                    If (s13e = False) And (eSVRc.Checked = c) Then
+                    If (s13e = False) And (eSVRc.Checked = True) Then
                         s13e = True
-                        If eTCPc.Checked = c Then LoadATZServers("DayTime", True)
-                        If eUDPc.Checked = c Then LoadATZServers("DayTime", False)
-                    ElseIf (s13e = c) And (eSVRc.Checked = False) Then
+                        If eTCPc.Checked = True Then LoadATZServers("DayTime", True)
+                        If eUDPc.Checked = True Then LoadATZServers("DayTime", False)
+                    ElseIf (s13e = True) And (eSVRc.Checked = False) Then
                         s13e = False
                         ' UDP is closed only when its flag says it was opened, and TCP is stopped
                         ' only when a listener object exists.
@@ -75,41 +74,41 @@ Public Class ATZ_SVR_NET_Config
                         If tcp13T Is Nothing = False Then StopATZServers("DayTime", True)
                     End If
                 Case 2 ' T'
-                    If (s37e = False) And (eSVRc.Checked = c) Then
+                    If (s37e = False) And (eSVRc.Checked = True) Then
                         s37e = True
-                        If eTCPc.Checked = c Then LoadATZServers("Time", True)
-                        If eUDPc.Checked = c Then LoadATZServers("Time", False)
-                    ElseIf (s37e = c) And (eSVRc.Checked = False) Then
+                        If eTCPc.Checked = True Then LoadATZServers("Time", True)
+                        If eUDPc.Checked = True Then LoadATZServers("Time", False)
+                    ElseIf (s37e = True) And (eSVRc.Checked = False) Then
                         s37e = False
                         If s37u = True Then udp37s.Close()
                         If tcp37T Is Nothing = False Then StopATZServers("Time", True)
                     End If
                 Case 3 'NTP
-                    If (s123e = False) And (eSVRc.Checked = c) Then
+                    If (s123e = False) And (eSVRc.Checked = True) Then
                         s123e = True
                         ' NTP is UDP only. There is no TCP branch for it here or in
                         ' eTCPc_CheckedChanged.
-                        If eUDPc.Checked = c Then LoadATZServers("NTP", False)
-                    ElseIf (s123e = c) And (eSVRc.Checked = False) Then
+                        If eUDPc.Checked = True Then LoadATZServers("NTP", False)
+                    ElseIf (s123e = True) And (eSVRc.Checked = False) Then
                         s123e = False
                         If s123u = True Then udp123S.Close()
                     End If
                 Case 4 'UnixTime
-                    If (s519e = False) And (eSVRc.Checked = c) Then
+                    If (s519e = False) And (eSVRc.Checked = True) Then
                         s519e = True
-                        If eTCPc.Checked = c Then LoadATZServers("UnixTime", True)
-                        If eUDPc.Checked = c Then LoadATZServers("UnixTime", False)
-                    ElseIf (s519e = c) And (eSVRc.Checked = False) Then
+                        If eTCPc.Checked = True Then LoadATZServers("UnixTime", True)
+                        If eUDPc.Checked = True Then LoadATZServers("UnixTime", False)
+                    ElseIf (s519e = True) And (eSVRc.Checked = False) Then
                         s519e = False
                         If s519u = True Then udp519s.Close()
                         If tcp519T Is Nothing = False Then StopATZServers("UnixTime", True)
                     End If
                 Case 5 'ATZServer
-                    If (s3777e = False) And (eSVRc.Checked = c) Then
+                    If (s3777e = False) And (eSVRc.Checked = True) Then
                         s3777e = True
-                        If eTCPc.Checked = c Then LoadATZServers("ATZ", True)
-                        If eUDPc.Checked = c Then LoadATZServers("ATZ", False)
-                    ElseIf (s3777e = c) And (eSVRc.Checked = False) Then
+                        If eTCPc.Checked = True Then LoadATZServers("ATZ", True)
+                        If eUDPc.Checked = True Then LoadATZServers("ATZ", False)
+                    ElseIf (s3777e = True) And (eSVRc.Checked = False) Then
                         s3777e = False
                         If s3777u = True Then udp3777s.Close()
                         If tcp3777T Is Nothing = False Then StopATZServers("ATZ", True)
@@ -151,7 +150,6 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 
     Public Sub ATZSelected(ByVal isel As Int16, Optional ByVal isUpdate As Boolean = False)
-        Dim c As Boolean = True
         ' Handlers can fire while the designer and Load set control values. This check keeps them
         ' from pushing flags into the controls before the form is shown.
         If loadOnce = False Then Exit Sub
@@ -235,9 +233,9 @@ Public Class ATZ_SVR_NET_Config
             prtTxt.Text = Dstatus
             gcSVR = cSVR
         End If
-        If eProc = c Then DisState = "Enabled" Else DisState = "Disabled"
-        If iTCP = c Then iUD = "TCP: ON - " Else iUD = "TCP: OFF - "
-        If iUDP = c Then iUD &= "UDP: ON" Else iUD &= "UDP: OFF"
+        If eProc = True Then DisState = "Enabled" Else DisState = "Disabled"
+        If iTCP = True Then iUD = "TCP: ON - " Else iUD = "TCP: OFF - "
+        If iUDP = True Then iUD &= "UDP: ON" Else iUD &= "UDP: OFF"
 
         Dim fSTat As String
         ' Example: enabled, TCP on, UDP off, with 12 TCP and 3 UDP requests, gives "This Server
@@ -250,49 +248,47 @@ Public Class ATZ_SVR_NET_Config
 
 #Region " Change Server Type "
     Private Sub eUDPc_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles eUDPc.CheckedChanged
-        Dim c As Boolean = True
-
         ' While the server is disabled, nothing is started or stopped here. eSVRc_CheckedChanged
         ' reads these boxes when the server is enabled.
-        If eSVRc.Checked = c Then
+        If eSVRc.Checked = True Then
             Select Case cSVR
                 Case 1
-                    If (eUDPc.Checked = c) And (s13u = False) Then
+                    If (eUDPc.Checked = True) And (s13u = False) Then
                         s13u = True
                         LoadATZServers("DayTime", False)
-                    ElseIf (eUDPc.Checked = False) And (s13u = c) Then
+                    ElseIf (eUDPc.Checked = False) And (s13u = True) Then
                         s13u = False
                         udp13s.Close()
                     End If
                 Case 2
-                    If (eUDPc.Checked = c) And (s37u = False) Then
+                    If (eUDPc.Checked = True) And (s37u = False) Then
                         s37u = True
                         LoadATZServers("Time", False)
-                    ElseIf (eUDPc.Checked = False) And (s37u = c) Then
+                    ElseIf (eUDPc.Checked = False) And (s37u = True) Then
                         s37u = False
                         udp37s.Close()
                     End If
                 Case 3
-                    If (eUDPc.Checked = c) And (s123u = False) Then
+                    If (eUDPc.Checked = True) And (s123u = False) Then
                         s123u = True
                         LoadATZServers("NTP", False)
-                    ElseIf (eUDPc.Checked = False) And (s123u = c) Then
+                    ElseIf (eUDPc.Checked = False) And (s123u = True) Then
                         s123u = False
                         StopATZServers("NTP", False)
                     End If
                 Case 4
-                    If (eUDPc.Checked = c) And (s519u = False) Then
+                    If (eUDPc.Checked = True) And (s519u = False) Then
                         s519u = True
                         LoadATZServers("UnixTime", False)
-                    ElseIf (eUDPc.Checked = False) And (s519u = c) Then
+                    ElseIf (eUDPc.Checked = False) And (s519u = True) Then
                         s519u = False
                         udp519s.Close()
                     End If
                 Case 5
-                    If (eUDPc.Checked = c) And (s3777u = False) Then
+                    If (eUDPc.Checked = True) And (s3777u = False) Then
                         s3777u = True
                         LoadATZServers("ATZ", False)
-                    ElseIf (eUDPc.Checked = False) And (s3777u = c) Then
+                    ElseIf (eUDPc.Checked = False) And (s3777u = True) Then
                         s3777u = False
                         udp3777s.Close()
                     End If
@@ -302,38 +298,37 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 
     Private Sub eTCPc_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles eTCPc.CheckedChanged
-        Dim c As Boolean = True
-        If eSVRc.Checked = c Then
+        If eSVRc.Checked = True Then
             Select Case cSVR
                 Case 1
-                    If (eTCPc.Checked = c) And (s13t = False) Then
+                    If (eTCPc.Checked = True) And (s13t = False) Then
                         s13t = True
                         LoadATZServers("DayTime", True)
-                    ElseIf (eTCPc.Checked = False) And (s13t = c) Then
+                    ElseIf (eTCPc.Checked = False) And (s13t = True) Then
                         s13t = False
                         If tcp13T Is Nothing = False Then StopATZServers("DayTime", True)
                     End If
                 Case 2
-                    If (eTCPc.Checked = c) And (s37t = False) Then
+                    If (eTCPc.Checked = True) And (s37t = False) Then
                         s37t = True
                         LoadATZServers("Time", True)
-                    ElseIf (eTCPc.Checked = False) And (s37t = c) Then
+                    ElseIf (eTCPc.Checked = False) And (s37t = True) Then
                         s37t = False
                         If tcp37T Is Nothing = False Then StopATZServers("Time", True)
                     End If
                 Case 4
-                    If (eTCPc.Checked = c) And (s519t = False) Then
+                    If (eTCPc.Checked = True) And (s519t = False) Then
                         s519t = True
                         LoadATZServers("UnixTime", True)
-                    ElseIf (eTCPc.Checked = False) And (s519t = c) Then
+                    ElseIf (eTCPc.Checked = False) And (s519t = True) Then
                         s519t = False
                         If tcp519T Is Nothing = False Then StopATZServers("UnixTime", True)
                     End If
                 Case 5
-                    If (eTCPc.Checked = c) And (s3777t = False) Then
+                    If (eTCPc.Checked = True) And (s3777t = False) Then
                         s3777t = True
                         LoadATZServers("ATZ", True)
-                    ElseIf (eTCPc.Checked = False) And (s3777t = c) Then
+                    ElseIf (eTCPc.Checked = False) And (s3777t = True) Then
                         s3777t = False
                         If tcp3777T Is Nothing = False Then StopATZServers("ATZ", True)
                     End If
@@ -344,7 +339,6 @@ Public Class ATZ_SVR_NET_Config
 #End Region
 
     Private Sub ATZ_SVR_NET_Config_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        Dim c As Boolean = True
         ' Remembers the selected server so the next Activated reopens on it.
         gcSVR = cSVR
 
@@ -377,10 +371,10 @@ Public Class ATZ_SVR_NET_Config
         bSetRegValue(ATZ_Soft, "EnableLogging", assKey)
         ' RunStartup tracks whether the Run value is present. The value is written only when newly
         ' turned on and deleted only when newly turned off.
-        If RunatStart = c And RunStartup = False Then
+        If RunatStart = True And RunStartup = False Then
             bSetRegValue(SURegistry, ATZ_Root, AppPath & "\GALRAVO.exe")
             RunStartup = True
-        ElseIf RunStartup = c And RunatStart = False Then
+        ElseIf RunStartup = True And RunatStart = False Then
             DeleteValue(SURegistry, ATZ_Root)
             RunStartup = False
         End If
@@ -464,7 +458,6 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 
     Private Sub prtTxt_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles prtTxt.KeyPress
-        Dim c As Boolean = True
         ' Only Enter applies the port. Val reads leading digits, so "12a" gives 12 and text with
         ' no digits gives 0. A running server is stopped on both transports and then reopened on
         ' the new port, on the transports that are ticked.
@@ -474,52 +467,52 @@ Public Class ATZ_SVR_NET_Config
                     Case 1 ' DT'
                         prt13 = Val(prtTxt.Text)
                         If eSVRc.Checked = True Then
-                            s13e = c
+                            s13e = True
                             If tcp13T Is Nothing = False Then StopATZServers("DayTime", True)
                             udp13s.Close()
                             ' Lets pending messages run after the listeners close and before new
                             ' ones are opened.
                             Application.DoEvents()
-                            If eTCPc.Checked = c Then LoadATZServers("DayTime", True)
-                            If eUDPc.Checked = c Then LoadATZServers("DayTime", False)
+                            If eTCPc.Checked = True Then LoadATZServers("DayTime", True)
+                            If eUDPc.Checked = True Then LoadATZServers("DayTime", False)
                         End If
                     Case 2 ' T'
                         prt37 = Val(prtTxt.Text)
                         If eSVRc.Checked = True Then
-                            s37e = c
+                            s37e = True
                             If tcp37T Is Nothing = False Then StopATZServers("Time", True)
                             udp37s.Close()
                             Application.DoEvents()
-                            If eTCPc.Checked = c Then LoadATZServers("Time", True)
-                            If eUDPc.Checked = c Then LoadATZServers("Time", False)
+                            If eTCPc.Checked = True Then LoadATZServers("Time", True)
+                            If eUDPc.Checked = True Then LoadATZServers("Time", False)
                         End If
                     Case 3 'NTP
                         prt123 = Val(prtTxt.Text)
                         If eSVRc.Checked = True Then
-                            s123e = c
+                            s123e = True
                             StopATZServers("NTP", False)
                             Application.DoEvents()
-                            If eUDPc.Checked = c Then LoadATZServers("NTP", False)
+                            If eUDPc.Checked = True Then LoadATZServers("NTP", False)
                         End If
                     Case 4 'UnixTime
                         prt519 = Val(prtTxt.Text)
                         If eSVRc.Checked = True Then
-                            s519e = c
+                            s519e = True
                             If tcp519T Is Nothing = False Then StopATZServers("UnixTime", True)
                             udp519s.Close()
                             Application.DoEvents()
-                            If eTCPc.Checked = c Then LoadATZServers("UnixTime", True)
-                            If eUDPc.Checked = c Then LoadATZServers("UnixTime", False)
+                            If eTCPc.Checked = True Then LoadATZServers("UnixTime", True)
+                            If eUDPc.Checked = True Then LoadATZServers("UnixTime", False)
                         End If
                     Case 5 'ATZServer
                         prt3777 = Val(prtTxt.Text)
                         If eSVRc.Checked = True Then
-                            s3777e = c
+                            s3777e = True
                             If tcp3777T Is Nothing = False Then StopATZServers("ATZ", True)
                             udp3777s.Close()
                             Application.DoEvents()
-                            If eTCPc.Checked = c Then LoadATZServers("ATZ", True)
-                            If eUDPc.Checked = c Then LoadATZServers("ATZ", False)
+                            If eTCPc.Checked = True Then LoadATZServers("ATZ", True)
+                            If eUDPc.Checked = True Then LoadATZServers("ATZ", False)
                         End If
                 End Select
             Catch
@@ -626,7 +619,6 @@ Public Class ATZ_SVR_NET_Config
         End If
     End Sub
     Private Sub addButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles addButton.Click
-        Dim c As Boolean = True
         If ipBAtxt.Text = "" Then Exit Sub
         Dim i As Int16, bEx As Boolean, bAl As Boolean
         For i = 0 To svrSecLST.Items.Count - 1
@@ -634,7 +626,7 @@ Public Class ATZ_SVR_NET_Config
             If ipBAtxt.Text = svrSecLST.Items(i) Then bEx = True : Exit For
         Next
         If optButton0.Checked = True Then bAl = True
-        If bEx = c Then
+        If bEx = True Then
             If bAl = True Then
                 MsgBox("The specified Value already exists in your Allow List." & vbCrLf & ipBAtxt.Text, MsgBoxStyle.Exclamation, "Unable to add allow, Already exists!")
             Else
