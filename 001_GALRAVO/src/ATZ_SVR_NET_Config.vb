@@ -22,11 +22,9 @@ Public Class ATZ_SVR_NET_Config
         ' The designer hides the plus/minus boxes, so the tree is expanded here to show the server
         ' nodes.
         ATZ_TV.ExpandAll()
-        Dim ktz As String
-        ktz = GlobalTZCode
         ' The case order must match the item order of svrRegion in the designer. An unknown code
         ' leaves no region selected.
-        Select Case ktz
+        Select Case GlobalTZCode
             Case "NA"
                 svrRegion.SelectedItem = svrRegion.Items.Item(0)
             Case "SA"

@@ -127,7 +127,7 @@ Public Class ATZ_Server_Netf
         If srcEnabled = True Then
             LEDs.Image = IML.Images(2)
             srcEnabled = False
-            SVRTool.SetToolTip(Me.LEDs, CStr(ATZ_SVR_NET.LastSyncM))
+            SVRTool.SetToolTip(Me.LEDs, ATZ_SVR_NET.LastSyncM)
         End If
 
         If Me.svrTray.Text <> " ATZ Server.NET " & ATZ_SVR_NET.LastSyncM Then Me.svrTray.Text = " ATZ Server.NET " & ATZ_SVR_NET.LastSyncM
@@ -447,10 +447,9 @@ Public Class ATZ_Server_Netf
 
     Sub UpdateSrc(ByVal host As String)
         Try
-            Const bNow As Boolean = True
             Dim dateATZNow As Date = Date.UtcNow
             ' The next tick turns the source LED off again and refreshes its tooltip.
-            Me.srcEnabled = bNow
+            Me.srcEnabled = True
             LEDs.Image = IML.Images(3)
             If ATZ_SVR_NET.forcedSync = False Then Me.svrCurrent.Text = " " & UCase(Format(Now, "ddd")) & " " & UCase(Format(Now, "MMMM")) & " " & DateAndTime.Day(Now) & " " & Year(Now) & " " & Format(Now, "hh:mm:ss tt") & vbCrLf & " UTC " & UCase(Format(dateATZNow, "MMMM")) & " " & DateAndTime.Day(dateATZNow) & " " & Year(dateATZNow) & " " & Format(dateATZNow, "hh:mm:ss tt") & vbCrLf & " -Sync: " & TSRemoteHost
         Catch ex As Exception
@@ -690,7 +689,7 @@ Public Class ATZ_Server_Netf
     End Sub
 
     Private Sub LEDs_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles LEDs.MouseEnter
-        SVRTool.SetToolTip(Me.LEDs, CStr(LastSyncM))
+        SVRTool.SetToolTip(Me.LEDs, LastSyncM)
     End Sub
 
     Private Sub LEDt_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles LEDt.MouseEnter
