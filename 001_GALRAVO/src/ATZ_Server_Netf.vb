@@ -55,9 +55,9 @@ Public Class ATZ_Server_Netf
             Dim Img2Copy As New Bitmap(Source.Image)
             Destination_g = Destination.CreateGraphics()
             Destination.Update()
-            Dim DestPoint As New RectangleF(X, Y, W, H)
-            Dim SrcPoint As New RectangleF(startX, StartY, W, H)
-            Destination_g.DrawImage(Img2Copy, DestPoint, SrcPoint, GraphicsUnit.Pixel)
+            Dim DestRect As New RectangleF(X, Y, W, H)
+            Dim SrcRect As New RectangleF(startX, StartY, W, H)
+            Destination_g.DrawImage(Img2Copy, DestRect, SrcRect, GraphicsUnit.Pixel)
             Destination_g.Dispose()
             Img2Copy.Dispose()
         Catch ex As Exception
@@ -314,18 +314,18 @@ Public Class ATZ_Server_Netf
         Me.svrCurrent.Text = " Shutting down..." & vbCrLf & " Total Requests Served: " & Format(TotalTCP + TotalUDP, "###,###,###,##0") & vbCrLf & " Seconds Run: " & Format(dSecs, "###,###,###,##0")
         isClosing = True
         bSetRegValue(ATZ_Soft, "ATZSNColor", ATZSNColor)
-        Dim aTmpBRS As String
+        Dim sSettings As String
         If RandomSync = True Then
-            aTmpBRS = "YES:"
+            sSettings = "YES:"
         Else
-            aTmpBRS = "NO:"
+            sSettings = "NO:"
         End If
         ' Colon-separated in this order: YES/NO, SyncV, SecStr, GlobalTZCode, NTPVer; e.g.
         ' "NO:59:Minute/s:" followed by the last two fields.
-        aTmpBRS = aTmpBRS & SyncV.ToString & ":" & SecStr & ":" & GlobalTZCode & ":" & NTPVer.ToString
+        sSettings = sSettings & SyncV.ToString & ":" & SecStr & ":" & GlobalTZCode & ":" & NTPVer.ToString
         ' A run that never finished loading does not overwrite the saved settings.
         If wasLoading = False Then
-            bSetRegValue(ATZ_Soft, "Settings", aTmpBRS)
+            bSetRegValue(ATZ_Soft, "Settings", sSettings)
             bSetRegValue(ATZ_Soft, "ATZDSyncH", ATZDSyncH)
             bSetRegValue(ATZ_Soft, "ATZGUIXY", Me.Left.ToString & "," & Me.Top.ToString)
         End If
@@ -357,19 +357,19 @@ Public Class ATZ_Server_Netf
     ''' becomes 0 on a working area that starts at the top of the screen.
     ''' </summary>
     Public Sub OnScreen()
-        Dim PrimaryMon As Rectangle = Screen.GetWorkingArea(Me)
+        Dim WorkArea As Rectangle = Screen.GetWorkingArea(Me)
         With Me
-            If .Top < PrimaryMon.Top + 10 Then
-                .Top = PrimaryMon.Top
+            If .Top < WorkArea.Top + 10 Then
+                .Top = WorkArea.Top
             End If
-            If .Left < PrimaryMon.Left + 10 Then
-                .Left = PrimaryMon.Left
+            If .Left < WorkArea.Left + 10 Then
+                .Left = WorkArea.Left
             End If
-            If .Top > (PrimaryMon.Bottom - .Height - 10) Then
-                .Top = PrimaryMon.Bottom - .Height
+            If .Top > (WorkArea.Bottom - .Height - 10) Then
+                .Top = WorkArea.Bottom - .Height
             End If
-            If .Left > (PrimaryMon.Right - .Width - 10) Then
-                .Left = PrimaryMon.Right - .Width
+            If .Left > (WorkArea.Right - .Width - 10) Then
+                .Left = WorkArea.Right - .Width
             End If
         End With
     End Sub
@@ -506,11 +506,11 @@ Public Class ATZ_Server_Netf
     Private lCFG As Form
 
     Private Sub ATZSVRT1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ATZSVRT1.Click
-        Dim tmpX As Integer = Me.DesktopLocation.X
-        Dim gxc As Integer = Cursor.Position.X
+        Dim formX As Integer = Me.DesktopLocation.X
+        Dim cursorX As Integer = Cursor.Position.X
         ' The banner is split by the cursor's distance from the form's left edge: over 250 px
         ' opens setup, under 135 px opens About, and the middle does nothing.
-        If gxc - tmpX > 250 Then
+        If cursorX - formX > 250 Then
             If lCFG Is Nothing Then
                 lCFG = New ATZ_SVR_NET_Config
                 lCFG.Show()
@@ -524,7 +524,7 @@ Public Class ATZ_Server_Netf
                     lCFG.Show()
                 End Try
             End If
-        ElseIf gxc - tmpX < 135 Then
+        ElseIf cursorX - formX < 135 Then
 
             If ATZ_SVR_NET.lABT Is Nothing Then
                 ATZ_SVR_NET.lABT = New ATZ_Server_About()
@@ -543,11 +543,11 @@ Public Class ATZ_Server_Netf
     End Sub
 
     Private Sub ATZSVRT1_MouseMove(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles ATZSVRT1.MouseMove
-        Dim tmpX As Integer = Me.DesktopLocation.X
-        Dim gxc As Integer = Cursor.Position.X
+        Dim formX As Integer = Me.DesktopLocation.X
+        Dim cursorX As Integer = Cursor.Position.X
         ' Same thresholds as the click handler, so the hand cursor appears only over active
         ' regions.
-        If gxc - tmpX > 250 Or gxc - tmpX < 135 Then
+        If cursorX - formX > 250 Or cursorX - formX < 135 Then
             If ChangeCursor = False Then Me.ATZSVRT1.Cursor = Cursors.Hand
         ElseIf ChangeCursor = True Then
             Me.ATZSVRT1.Cursor = Cursors.Default
