@@ -151,55 +151,55 @@ Public Class ATZ_SVR_NET_Config
         ' Handlers can fire while the designer and Load set control values. This check keeps them
         ' from pushing flags into the controls before the form is shown.
         If loadOnce = False Then Exit Sub
-        Dim DisState As String, Dstatus As Int16, eProc As Boolean
+        Dim DisState As String, nprt As Int16, eProc As Boolean
         Dim iUD As String, iTCP As Boolean, iUDP As Boolean
-        Dim T1 As Int32, T2 As Int32, iPR As String, iLast As String
+        Dim T1 As Int32, T2 As Int32, sLastHost As String, sLastTime As String
         Dim lbl As String
         Select Case isel
             ' A value of -1 comes from gcSVR being 0 before any server has been chosen, and it
             ' falls back to Daytime.
             Case -1, 0 'DT'
                 cSVR = 1
-                Dstatus = prt13
+                nprt = prt13
                 eProc = s13e
                 T1 = Total13T : T2 = Total13U
                 iTCP = s13t : iUDP = s13u
-                iPR = l13IP : iLast = date13
+                sLastHost = l13IP : sLastTime = date13
                 lbl = "Daytime Service Server"
             Case 1 ' T'
                 cSVR = 2
-                Dstatus = prt37
+                nprt = prt37
                 eProc = s37e
                 T1 = Total37T : T2 = Total37U
                 iTCP = s37t : iUDP = s37u
-                iPR = l37IP : iLast = date37
+                sLastHost = l37IP : sLastTime = date37
                 lbl = "Time Service Server"
             Case 2 'NTP
                 cSVR = 3
-                Dstatus = prt123
+                nprt = prt123
                 eProc = s123e
                 T1 = 0 : T2 = Total123U
                 iTCP = False : iUDP = s123u
                 ' NTP has no TCP listener, so the TCP box is greyed out. It is enabled again
                 ' further down for any other server.
                 eTCPc.Enabled = False
-                iPR = l123IP : iLast = date123
+                sLastHost = l123IP : sLastTime = date123
                 lbl = "SNTP Service Server"
             Case 3 'UnixTime
                 cSVR = 4
-                Dstatus = prt519
+                nprt = prt519
                 eProc = s519e
                 T1 = Total519T : T2 = Total519U
                 iTCP = s519t : iUDP = s519u
-                iPR = l519IP : iLast = date519
+                sLastHost = l519IP : sLastTime = date519
                 lbl = "UnixTime Service Server"
             Case 4 'ATZServer
                 cSVR = 5
-                Dstatus = prt3777
+                nprt = prt3777
                 eProc = s3777e
                 T1 = Total3777T : T2 = Total3777U
                 iTCP = s3777t : iUDP = s3777u
-                iPR = l3777IP : iLast = date3777
+                sLastHost = l3777IP : sLastTime = date3777
                 lbl = "ATZ Server Client Server"
             Case 5
                 Exit Sub
@@ -210,13 +210,13 @@ Public Class ATZ_SVR_NET_Config
             Case "Logging"
                 UpdateSVRTotals()
         End Select
-        If ATZLastHost.Text = "" Or iPR = "" Then
+        If ATZLastHost.Text = "" Or sLastHost = "" Then
             ATZLastHost.Text = "None."
             eTCPTool.SetToolTip(ATZLastHost, "")
         Else
-            If ATZLastHost.Text <> iPR Then
-                ATZLastHost.Text = iPR
-                eTCPTool.SetToolTip(ATZLastHost, iLast)
+            If ATZLastHost.Text <> sLastHost Then
+                ATZLastHost.Text = sLastHost
+                eTCPTool.SetToolTip(ATZLastHost, sLastTime)
             End If
         End If
         If SVR_Frame.Text <> lbl Then SVR_Frame.Text = lbl
@@ -228,7 +228,7 @@ Public Class ATZ_SVR_NET_Config
         If isUpdate = False Then
             If eTCPc.Enabled = False And Not isel = 2 Then eTCPc.Enabled = True
             eSVRc.Checked = eProc : eTCPc.Checked = iTCP : eUDPc.Checked = iUDP
-            prtTxt.Text = Dstatus
+            prtTxt.Text = nprt
             gcSVR = cSVR
         End If
         If eProc = True Then DisState = "Enabled" Else DisState = "Disabled"
@@ -341,7 +341,7 @@ Public Class ATZ_SVR_NET_Config
         gcSVR = cSVR
 
         Dim sKey As String, vKey As String
-        Dim assKey As String = "NO"
+        Dim sYesNo As String = "NO"
         If eLogc.Checked = True Then ATZLogs = True Else ATZLogs = False
         If elLogc.Checked = True Then LocLogs = True Else LocLogs = False
         If eMinc.Checked = True Then OpenMinned = True Else OpenMinned = False
@@ -362,11 +362,11 @@ Public Class ATZ_SVR_NET_Config
             sKey &= "5"
         End If
         bSetRegValue(ATZ_Soft, "SystemTimeSecure", sKey)
-        If OpenMinned = True Then assKey = "YES"
-        bSetRegValue(ATZ_Soft, "OpenMinimized", assKey)
-        assKey = "NO"
-        If ATZLogs = True Then assKey = "YES"
-        bSetRegValue(ATZ_Soft, "EnableLogging", assKey)
+        If OpenMinned = True Then sYesNo = "YES"
+        bSetRegValue(ATZ_Soft, "OpenMinimized", sYesNo)
+        sYesNo = "NO"
+        If ATZLogs = True Then sYesNo = "YES"
+        bSetRegValue(ATZ_Soft, "EnableLogging", sYesNo)
         ' RunStartup tracks whether the Run value is present. The value is written only when newly
         ' turned on and deleted only when newly turned off.
         If RunatStart = True And RunStartup = False Then
@@ -429,23 +429,23 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 
     Private Sub ATZLastHost_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles ATZLastHost.MouseEnter
-        Dim pCh As String
-        ' pCh stays Nothing for any other value. Nothing compares equal to "", so "None." is
-        ' shown.
+        Dim sLastHost As String
+        ' sLastHost stays Nothing for any other value. Nothing compares equal to "", so "None."
+        ' is shown.
         Select Case cSVR
             Case 1 ' DT'
-                pCh = l13IP
+                sLastHost = l13IP
             Case 2 ' T'
-                pCh = l37IP
+                sLastHost = l37IP
             Case 3 'NTP
-                pCh = l123IP
+                sLastHost = l123IP
             Case 4 'UnixTime
-                pCh = l519IP
+                sLastHost = l519IP
             Case 5 'ATZServer
-                pCh = l3777IP
+                sLastHost = l3777IP
         End Select
-        If pCh <> "" Then
-            ATZLastHost.Text = pCh
+        If sLastHost <> "" Then
+            ATZLastHost.Text = sLastHost
         Else
             ATZLastHost.Text = "None."
         End If
@@ -610,10 +610,10 @@ Public Class ATZ_SVR_NET_Config
         bT = "Allow" : If ATZSBlock = True Then bT = "Block"
         ' The list is changed only after the user answers Yes.
         If MsgBox("Are you sure you wish to remove the firewall " & bT & " rule:" & vbCrLf & svrSecLST.SelectedItem & "?", vbYesNo, "Remove the Selected IP Rule?") = vbYes Then
-            Dim esTop As String
-            esTop = CStr(svrSecLST.SelectedItem)
+            Dim sRule As String
+            sRule = CStr(svrSecLST.SelectedItem)
             svrSecLST.Items.Remove(svrSecLST.SelectedItem)
-            WriteNewIPRules(False, esTop)
+            WriteNewIPRules(False, sRule)
         End If
     End Sub
     Private Sub addButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles addButton.Click

@@ -388,7 +388,7 @@ Public Class ATZ_SVR_NET_Config
     Sub ApplyCNow()
         ' Cleared first so that Closing does not ask again once this save has run.
         ApplyChanges = False
-        Dim outs As String, oyE As String
+        Dim outs As String, sYesNo As String
 
         Dim outs2 As String
         If PRITEVIK_Reg.RandomSync = True Then
@@ -506,9 +506,9 @@ Public Class ATZ_SVR_NET_Config
         ' ATZSN Server
 
         PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZDSyncH", PRITEVIK_Reg.ATZDSyncH)
-        oyE = "NO"
-        If PRITEVIK_Reg.ATZLogs = True Then oyE = "YES"
-        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "EnableLogging", oyE)
+        sYesNo = "NO"
+        If PRITEVIK_Reg.ATZLogs = True Then sYesNo = "YES"
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "EnableLogging", sYesNo)
 
         ' CanStop is false when the service is stopped, so the settings are saved without a
         ' restart prompt. They take effect on the next start.
