@@ -70,8 +70,7 @@ Public Class ATZ_SVR_NET_Config
                 startSVC.Enabled = True
             End If
         Catch ex As Exception
-            ' Style 16 is a critical-icon OK box.
-            MsgBox("The ATZ Server.NET Service is not installed on this machine." & vbCrLf & vbCrLf & "Please refer to the documention for installing the service.", 16, PRITEVIK_TITLE)
+            MsgBox("The ATZ Server.NET Service is not installed on this machine." & vbCrLf & vbCrLf & "Please refer to the documention for installing the service.", MsgBoxStyle.Critical, PRITEVIK_TITLE)
             ApplyChanges = False
             Application.Exit()
         End Try
@@ -297,10 +296,10 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 
     Private Sub ATZ_SVR_NET_Config_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        ' Style 4 + 64 is Yes/No with the information icon. Choosing No discards the changes.
+        ' Choosing No discards the changes.
         If ApplyChanges = True Then
             'modal question - save what u get
-            If MsgBox("Would you like to save your Changes?", 4 + 64, PRITEVIK_TITLE) = MsgBoxResult.Yes Then
+            If MsgBox("Would you like to save your Changes?", MsgBoxStyle.YesNo + MsgBoxStyle.Information, PRITEVIK_TITLE) = MsgBoxResult.Yes Then
                 ApplyCNow()
             End If
         End If
@@ -332,7 +331,7 @@ Public Class ATZ_SVR_NET_Config
         'This function will initialize the servers combo box with the servers set up Avail at the 
         'ATZ_IS Registered SyncServers/ DIR
         If PRITEVIK_Reg.TotalTimeS = 0 Then
-            MsgBox("The File: " & vbCrLf & PRITEVIK_Reg.appPath & "\PRITEVIK_ATZS5.ATZ" & vbCrLf & vbTab & "Could not be found!  Now Exiting Configuration - attempt a reinstall.", MsgBoxStyle.OkOnly + 64, PRITEVIK_TITLE)
+            MsgBox("The File: " & vbCrLf & PRITEVIK_Reg.appPath & "\PRITEVIK_ATZS5.ATZ" & vbCrLf & vbTab & "Could not be found!  Now Exiting Configuration - attempt a reinstall.", MsgBoxStyle.OkOnly + MsgBoxStyle.Information, PRITEVIK_TITLE)
             ApplyChanges = False
             Me.Close()
             Exit Sub
@@ -627,7 +626,7 @@ Public Class ATZ_SVR_NET_Config
             ' Svr_log ; Sns_log
             Process.Start(logfile)
         Else
-            MsgBox("No such logfile for this day exists as of yet." & vbCrLf & vbCrLf & logfile, 64, PRITEVIK_TITLE)
+            MsgBox("No such logfile for this day exists as of yet." & vbCrLf & vbCrLf & logfile, MsgBoxStyle.Information, PRITEVIK_TITLE)
         End If
 
 
