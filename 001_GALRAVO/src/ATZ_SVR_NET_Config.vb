@@ -11,7 +11,6 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 
     Private cSVR As Int16
-    Private iSeled As Int16
     ''' <summary>
     ''' Stays False until the first Activated event, so ATZSelected does nothing while the form is
     ''' still loading.
@@ -23,11 +22,9 @@ Public Class ATZ_SVR_NET_Config
         ' The designer hides the plus/minus boxes, so the tree is expanded here to show the server
         ' nodes.
         ATZ_TV.ExpandAll()
-        Dim ktz As String
-        ktz = GlobalTZCode
         ' The case order must match the item order of svrRegion in the designer. An unknown code
         ' leaves no region selected.
-        Select Case ktz
+        Select Case GlobalTZCode
             Case "NA"
                 svrRegion.SelectedItem = svrRegion.Items.Item(0)
             Case "SA"
@@ -57,18 +54,17 @@ Public Class ATZ_SVR_NET_Config
 
 #Region " Change Server Status "
     Private Sub eSVRc_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles eSVRc.CheckedChanged
-        Dim c As Boolean = True
         Try
             ' Each case sets the enabled flag before starting listeners and clears it before
             ' stopping them. The TCP and UDP flags are left as they are when a server is disabled,
             ' so enabling it again restores the same transports.
             Select Case cSVR
                 Case 1 ' DT'
-                    If (s13e = False) And (eSVRc.Checked = c) Then
+                    If (s13e = False) And (eSVRc.Checked = True) Then
                         s13e = True
-                        If eTCPc.Checked = c Then LoadATZServers("DayTime", True)
-                        If eUDPc.Checked = c Then LoadATZServers("DayTime", False)
-                    ElseIf (s13e = c) And (eSVRc.Checked = False) Then
+                        If eTCPc.Checked = True Then LoadATZServers("DayTime", True)
+                        If eUDPc.Checked = True Then LoadATZServers("DayTime", False)
+                    ElseIf (s13e = True) And (eSVRc.Checked = False) Then
                         s13e = False
                         ' UDP is closed only when its flag says it was opened, and TCP is stopped
                         ' only when a listener object exists.
@@ -76,41 +72,41 @@ Public Class ATZ_SVR_NET_Config
                         If tcp13T Is Nothing = False Then StopATZServers("DayTime", True)
                     End If
                 Case 2 ' T'
-                    If (s37e = False) And (eSVRc.Checked = c) Then
+                    If (s37e = False) And (eSVRc.Checked = True) Then
                         s37e = True
-                        If eTCPc.Checked = c Then LoadATZServers("Time", True)
-                        If eUDPc.Checked = c Then LoadATZServers("Time", False)
-                    ElseIf (s37e = c) And (eSVRc.Checked = False) Then
+                        If eTCPc.Checked = True Then LoadATZServers("Time", True)
+                        If eUDPc.Checked = True Then LoadATZServers("Time", False)
+                    ElseIf (s37e = True) And (eSVRc.Checked = False) Then
                         s37e = False
                         If s37u = True Then udp37s.Close()
                         If tcp37T Is Nothing = False Then StopATZServers("Time", True)
                     End If
                 Case 3 'NTP
-                    If (s123e = False) And (eSVRc.Checked = c) Then
+                    If (s123e = False) And (eSVRc.Checked = True) Then
                         s123e = True
                         ' NTP is UDP only. There is no TCP branch for it here or in
                         ' eTCPc_CheckedChanged.
-                        If eUDPc.Checked = c Then LoadATZServers("NTP", False)
-                    ElseIf (s123e = c) And (eSVRc.Checked = False) Then
+                        If eUDPc.Checked = True Then LoadATZServers("NTP", False)
+                    ElseIf (s123e = True) And (eSVRc.Checked = False) Then
                         s123e = False
                         If s123u = True Then udp123S.Close()
                     End If
                 Case 4 'UnixTime
-                    If (s519e = False) And (eSVRc.Checked = c) Then
+                    If (s519e = False) And (eSVRc.Checked = True) Then
                         s519e = True
-                        If eTCPc.Checked = c Then LoadATZServers("UnixTime", True)
-                        If eUDPc.Checked = c Then LoadATZServers("UnixTime", False)
-                    ElseIf (s519e = c) And (eSVRc.Checked = False) Then
+                        If eTCPc.Checked = True Then LoadATZServers("UnixTime", True)
+                        If eUDPc.Checked = True Then LoadATZServers("UnixTime", False)
+                    ElseIf (s519e = True) And (eSVRc.Checked = False) Then
                         s519e = False
                         If s519u = True Then udp519s.Close()
                         If tcp519T Is Nothing = False Then StopATZServers("UnixTime", True)
                     End If
                 Case 5 'ATZServer
-                    If (s3777e = False) And (eSVRc.Checked = c) Then
+                    If (s3777e = False) And (eSVRc.Checked = True) Then
                         s3777e = True
-                        If eTCPc.Checked = c Then LoadATZServers("ATZ", True)
-                        If eUDPc.Checked = c Then LoadATZServers("ATZ", False)
-                    ElseIf (s3777e = c) And (eSVRc.Checked = False) Then
+                        If eTCPc.Checked = True Then LoadATZServers("ATZ", True)
+                        If eUDPc.Checked = True Then LoadATZServers("ATZ", False)
+                    ElseIf (s3777e = True) And (eSVRc.Checked = False) Then
                         s3777e = False
                         If s3777u = True Then udp3777s.Close()
                         If tcp3777T Is Nothing = False Then StopATZServers("ATZ", True)
@@ -152,59 +148,58 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 
     Public Sub ATZSelected(ByVal isel As Int16, Optional ByVal isUpdate As Boolean = False)
-        Dim c As Boolean = True
         ' Handlers can fire while the designer and Load set control values. This check keeps them
         ' from pushing flags into the controls before the form is shown.
         If loadOnce = False Then Exit Sub
-        Dim DisState As String, Dstatus As Int16, eProc As Boolean
+        Dim DisState As String, nprt As Int16, eProc As Boolean
         Dim iUD As String, iTCP As Boolean, iUDP As Boolean
-        Dim T1 As Int32, T2 As Int32, iPR As String, iLast As String
+        Dim T1 As Int32, T2 As Int32, sLastHost As String, sLastTime As String
         Dim lbl As String
         Select Case isel
             ' A value of -1 comes from gcSVR being 0 before any server has been chosen, and it
             ' falls back to Daytime.
             Case -1, 0 'DT'
                 cSVR = 1
-                Dstatus = prt13
+                nprt = prt13
                 eProc = s13e
                 T1 = Total13T : T2 = Total13U
                 iTCP = s13t : iUDP = s13u
-                iPR = l13IP : iLast = date13
+                sLastHost = l13IP : sLastTime = date13
                 lbl = "Daytime Service Server"
             Case 1 ' T'
                 cSVR = 2
-                Dstatus = prt37
+                nprt = prt37
                 eProc = s37e
                 T1 = Total37T : T2 = Total37U
                 iTCP = s37t : iUDP = s37u
-                iPR = l37IP : iLast = date37
+                sLastHost = l37IP : sLastTime = date37
                 lbl = "Time Service Server"
             Case 2 'NTP
                 cSVR = 3
-                Dstatus = prt123
+                nprt = prt123
                 eProc = s123e
                 T1 = 0 : T2 = Total123U
                 iTCP = False : iUDP = s123u
                 ' NTP has no TCP listener, so the TCP box is greyed out. It is enabled again
                 ' further down for any other server.
                 eTCPc.Enabled = False
-                iPR = l123IP : iLast = date123
+                sLastHost = l123IP : sLastTime = date123
                 lbl = "SNTP Service Server"
             Case 3 'UnixTime
                 cSVR = 4
-                Dstatus = prt519
+                nprt = prt519
                 eProc = s519e
                 T1 = Total519T : T2 = Total519U
                 iTCP = s519t : iUDP = s519u
-                iPR = l519IP : iLast = date519
+                sLastHost = l519IP : sLastTime = date519
                 lbl = "UnixTime Service Server"
             Case 4 'ATZServer
                 cSVR = 5
-                Dstatus = prt3777
+                nprt = prt3777
                 eProc = s3777e
                 T1 = Total3777T : T2 = Total3777U
                 iTCP = s3777t : iUDP = s3777u
-                iPR = l3777IP : iLast = date3777
+                sLastHost = l3777IP : sLastTime = date3777
                 lbl = "ATZ Server Client Server"
             Case 5
                 Exit Sub
@@ -215,13 +210,13 @@ Public Class ATZ_SVR_NET_Config
             Case "Logging"
                 UpdateSVRTotals()
         End Select
-        If ATZLastHost.Text = "" Or iPR = "" Then
+        If ATZLastHost.Text = "" Or sLastHost = "" Then
             ATZLastHost.Text = "None."
             eTCPTool.SetToolTip(ATZLastHost, "")
         Else
-            If ATZLastHost.Text <> iPR Then
-                ATZLastHost.Text = iPR
-                eTCPTool.SetToolTip(ATZLastHost, iLast)
+            If ATZLastHost.Text <> sLastHost Then
+                ATZLastHost.Text = sLastHost
+                eTCPTool.SetToolTip(ATZLastHost, sLastTime)
             End If
         End If
         If SVR_Frame.Text <> lbl Then SVR_Frame.Text = lbl
@@ -233,12 +228,12 @@ Public Class ATZ_SVR_NET_Config
         If isUpdate = False Then
             If eTCPc.Enabled = False And Not isel = 2 Then eTCPc.Enabled = True
             eSVRc.Checked = eProc : eTCPc.Checked = iTCP : eUDPc.Checked = iUDP
-            prtTxt.Text = Dstatus
+            prtTxt.Text = nprt
             gcSVR = cSVR
         End If
-        If eProc = c Then DisState = "Enabled" Else DisState = "Disabled"
-        If iTCP = c Then iUD = "TCP: ON - " Else iUD = "TCP: OFF - "
-        If iUDP = c Then iUD &= "UDP: ON" Else iUD &= "UDP: OFF"
+        If eProc = True Then DisState = "Enabled" Else DisState = "Disabled"
+        If iTCP = True Then iUD = "TCP: ON - " Else iUD = "TCP: OFF - "
+        If iUDP = True Then iUD &= "UDP: ON" Else iUD &= "UDP: OFF"
 
         Dim fSTat As String
         ' Example: enabled, TCP on, UDP off, with 12 TCP and 3 UDP requests, gives "This Server
@@ -251,49 +246,47 @@ Public Class ATZ_SVR_NET_Config
 
 #Region " Change Server Type "
     Private Sub eUDPc_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles eUDPc.CheckedChanged
-        Dim c As Boolean = True
-
         ' While the server is disabled, nothing is started or stopped here. eSVRc_CheckedChanged
         ' reads these boxes when the server is enabled.
-        If eSVRc.Checked = c Then
+        If eSVRc.Checked = True Then
             Select Case cSVR
                 Case 1
-                    If (eUDPc.Checked = c) And (s13u = False) Then
+                    If (eUDPc.Checked = True) And (s13u = False) Then
                         s13u = True
                         LoadATZServers("DayTime", False)
-                    ElseIf (eUDPc.Checked = False) And (s13u = c) Then
+                    ElseIf (eUDPc.Checked = False) And (s13u = True) Then
                         s13u = False
                         udp13s.Close()
                     End If
                 Case 2
-                    If (eUDPc.Checked = c) And (s37u = False) Then
+                    If (eUDPc.Checked = True) And (s37u = False) Then
                         s37u = True
                         LoadATZServers("Time", False)
-                    ElseIf (eUDPc.Checked = False) And (s37u = c) Then
+                    ElseIf (eUDPc.Checked = False) And (s37u = True) Then
                         s37u = False
                         udp37s.Close()
                     End If
                 Case 3
-                    If (eUDPc.Checked = c) And (s123u = False) Then
+                    If (eUDPc.Checked = True) And (s123u = False) Then
                         s123u = True
                         LoadATZServers("NTP", False)
-                    ElseIf (eUDPc.Checked = False) And (s123u = c) Then
+                    ElseIf (eUDPc.Checked = False) And (s123u = True) Then
                         s123u = False
                         StopATZServers("NTP", False)
                     End If
                 Case 4
-                    If (eUDPc.Checked = c) And (s519u = False) Then
+                    If (eUDPc.Checked = True) And (s519u = False) Then
                         s519u = True
                         LoadATZServers("UnixTime", False)
-                    ElseIf (eUDPc.Checked = False) And (s519u = c) Then
+                    ElseIf (eUDPc.Checked = False) And (s519u = True) Then
                         s519u = False
                         udp519s.Close()
                     End If
                 Case 5
-                    If (eUDPc.Checked = c) And (s3777u = False) Then
+                    If (eUDPc.Checked = True) And (s3777u = False) Then
                         s3777u = True
                         LoadATZServers("ATZ", False)
-                    ElseIf (eUDPc.Checked = False) And (s3777u = c) Then
+                    ElseIf (eUDPc.Checked = False) And (s3777u = True) Then
                         s3777u = False
                         udp3777s.Close()
                     End If
@@ -303,38 +296,37 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 
     Private Sub eTCPc_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles eTCPc.CheckedChanged
-        Dim c As Boolean = True
-        If eSVRc.Checked = c Then
+        If eSVRc.Checked = True Then
             Select Case cSVR
                 Case 1
-                    If (eTCPc.Checked = c) And (s13t = False) Then
+                    If (eTCPc.Checked = True) And (s13t = False) Then
                         s13t = True
                         LoadATZServers("DayTime", True)
-                    ElseIf (eTCPc.Checked = False) And (s13t = c) Then
+                    ElseIf (eTCPc.Checked = False) And (s13t = True) Then
                         s13t = False
                         If tcp13T Is Nothing = False Then StopATZServers("DayTime", True)
                     End If
                 Case 2
-                    If (eTCPc.Checked = c) And (s37t = False) Then
+                    If (eTCPc.Checked = True) And (s37t = False) Then
                         s37t = True
                         LoadATZServers("Time", True)
-                    ElseIf (eTCPc.Checked = False) And (s37t = c) Then
+                    ElseIf (eTCPc.Checked = False) And (s37t = True) Then
                         s37t = False
                         If tcp37T Is Nothing = False Then StopATZServers("Time", True)
                     End If
                 Case 4
-                    If (eTCPc.Checked = c) And (s519t = False) Then
+                    If (eTCPc.Checked = True) And (s519t = False) Then
                         s519t = True
                         LoadATZServers("UnixTime", True)
-                    ElseIf (eTCPc.Checked = False) And (s519t = c) Then
+                    ElseIf (eTCPc.Checked = False) And (s519t = True) Then
                         s519t = False
                         If tcp519T Is Nothing = False Then StopATZServers("UnixTime", True)
                     End If
                 Case 5
-                    If (eTCPc.Checked = c) And (s3777t = False) Then
+                    If (eTCPc.Checked = True) And (s3777t = False) Then
                         s3777t = True
                         LoadATZServers("ATZ", True)
-                    ElseIf (eTCPc.Checked = False) And (s3777t = c) Then
+                    ElseIf (eTCPc.Checked = False) And (s3777t = True) Then
                         s3777t = False
                         If tcp3777T Is Nothing = False Then StopATZServers("ATZ", True)
                     End If
@@ -345,12 +337,11 @@ Public Class ATZ_SVR_NET_Config
 #End Region
 
     Private Sub ATZ_SVR_NET_Config_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        Dim c As Boolean = True
         ' Remembers the selected server so the next Activated reopens on it.
         gcSVR = cSVR
 
         Dim sKey As String, vKey As String
-        Dim assKey As String = "NO"
+        Dim sYesNo As String = "NO"
         If eLogc.Checked = True Then ATZLogs = True Else ATZLogs = False
         If elLogc.Checked = True Then LocLogs = True Else LocLogs = False
         If eMinc.Checked = True Then OpenMinned = True Else OpenMinned = False
@@ -360,7 +351,7 @@ Public Class ATZ_SVR_NET_Config
         If RandomSync = True Then sKey = "YES:" Else sKey = "NO:"
         sKey &= SyncV.ToString & ":" & SecStr & ":" & GlobalTZCode & ":" & NTPVer.ToString
 
-        sKey = bSetRegValue(ATZ_Soft, "Settings", sKey)
+        bSetRegValue(ATZ_Soft, "Settings", sKey)
         ' The SystemTimeSecure value is "1:" or "0:" followed by the tolerance, e.g. "1:5".
         ' Non-numeric text is saved as 5.
         If SSysTime = True Then sKey = "1:" Else sKey = "0:"
@@ -370,19 +361,19 @@ Public Class ATZ_SVR_NET_Config
         Else
             sKey &= "5"
         End If
-        sKey = bSetRegValue(ATZ_Soft, "SystemTimeSecure", sKey)
-        If OpenMinned = True Then assKey = "YES"
-        sKey = bSetRegValue(ATZ_Soft, "OpenMinimized", assKey)
-        assKey = "NO"
-        If ATZLogs = True Then assKey = "YES"
-        sKey = bSetRegValue(ATZ_Soft, "EnableLogging", assKey)
+        bSetRegValue(ATZ_Soft, "SystemTimeSecure", sKey)
+        If OpenMinned = True Then sYesNo = "YES"
+        bSetRegValue(ATZ_Soft, "OpenMinimized", sYesNo)
+        sYesNo = "NO"
+        If ATZLogs = True Then sYesNo = "YES"
+        bSetRegValue(ATZ_Soft, "EnableLogging", sYesNo)
         ' RunStartup tracks whether the Run value is present. The value is written only when newly
         ' turned on and deleted only when newly turned off.
-        If RunatStart = c And RunStartup = False Then
-            sKey = bSetRegValue("SOFTWARE\MICROSOFT\WINDOWS\CURRENTVERSION\RUN", ATZ_Root, AppPath & "\GALRAVO.exe")
+        If RunatStart = True And RunStartup = False Then
+            bSetRegValue(SURegistry, ATZ_Root, AppPath & "\GALRAVO.exe")
             RunStartup = True
-        ElseIf RunStartup = c And RunatStart = False Then
-            DeleteValue("SOFTWARE\MICROSOFT\WINDOWS\CURRENTVERSION\RUN", ATZ_Root)
+        ElseIf RunStartup = True And RunatStart = False Then
+            DeleteValue(SURegistry, ATZ_Root)
             RunStartup = False
         End If
 
@@ -390,28 +381,28 @@ Public Class ATZ_SVR_NET_Config
         If s123e = True Then vKey = "YES:" Else vKey = "NO:"
         ' Each server is saved as enabled:TCP:UDP:port, e.g. "YES:YES:NO:13".
         vKey &= "NO:" : If s123u = True Then vKey &= "YES:" Else vKey &= "NO:" ' TCP Not Used for NTP Protocol.
-        vKey &= prt123.ToString : sKey = bSetRegValue(ATZ_Soft, "SNTP123", vKey)
+        vKey &= prt123.ToString : bSetRegValue(ATZ_Soft, "SNTP123", vKey)
 
 
         If s13e = True Then vKey = "YES:" Else vKey = "NO:"
         If s13t = True Then vKey &= "YES:" Else vKey &= "NO:"
         If s13u = True Then vKey &= "YES:" Else vKey &= "NO:"
-        vKey &= prt13.ToString : sKey = bSetRegValue(ATZ_Soft, "DTS13", vKey)
+        vKey &= prt13.ToString : bSetRegValue(ATZ_Soft, "DTS13", vKey)
 
         If s37e = True Then vKey = "YES:" Else vKey = "NO:"
         If s37t = True Then vKey &= "YES:" Else vKey &= "NO:"
         If s37u = True Then vKey &= "YES:" Else vKey &= "NO:"
-        vKey &= prt37.ToString : sKey = bSetRegValue(ATZ_Soft, "NTP37", vKey)
+        vKey &= prt37.ToString : bSetRegValue(ATZ_Soft, "NTP37", vKey)
 
         If s519e = True Then vKey = "YES:" Else vKey = "NO:"
         If s519t = True Then vKey &= "YES:" Else vKey &= "NO:"
         If s519u = True Then vKey &= "YES:" Else vKey &= "NO:"
-        vKey &= prt519.ToString : sKey = bSetRegValue(ATZ_Soft, "UNIX519", vKey)
+        vKey &= prt519.ToString : bSetRegValue(ATZ_Soft, "UNIX519", vKey)
 
         If s3777e = True Then vKey = "YES:" Else vKey = "NO:"
         If s3777t = True Then vKey &= "YES:" Else vKey &= "NO:"
         If s3777u = True Then vKey &= "YES:" Else vKey &= "NO:"
-        vKey &= prt3777.ToString : sKey = bSetRegValue(ATZ_Soft, "ATZ3777", vKey)
+        vKey &= prt3777.ToString : bSetRegValue(ATZ_Soft, "ATZ3777", vKey)
     End Sub
 
 #Region " Port Changes Handlers "
@@ -429,33 +420,32 @@ Public Class ATZ_SVR_NET_Config
 
     Private Sub selTZButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles selTZButton.Click
         Try
-            Dim hwnd As Double
             ' Opens the Windows Date and Time control panel. With Wait set to False, the call
             ' returns without waiting for it to close.
-            hwnd = Shell("rundll32.exe shell32.dll,Control_RunDLL timedate.cpl", CType(5, AppWinStyle), False)
+            Shell("rundll32.exe shell32.dll,Control_RunDLL timedate.cpl", CType(5, AppWinStyle), False)
         Catch
             MsgBox(Err.Description)
         End Try
     End Sub
 
     Private Sub ATZLastHost_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles ATZLastHost.MouseEnter
-        Dim pCh As String
-        ' pCh stays Nothing for any other value. Nothing compares equal to "", so "None." is
-        ' shown.
+        Dim sLastHost As String
+        ' sLastHost stays Nothing for any other value. Nothing compares equal to "", so "None."
+        ' is shown.
         Select Case cSVR
             Case 1 ' DT'
-                pCh = l13IP
+                sLastHost = l13IP
             Case 2 ' T'
-                pCh = l37IP
+                sLastHost = l37IP
             Case 3 'NTP
-                pCh = l123IP
+                sLastHost = l123IP
             Case 4 'UnixTime
-                pCh = l519IP
+                sLastHost = l519IP
             Case 5 'ATZServer
-                pCh = l3777IP
+                sLastHost = l3777IP
         End Select
-        If pCh <> "" Then
-            ATZLastHost.Text = pCh
+        If sLastHost <> "" Then
+            ATZLastHost.Text = sLastHost
         Else
             ATZLastHost.Text = "None."
         End If
@@ -466,7 +456,6 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 
     Private Sub prtTxt_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles prtTxt.KeyPress
-        Dim c As Boolean = True
         ' Only Enter applies the port. Val reads leading digits, so "12a" gives 12 and text with
         ' no digits gives 0. A running server is stopped on both transports and then reopened on
         ' the new port, on the transports that are ticked.
@@ -476,52 +465,52 @@ Public Class ATZ_SVR_NET_Config
                     Case 1 ' DT'
                         prt13 = Val(prtTxt.Text)
                         If eSVRc.Checked = True Then
-                            s13e = c
+                            s13e = True
                             If tcp13T Is Nothing = False Then StopATZServers("DayTime", True)
                             udp13s.Close()
                             ' Lets pending messages run after the listeners close and before new
                             ' ones are opened.
                             Application.DoEvents()
-                            If eTCPc.Checked = c Then LoadATZServers("DayTime", True)
-                            If eUDPc.Checked = c Then LoadATZServers("DayTime", False)
+                            If eTCPc.Checked = True Then LoadATZServers("DayTime", True)
+                            If eUDPc.Checked = True Then LoadATZServers("DayTime", False)
                         End If
                     Case 2 ' T'
                         prt37 = Val(prtTxt.Text)
                         If eSVRc.Checked = True Then
-                            s37e = c
+                            s37e = True
                             If tcp37T Is Nothing = False Then StopATZServers("Time", True)
                             udp37s.Close()
                             Application.DoEvents()
-                            If eTCPc.Checked = c Then LoadATZServers("Time", True)
-                            If eUDPc.Checked = c Then LoadATZServers("Time", False)
+                            If eTCPc.Checked = True Then LoadATZServers("Time", True)
+                            If eUDPc.Checked = True Then LoadATZServers("Time", False)
                         End If
                     Case 3 'NTP
                         prt123 = Val(prtTxt.Text)
                         If eSVRc.Checked = True Then
-                            s123e = c
+                            s123e = True
                             StopATZServers("NTP", False)
                             Application.DoEvents()
-                            If eUDPc.Checked = c Then LoadATZServers("NTP", False)
+                            If eUDPc.Checked = True Then LoadATZServers("NTP", False)
                         End If
                     Case 4 'UnixTime
                         prt519 = Val(prtTxt.Text)
                         If eSVRc.Checked = True Then
-                            s519e = c
+                            s519e = True
                             If tcp519T Is Nothing = False Then StopATZServers("UnixTime", True)
                             udp519s.Close()
                             Application.DoEvents()
-                            If eTCPc.Checked = c Then LoadATZServers("UnixTime", True)
-                            If eUDPc.Checked = c Then LoadATZServers("UnixTime", False)
+                            If eTCPc.Checked = True Then LoadATZServers("UnixTime", True)
+                            If eUDPc.Checked = True Then LoadATZServers("UnixTime", False)
                         End If
                     Case 5 'ATZServer
                         prt3777 = Val(prtTxt.Text)
                         If eSVRc.Checked = True Then
-                            s3777e = c
+                            s3777e = True
                             If tcp3777T Is Nothing = False Then StopATZServers("ATZ", True)
                             udp3777s.Close()
                             Application.DoEvents()
-                            If eTCPc.Checked = c Then LoadATZServers("ATZ", True)
-                            If eUDPc.Checked = c Then LoadATZServers("ATZ", False)
+                            If eTCPc.Checked = True Then LoadATZServers("ATZ", True)
+                            If eUDPc.Checked = True Then LoadATZServers("ATZ", False)
                         End If
                 End Select
             Catch
@@ -534,11 +523,6 @@ Public Class ATZ_SVR_NET_Config
     Private Sub eLogc_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles eLogc.CheckedChanged
         ' Local logging can only be changed while extended logging is on.
         If eLogc.Checked = True Then ATZLogs = True : elLogc.Enabled = True Else ATZLogs = False : elLogc.Enabled = False
-    End Sub
-
-    Private Sub eMinc_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
-    End Sub
-    Private Sub eRunAtc_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
     End Sub
 
     Private Sub LKU_Update_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LKU_Update.Tick
@@ -626,14 +610,13 @@ Public Class ATZ_SVR_NET_Config
         bT = "Allow" : If ATZSBlock = True Then bT = "Block"
         ' The list is changed only after the user answers Yes.
         If MsgBox("Are you sure you wish to remove the firewall " & bT & " rule:" & vbCrLf & svrSecLST.SelectedItem & "?", vbYesNo, "Remove the Selected IP Rule?") = vbYes Then
-            Dim esTop As String
-            esTop = CStr(svrSecLST.SelectedItem)
+            Dim sRule As String
+            sRule = CStr(svrSecLST.SelectedItem)
             svrSecLST.Items.Remove(svrSecLST.SelectedItem)
-            WriteNewIPRules(False, esTop)
+            WriteNewIPRules(False, sRule)
         End If
     End Sub
     Private Sub addButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles addButton.Click
-        Dim c As Boolean = True
         If ipBAtxt.Text = "" Then Exit Sub
         Dim i As Int16, bEx As Boolean, bAl As Boolean
         For i = 0 To svrSecLST.Items.Count - 1
@@ -641,7 +624,7 @@ Public Class ATZ_SVR_NET_Config
             If ipBAtxt.Text = svrSecLST.Items(i) Then bEx = True : Exit For
         Next
         If optButton0.Checked = True Then bAl = True
-        If bEx = c Then
+        If bEx = True Then
             If bAl = True Then
                 MsgBox("The specified Value already exists in your Allow List." & vbCrLf & ipBAtxt.Text, MsgBoxStyle.Exclamation, "Unable to add allow, Already exists!")
             Else
@@ -662,7 +645,7 @@ Public Class ATZ_SVR_NET_Config
     Public Sub WriteNewIPRules(ByVal addtoRule As Boolean, ByVal IPremAdd As String)
         ATZFWRules = ""
         Dim a As Int16
-        Dim fline As String, flname As String, reSt As String, i As Int16
+        Dim flname As String, reSt As String, i As Int16
         If addtoRule = True Then reSt = IPremAdd & ":"
         For i = 0 To ATZFIPNum
             If IPremAdd <> ATZFWSpl(i) Then
@@ -680,7 +663,7 @@ Public Class ATZ_SVR_NET_Config
         ATZFIPNum = UBound(ATZFWSpl)
         MsgBox(reSt & vbCrLf & ATZFIPNum)
         a = FreeFile()
-        flname = AppPath & "\ATZSNIPrules.ATZ" : fline = Dir(flname)
+        flname = AppPath & "\ATZSNIPrules.ATZ"
         ' Output mode replaces the file's previous contents.
         FileOpen(a, flname, OpenMode.Output, OpenAccess.Write)
         PrintLine(a, ATZFWRules)

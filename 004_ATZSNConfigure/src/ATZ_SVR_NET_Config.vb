@@ -5,7 +5,7 @@ Public Class ATZ_SVR_NET_Config
     ''' cSVR is the 1-based service code: 1 Daytime, 2 Time, 3 SNTP, 4 UnixTime, 5 ATZ Server
     ''' Client. The matching tree node index is cSVR - 1.
     ''' </summary>
-    Dim cSVR As Short, iSeled As Short
+    Dim cSVR As Short
     Dim lABT As System.Windows.Forms.Form
     Dim ApplyChanges As Boolean
     Dim ATZ_Svc As ServiceController
@@ -70,8 +70,7 @@ Public Class ATZ_SVR_NET_Config
                 startSVC.Enabled = True
             End If
         Catch ex As Exception
-            ' Style 16 is a critical-icon OK box.
-            MsgBox("The ATZ Server.NET Service is not installed on this machine." & vbCrLf & vbCrLf & "Please refer to the documention for installing the service.", 16, PRITEVIK_TITLE)
+            MsgBox("The ATZ Server.NET Service is not installed on this machine." & vbCrLf & vbCrLf & "Please refer to the documention for installing the service.", MsgBoxStyle.Critical, PRITEVIK_TITLE)
             ApplyChanges = False
             Application.Exit()
         End Try
@@ -297,10 +296,10 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 
     Private Sub ATZ_SVR_NET_Config_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        ' Style 4 + 64 is Yes/No with the information icon. Choosing No discards the changes.
+        ' Choosing No discards the changes.
         If ApplyChanges = True Then
             'modal question - save what u get
-            If MsgBox("Would you like to save your Changes?", 4 + 64, PRITEVIK_TITLE) = MsgBoxResult.Yes Then
+            If MsgBox("Would you like to save your Changes?", MsgBoxStyle.YesNo + MsgBoxStyle.Information, PRITEVIK_TITLE) = MsgBoxResult.Yes Then
                 ApplyCNow()
             End If
         End If
@@ -321,21 +320,18 @@ Public Class ATZ_SVR_NET_Config
     Private Sub selTZButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles selTZButton.Click
         Try
             ' Opens the Windows Date and Time applet. Failure to launch is only reported.
-            Dim shellRet As Double = Shell("rundll32.exe shell32.dll,Control_RunDLL timedate.cpl", 5)
+            Shell("rundll32.exe shell32.dll,Control_RunDLL timedate.cpl", 5)
         Catch
             MsgBox(Err.Description)
         End Try
     End Sub
 
 
-    Private Sub svrStatlbl_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs)
-        ATZSelected(cSVR - 1)
-    End Sub
     Sub InitSVRCombo()
         'This function will initialize the servers combo box with the servers set up Avail at the 
         'ATZ_IS Registered SyncServers/ DIR
         If PRITEVIK_Reg.TotalTimeS = 0 Then
-            MsgBox("The File: " & vbCrLf & PRITEVIK_Reg.appPath & "\PRITEVIK_ATZS5.ATZ" & vbCrLf & vbTab & "Could not be found!  Now Exiting Configuration - attempt a reinstall.", MsgBoxStyle.OkOnly + 64, PRITEVIK_TITLE)
+            MsgBox("The File: " & vbCrLf & PRITEVIK_Reg.appPath & "\PRITEVIK_ATZS5.ATZ" & vbCrLf & vbTab & "Could not be found!  Now Exiting Configuration - attempt a reinstall.", MsgBoxStyle.OkOnly + MsgBoxStyle.Information, PRITEVIK_TITLE)
             ApplyChanges = False
             Me.Close()
             Exit Sub
@@ -391,8 +387,7 @@ Public Class ATZ_SVR_NET_Config
     Sub ApplyCNow()
         ' Cleared first so that Closing does not ask again once this save has run.
         ApplyChanges = False
-        Dim ret As String
-        Dim outs As String, oyE As String
+        Dim outs As String, sYesNo As String
 
         Dim outs2 As String
         If PRITEVIK_Reg.RandomSync = True Then
@@ -404,7 +399,7 @@ Public Class ATZ_SVR_NET_Config
         outs2 = outs2 & PRITEVIK_Reg.SyncV.ToString & ":" & PRITEVIK_Reg.SecStr & ":" & _
                 PRITEVIK_Reg.GlobalTZCode & ":" & PRITEVIK_Reg.NTPVer.ToString
 
-        ret = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "Settings", outs2)
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "Settings", outs2)
 
         'service specific settings
         'SNTP
@@ -422,7 +417,7 @@ Public Class ATZ_SVR_NET_Config
             outs = outs & "NO:"
         End If
         outs = outs & PRITEVIK_Reg.prt123.ToString
-        ret = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "SNTP123", outs)
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "SNTP123", outs)
 
         'Daytime
 
@@ -442,7 +437,7 @@ Public Class ATZ_SVR_NET_Config
             outs = outs & "NO:"
         End If
         outs = outs & PRITEVIK_Reg.prt13.ToString
-        ret = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "DTS13", outs)
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "DTS13", outs)
 
         'Time
 
@@ -462,7 +457,7 @@ Public Class ATZ_SVR_NET_Config
             outs = outs & "NO:"
         End If
         outs = outs & PRITEVIK_Reg.prt37.ToString
-        ret = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "NTP37", outs)
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "NTP37", outs)
 
 
         'UnixTime
@@ -483,7 +478,7 @@ Public Class ATZ_SVR_NET_Config
             outs = outs & "NO:"
         End If
         outs = outs & PRITEVIK_Reg.prt519.ToString
-        ret = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "UNIX519", outs)
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "UNIX519", outs)
 
         'ATZ Server Client
 
@@ -503,16 +498,16 @@ Public Class ATZ_SVR_NET_Config
             outs = outs & "NO:"
         End If
         outs = outs & PRITEVIK_Reg.prt3777.ToString
-        ret = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZ3777", outs)
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZ3777", outs)
 
 
         ' config application settings etc.
         ' ATZSN Server
 
         PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZDSyncH", PRITEVIK_Reg.ATZDSyncH)
-        oyE = "NO"
-        If PRITEVIK_Reg.ATZLogs = True Then oyE = "YES"
-        ret = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "EnableLogging", oyE)
+        sYesNo = "NO"
+        If PRITEVIK_Reg.ATZLogs = True Then sYesNo = "YES"
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "EnableLogging", sYesNo)
 
         ' CanStop is false when the service is stopped, so the settings are saved without a
         ' restart prompt. They take effect on the next start.
@@ -631,7 +626,7 @@ Public Class ATZ_SVR_NET_Config
             ' Svr_log ; Sns_log
             Process.Start(logfile)
         Else
-            MsgBox("No such logfile for this day exists as of yet." & vbCrLf & vbCrLf & logfile, 64, PRITEVIK_TITLE)
+            MsgBox("No such logfile for this day exists as of yet." & vbCrLf & vbCrLf & logfile, MsgBoxStyle.Information, PRITEVIK_TITLE)
         End If
 
 
