@@ -130,7 +130,6 @@ Module PRITEVIK_SVR_Client
     End Sub
 
     Private Sub Grab3777(ByVal arE As IAsyncResult)
-        Dim tTrash As Integer
         Try
             Dim bytesread As Short = o3777.GetStream.EndRead(arE)
             If bytesread <> 24 Then
@@ -204,15 +203,8 @@ Module PRITEVIK_SVR_Client
         SysT.wMonth = Month(newTime)
         SysT.wYear = Year(newTime)
         If rtDiff <> 0 Then
-            tTrash = SetSystemTime(SysT)
+            SetSystemTime(SysT)
         End If
-        Dim ldTime As Long
-        If rtDiff = 0 Then
-            ldTime = 0
-        Else
-            ldTime = tmrNow
-        End If
-
         nTime = System.TimeZone.CurrentTimeZone.ToLocalTime(nTime)
         SyncShow("Synchronized with " & CurrentATZHost & vbCrLf & "Time received: " & Format(newTime, "yyyy-MM-dd HH:mm:ss") & "." & Format(rTimeMS, "000") & " UTC")
         If ClientLOGS Then WriteLog(newTime, nTime, CStr(incMS), CStr(tempMS), ATZSP(4).ToString)
@@ -248,7 +240,6 @@ GetATZSM_Error:
 
         Dim T_Time(7) As Byte
         Dim ticks As Double = DateDiff(DateInterval.Second, DateSerial(2002, 1, 1), Date.UtcNow)
-        Dim tmpD As Date = Date.UtcNow
         Dim dwSS As Double, sTi As Double
         tempMS = System.DateTime.Now.Millisecond
         ticks = ticks * 1000 + tempMS
@@ -263,11 +254,9 @@ GetATZSM_Error:
         Next q
         tempMeS = dwSS
         For q = 7 To 4 Step -1
-            Dim scaler As Double = 256 ^ q
             T_Time(q) = Int(mdiv2(tempMeS, 256&))
             tempMeS /= 256
         Next q
-        Dim cnt As Integer
         Dim tmpATZSTz(7) As Byte
         tmpATZSTz(0) = T_Time(3)
         tmpATZSTz(1) = T_Time(2)
@@ -287,7 +276,7 @@ GrabATZST_Error:
 
     Public Sub WriteLog(ByVal inDate As Date, ByVal oldDate As Date, ByVal inMilli As String, ByVal oldMilli As String, ByVal ATZSVer As String)
         Dim tFileNum As Integer = FreeFile()
-        Dim fH, fN As String
+        Dim fH As String
         Dim tDD, tMM, tYY As String
         tDD = Format(Now, "dd")
         tMM = Format(Now, "MM")
