@@ -41,14 +41,14 @@ Module PRITEVIK_SVR_Client
         mdiv2 = dividend Mod divisor
     End Function
 
-    Public Function InitSync()
+    Public Sub InitSync()
         o3777 = New System.Net.Sockets.TcpClient
         Try
             ATZSP_T(0) = 65
             ATZSP_T(1) = 84
             ATZSP_T(2) = 90
             ATZSP_T(3) = 67
-            ATZSP_T(4) = Asc(CStr(5))
+            ATZSP_T(4) = Asc("5")
             ATZSP_T(5) = 85
             ATZSP_T(6) = 84
             ATZSP_T(7) = 67
@@ -89,7 +89,7 @@ Module PRITEVIK_SVR_Client
                 o3777.Close()
             End If
         End Try
-    End Function
+    End Sub
 
     Public Sub ATZSwapHosts()
         If ATZSSecondary <> "" Then
