@@ -22,7 +22,7 @@ Module PRITEVIK_SVR_Client
     Public txt3777 As String
     Public oldTool As String = ATZ_TITLE
     Public runStartUp As Boolean
-    Public ATZSHost, ntfTTT As String
+    Public ATZSHost As String
     Public SecsWaited, SecstoWait, tempMS, tmrNow As Integer
     Public svrPort As Short
     Public Const ATZ_TITLE As String = "Atomic Time Zone Server - Client.NET"
