@@ -83,8 +83,8 @@ Public Class ATZ_SC_NET_Service
         Dim stxt3777 As String = bGetRegValue(ATZ_Soft, "ATZClient")
         If stxt3777 = "" Then
             CreateKey(ATZ_Soft)
-            stxt3777 = bSetRegValue(ATZ_Soft, "ATZClient", "hostname:5:Minute/s:YES:3777")
-            stxt3777 = bSetRegValue(ATZ_Soft, "ATZClientLOG", "YES")
+            bSetRegValue(ATZ_Soft, "ATZClient", "hostname:5:Minute/s:YES:3777")
+            bSetRegValue(ATZ_Soft, "ATZClientLOG", "YES")
             ClientLOGS = True
             svrFreN = 5
             svrFreQ = "Minute/s"

@@ -26,7 +26,6 @@ Public Class ATZSN_SC
         Application.Run(New ATZSN_SC)
     End Sub
     Public Sub ReadATZInit()
-        Dim tmpstring As String
         Dim readstring As String
         Dim splitstring() As String
 
@@ -37,8 +36,8 @@ Public Class ATZSN_SC
         If readstring = "" Then
             PRITEVIK_Reg.CreateKey(ATZ_Soft)
             ' First run: creates the key and stores defaults in the five-field format.
-            tmpstring = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZClient", "hostname:5:Minute/s:YES:3777")
-            tmpstring = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZClientLOG", "YES")
+            PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZClient", "hostname:5:Minute/s:YES:3777")
+            PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZClientLOG", "YES")
             PRITEVIK_SVR_Client.ClientLOGS = True
             svrFreN = "5"
             svrFreQ = "Minute/s"
@@ -71,7 +70,7 @@ Public Class ATZSN_SC
             readstring = PRITEVIK_Reg.bGetRegValue(ATZ_Soft, "ATZClientLOG")
             If readstring = "YES" Then PRITEVIK_SVR_Client.ClientLOGS = True
             If readstring = "" Then
-                tmpstring = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZClientLOG", "YES")
+                PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZClientLOG", "YES")
                 PRITEVIK_SVR_Client.ClientLOGS = True
             End If
             SecChange()
@@ -176,7 +175,6 @@ Public Class ATZSN_SC
 
     Private Sub ATZSN_SC_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
 
-        Dim success As String
         Dim updatestring As String
         Dim retValue As Boolean = True
 
@@ -189,9 +187,9 @@ Public Class ATZSN_SC
         End If
         updatestring = updatestring & ":" & PRITEVIK_SVR_Client.svrPort
 
-        If ATZSHost2.Text <> "" Then success = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZSCSecondary", ATZSHost2.Text) Else PRITEVIK_Reg.DeleteValue(ATZ_Soft, "ATZSCSecondary")
+        If ATZSHost2.Text <> "" Then PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZSCSecondary", ATZSHost2.Text) Else PRITEVIK_Reg.DeleteValue(ATZ_Soft, "ATZSCSecondary")
 
-        success = PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZClient", updatestring)
+        PRITEVIK_Reg.bSetRegValue(ATZ_Soft, "ATZClient", updatestring)
 
         'Set or delete the Windows Startup
         If PRITEVIK_SVR_Client.runStartUp = False And WinStartC.Checked = True Then
