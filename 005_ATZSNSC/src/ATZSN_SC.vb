@@ -176,7 +176,6 @@ Public Class ATZSN_SC
     Private Sub ATZSN_SC_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
 
         Dim updatestring As String
-        Dim retValue As Boolean = True
 
         ' Builds the same five-field value that ReadATZInit parses.
         updatestring = PRITEVIK_SVR_Client.ATZSHost & ":" & svrFreN & ":" & svrFreQ & ":"
@@ -194,7 +193,7 @@ Public Class ATZSN_SC
         'Set or delete the Windows Startup
         If PRITEVIK_SVR_Client.runStartUp = False And WinStartC.Checked = True Then
             PRITEVIK_Reg.bSetRegValue(SURegistry, "Atomic Time Zone Server - Client.NET", PRITEVIK_SVR_Client.appPath & "\ATZSN_SC.exe")
-        ElseIf PRITEVIK_SVR_Client.runStartUp = retValue And WinStartC.Checked = False Then
+        ElseIf PRITEVIK_SVR_Client.runStartUp = True And WinStartC.Checked = False Then
             PRITEVIK_Reg.DeleteValue(SURegistry, "Atomic Time Zone Server - Client.NET")
         End If
 
