@@ -80,8 +80,8 @@ Public Class ATZ_SC_NET_Service
 
     Sub ReadATZInit()
         appPath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetCallingAssembly.Location)
-        Dim stxt3777 As String = bGetRegValue(ATZ_Soft, "ATZClient")
-        If stxt3777 = "" Then
+        Dim readstring As String = bGetRegValue(ATZ_Soft, "ATZClient")
+        If readstring = "" Then
             CreateKey(ATZ_Soft)
             bSetRegValue(ATZ_Soft, "ATZClient", "hostname:5:Minute/s:YES:3777")
             bSetRegValue(ATZ_Soft, "ATZClientLOG", "YES")
@@ -92,7 +92,7 @@ Public Class ATZ_SC_NET_Service
             SecChange()
             Exit Sub
         End If
-        Dim str() As String = Split(stxt3777, ":")
+        Dim str() As String = Split(readstring, ":")
         'Read Pulse From Registry
 
         ATZSHost = str(0)
@@ -107,16 +107,16 @@ Public Class ATZ_SC_NET_Service
             svrPort = Val(str(4))
         End If
 
-        stxt3777 = bGetRegValue(ATZ_Soft, "ATZClientLOG")
-        If LCase$(stxt3777) = "yes" Then
+        readstring = bGetRegValue(ATZ_Soft, "ATZClientLOG")
+        If LCase$(readstring) = "yes" Then
             ClientLOGS = True
         Else
             ClientLOGS = False
         End If
 
-        stxt3777 = bGetRegValue(ATZ_Soft, "ATZSCSecondary")
-        If stxt3777 <> "" Then
-            ATZSSecondary = stxt3777
+        readstring = bGetRegValue(ATZ_Soft, "ATZSCSecondary")
+        If readstring <> "" Then
+            ATZSSecondary = readstring
         Else
             ATZSSecondary = ""
         End If
@@ -125,9 +125,9 @@ Public Class ATZ_SC_NET_Service
 
     Sub SecChange()
         SecstoWait = Val(svrFreN)
-        Dim tMSE As String
-        tMSE = Mid$(svrFreQ, 1, 3)
-        Select Case tMSE
+        Dim secUnit As String
+        secUnit = Mid$(svrFreQ, 1, 3)
+        Select Case secUnit
             Case "Min"
                 SecstoWait = SecstoWait * 60
             Case "Hou"
