@@ -29,7 +29,6 @@ Module PRITEVIK_SVR_Client
     Public ATZSSecondary As String
     Public ATZSSwap As Integer
     Public CurrentATZHost As String
-    Public CurrentATZSvr As String
     Public lstRnd As Short
     Public ClientLOGS, GlobalPause As Boolean
     Private o3777 As System.Net.Sockets.TcpClient
