@@ -22,14 +22,13 @@ Module PRITEVIK_SVR_Client
     Public txt3777 As String
     Public oldTool As String = ATZ_TITLE
     Public runStartUp As Boolean
-    Public ATZSHost, ntfTTT As String
+    Public ATZSHost As String
     Public SecsWaited, SecstoWait, tempMS, tmrNow As Integer
     Public svrPort As Short
     Public Const ATZ_TITLE As String = "Atomic Time Zone Server - Client.NET"
     Public ATZSSecondary As String
     Public ATZSSwap As Integer
     Public CurrentATZHost As String
-    Public CurrentATZSvr As String
     Public lstRnd As Short
     Public ClientLOGS, GlobalPause As Boolean
     Private o3777 As System.Net.Sockets.TcpClient
@@ -41,14 +40,14 @@ Module PRITEVIK_SVR_Client
         mdiv2 = dividend Mod divisor
     End Function
 
-    Public Function InitSync()
+    Public Sub InitSync()
         o3777 = New System.Net.Sockets.TcpClient
         Try
             ATZSP_T(0) = 65
             ATZSP_T(1) = 84
             ATZSP_T(2) = 90
             ATZSP_T(3) = 67
-            ATZSP_T(4) = Asc(CStr(5))
+            ATZSP_T(4) = Asc("5")
             ATZSP_T(5) = 85
             ATZSP_T(6) = 84
             ATZSP_T(7) = 67
@@ -89,7 +88,7 @@ Module PRITEVIK_SVR_Client
                 o3777.Close()
             End If
         End Try
-    End Function
+    End Sub
 
     Public Sub ATZSwapHosts()
         If ATZSSecondary <> "" Then
@@ -130,7 +129,6 @@ Module PRITEVIK_SVR_Client
     End Sub
 
     Private Sub Grab3777(ByVal arE As IAsyncResult)
-        Dim tTrash As Integer
         Try
             Dim bytesread As Short = o3777.GetStream.EndRead(arE)
             If bytesread <> 24 Then
@@ -204,15 +202,8 @@ Module PRITEVIK_SVR_Client
         SysT.wMonth = Month(newTime)
         SysT.wYear = Year(newTime)
         If rtDiff <> 0 Then
-            tTrash = SetSystemTime(SysT)
+            SetSystemTime(SysT)
         End If
-        Dim ldTime As Long
-        If rtDiff = 0 Then
-            ldTime = 0
-        Else
-            ldTime = tmrNow
-        End If
-
         nTime = System.TimeZone.CurrentTimeZone.ToLocalTime(nTime)
         SyncShow("Synchronized with " & CurrentATZHost & vbCrLf & "Time received: " & Format(newTime, "yyyy-MM-dd HH:mm:ss") & "." & Format(rTimeMS, "000") & " UTC")
         If ClientLOGS Then WriteLog(newTime, nTime, CStr(incMS), CStr(tempMS), ATZSP(4).ToString)
@@ -248,7 +239,6 @@ GetATZSM_Error:
 
         Dim T_Time(7) As Byte
         Dim ticks As Double = DateDiff(DateInterval.Second, DateSerial(2002, 1, 1), Date.UtcNow)
-        Dim tmpD As Date = Date.UtcNow
         Dim dwSS As Double, sTi As Double
         tempMS = System.DateTime.Now.Millisecond
         ticks = ticks * 1000 + tempMS
@@ -263,11 +253,9 @@ GetATZSM_Error:
         Next q
         tempMeS = dwSS
         For q = 7 To 4 Step -1
-            Dim scaler As Double = 256 ^ q
             T_Time(q) = Int(mdiv2(tempMeS, 256&))
             tempMeS /= 256
         Next q
-        Dim cnt As Integer
         Dim tmpATZSTz(7) As Byte
         tmpATZSTz(0) = T_Time(3)
         tmpATZSTz(1) = T_Time(2)
@@ -287,7 +275,7 @@ GrabATZST_Error:
 
     Public Sub WriteLog(ByVal inDate As Date, ByVal oldDate As Date, ByVal inMilli As String, ByVal oldMilli As String, ByVal ATZSVer As String)
         Dim tFileNum As Integer = FreeFile()
-        Dim fH, fN As String
+        Dim fH As String
         Dim tDD, tMM, tYY As String
         tDD = Format(Now, "dd")
         tMM = Format(Now, "MM")
