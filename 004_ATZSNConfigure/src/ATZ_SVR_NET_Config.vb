@@ -327,6 +327,9 @@ Public Class ATZ_SVR_NET_Config
     End Sub
 
 
+    Private Sub svrStatlbl_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs)
+        ATZSelected(cSVR - 1)
+    End Sub
     Sub InitSVRCombo()
         'This function will initialize the servers combo box with the servers set up Avail at the 
         'ATZ_IS Registered SyncServers/ DIR
