@@ -318,6 +318,18 @@ Module ATZ_SVR_NET
     End If
   End Sub
 
+  ''' <summary>
+  ''' Ends a receive on a UDP listener and returns its byte count. An error such as a reset
+  ''' reported for an earlier reply ends only this receive: the next one is posted and -1 returned.
+  ''' </summary>
+  Private Function EndUDPReceive(ByVal sUDP As Socket, ByVal bBuf() As Byte, ByVal ar As IAsyncResult, ByRef remEP As EndPoint, ByVal onReceive As AsyncCallback) As Integer
+    Try
+      Return sUDP.EndReceiveFrom(ar, remEP)
+    Catch ex As SocketException
+      sUDP.BeginReceiveFrom(bBuf, 0, 4096, SocketFlags.None, remEP, onReceive, Nothing)
+      Return -1
+    End Try
+  End Function
   Public Sub udp519Stop()
     udp519s.Close()
   End Sub
@@ -336,13 +348,8 @@ Module ATZ_SVR_NET
     Try
       Dim TempEndPoint As EndPoint = New IPEndPoint(IPAddress.Any, 0)
       Dim newRead As Int32
-      Try
-        newRead = udp519s.EndReceiveFrom(ar, TempEndPoint)
-      Catch ex As SocketException
-        ' An error such as a reset reported for an earlier reply ends only this receive.
-        udp519s.BeginReceiveFrom(udp519b, 0, 4096, SocketFlags.None, TempEndPoint, AddressOf udp519RCV, Nothing)
-        Exit Sub
-      End Try
+      newRead = EndUDPReceive(udp519s, udp519b, ar, TempEndPoint, AddressOf udp519RCV)
+      If newRead < 0 Then Exit Sub
       Dim rHost As String = CType(TempEndPoint, IPEndPoint).Address.ToString
       l519IP = rHost
       frmEvs.RaiseDataIn(False)
@@ -443,13 +450,8 @@ Module ATZ_SVR_NET
     Try
       Dim TempEndPoint As EndPoint = New IPEndPoint(IPAddress.Any, 0)
       Dim newRead As Int32
-      Try
-        newRead = udp37s.EndReceiveFrom(ar, TempEndPoint)
-      Catch ex As SocketException
-        ' An error such as a reset reported for an earlier reply ends only this receive.
-        udp37s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, TempEndPoint, AddressOf udp37RCV, Nothing)
-        Exit Sub
-      End Try
+      newRead = EndUDPReceive(udp37s, udp13b, ar, TempEndPoint, AddressOf udp37RCV)
+      If newRead < 0 Then Exit Sub
       Dim rHost As String = CType(TempEndPoint, IPEndPoint).Address.ToString
       l37IP = rHost
       frmEvs.RaiseDataIn(False)
@@ -549,13 +551,8 @@ Module ATZ_SVR_NET
     Try
       Dim TempEndPoint As EndPoint = New IPEndPoint(IPAddress.Any, 0)
       Dim newRead As Int32
-      Try
-        newRead = udp13s.EndReceiveFrom(ar, TempEndPoint)
-      Catch ex As SocketException
-        ' An error such as a reset reported for an earlier reply ends only this receive.
-        udp13s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, TempEndPoint, AddressOf udp13RCV, Nothing)
-        Exit Sub
-      End Try
+      newRead = EndUDPReceive(udp13s, udp13b, ar, TempEndPoint, AddressOf udp13RCV)
+      If newRead < 0 Then Exit Sub
       Dim rHost As String = CType(TempEndPoint, IPEndPoint).Address.ToString
       l13IP = rHost
       frmEvs.RaiseDataIn(False)
@@ -728,13 +725,8 @@ Module ATZ_SVR_NET
     Try
       Dim TempEndPoint As EndPoint = New IPEndPoint(IPAddress.Any, 0)
       Dim newRead As Int32
-      Try
-        newRead = udp3777s.EndReceiveFrom(ar, TempEndPoint)
-      Catch ex As SocketException
-        ' An error such as a reset reported for an earlier reply ends only this receive.
-        udp3777s.BeginReceiveFrom(udp3777b, 0, 4096, SocketFlags.None, TempEndPoint, AddressOf udp3777RCV, Nothing)
-        Exit Sub
-      End Try
+      newRead = EndUDPReceive(udp3777s, udp3777b, ar, TempEndPoint, AddressOf udp3777RCV)
+      If newRead < 0 Then Exit Sub
       ' The request is copied before the next receive can write over the buffer.
       Dim bTim(23) As Byte
       Buffer.BlockCopy(udp3777b, 0, bTim, 0, 24)
@@ -772,13 +764,8 @@ Module ATZ_SVR_NET
     Try
       Dim TempEndPoint As EndPoint = New IPEndPoint(IPAddress.Any, 0)
       Dim newRead As Int32
-      Try
-        newRead = udp123S.EndReceiveFrom(ar, TempEndPoint)
-      Catch ex As SocketException
-        ' An error such as a reset reported for an earlier reply ends only this receive.
-        udp123S.BeginReceiveFrom(udp123b, 0, 4096, SocketFlags.None, TempEndPoint, AddressOf udp123RCV, Nothing)
-        Exit Sub
-      End Try
+      newRead = EndUDPReceive(udp123S, udp123b, ar, TempEndPoint, AddressOf udp123RCV)
+      If newRead < 0 Then Exit Sub
       ' The request is copied before the next receive can write over the buffer.
       Dim alTRAth(47) As Byte
       Buffer.BlockCopy(udp123b, 0, alTRAth, 0, 48)

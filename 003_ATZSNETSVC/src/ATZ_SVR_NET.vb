@@ -291,6 +291,18 @@ Module ATZ_SVR_NET
             End Try
         End If
     End Sub
+    ''' <summary>
+    ''' Ends a receive on a UDP listener and returns its byte count. An error such as a reset
+    ''' reported for an earlier reply ends only this receive: the next one is posted and -1 returned.
+    ''' </summary>
+    Private Function EndUDPReceive(ByVal sUDP As Socket, ByVal bBuf() As Byte, ByVal ar As IAsyncResult, ByRef remEP As EndPoint, ByVal onReceive As AsyncCallback) As Integer
+        Try
+            Return sUDP.EndReceiveFrom(ar, remEP)
+        Catch ex As SocketException
+            sUDP.BeginReceiveFrom(bBuf, 0, 4096, SocketFlags.None, remEP, onReceive, Nothing)
+            Return -1
+        End Try
+    End Function
     Public Sub udp519Stop()
         udp519s.Close()
     End Sub
@@ -308,13 +320,8 @@ Module ATZ_SVR_NET
             Dim Length As Integer
             Dim remIP As New IPEndPoint(IPAddress.Any, 0)
             Dim remIPB As EndPoint = remIP
-            Try
-                Length = udp519s.EndReceiveFrom(ar, remIPB)
-            Catch ex As SocketException
-                ' An error such as a reset reported for an earlier reply ends only this receive.
-                udp519s.BeginReceiveFrom(udp519b, 0, 4096, SocketFlags.None, remIPB, AddressOf udp519RCV, Nothing)
-                Exit Sub
-            End Try
+            Length = EndUDPReceive(udp519s, udp519b, ar, remIPB, AddressOf udp519RCV)
+            If Length < 0 Then Exit Sub
             Dim sUIP As String = CType(remIPB, System.Net.IPEndPoint).Address.ToString()
             l519IP = sUIP
             Dim remIPC As EndPoint = remIP
@@ -413,13 +420,8 @@ Module ATZ_SVR_NET
             Dim Length As Integer
             Dim remIP As New IPEndPoint(IPAddress.Any, 0)
             Dim remIPB As EndPoint = remIP
-            Try
-                Length = udp37s.EndReceiveFrom(ar, remIPB)
-            Catch ex As SocketException
-                ' An error such as a reset reported for an earlier reply ends only this receive.
-                udp37s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, remIPB, AddressOf udp37RCV, Nothing)
-                Exit Sub
-            End Try
+            Length = EndUDPReceive(udp37s, udp13b, ar, remIPB, AddressOf udp37RCV)
+            If Length < 0 Then Exit Sub
             Dim sUIP As String = CType(remIPB, System.Net.IPEndPoint).Address.ToString()
             l37IP = sUIP
             Dim remIPC As EndPoint = remIP
@@ -524,13 +526,8 @@ Module ATZ_SVR_NET
             Dim Length As Integer
             Dim remIP As New IPEndPoint(IPAddress.Any, 0)
             Dim remIPB As EndPoint = remIP
-            Try
-                Length = udp13s.EndReceiveFrom(ar, remIPB)
-            Catch ex As SocketException
-                ' An error such as a reset reported for an earlier reply ends only this receive.
-                udp13s.BeginReceiveFrom(udp13b, 0, 4096, SocketFlags.None, remIPB, AddressOf udp13RCV, Nothing)
-                Exit Sub
-            End Try
+            Length = EndUDPReceive(udp13s, udp13b, ar, remIPB, AddressOf udp13RCV)
+            If Length < 0 Then Exit Sub
             Dim sUIP As String = CType(remIPB, System.Net.IPEndPoint).Address.ToString()
             l13IP = sUIP
             Dim remIPC As EndPoint = remIP
@@ -711,13 +708,8 @@ Module ATZ_SVR_NET
             Dim Length As Integer
             Dim remIP As New IPEndPoint(IPAddress.Any, 0)
             Dim remIPB As EndPoint = remIP
-            Try
-                Length = udp3777s.EndReceiveFrom(ar, remIPB)
-            Catch ex As SocketException
-                ' An error such as a reset reported for an earlier reply ends only this receive.
-                udp3777s.BeginReceiveFrom(udp3777b, 0, 4096, SocketFlags.None, remIPB, AddressOf udp3777RCV, Nothing)
-                Exit Sub
-            End Try
+            Length = EndUDPReceive(udp3777s, udp3777b, ar, remIPB, AddressOf udp3777RCV)
+            If Length < 0 Then Exit Sub
             ' The request is copied before the next receive can write over the buffer.
             Dim ATZSPByte(23) As Byte
             Buffer.BlockCopy(udp3777b, 0, ATZSPByte, 0, 24)
@@ -755,13 +747,8 @@ Module ATZ_SVR_NET
             Dim Length As Integer
             Dim remIP As New IPEndPoint(IPAddress.Any, 0)
             Dim remIPB As EndPoint = remIP
-            Try
-                Length = udp123S.EndReceiveFrom(ar, remIPB)
-            Catch ex As SocketException
-                ' An error such as a reset reported for an earlier reply ends only this receive.
-                udp123S.BeginReceiveFrom(udp123b, 0, 4096, SocketFlags.None, remIPB, AddressOf udp123RCV, Nothing)
-                Exit Sub
-            End Try
+            Length = EndUDPReceive(udp123S, udp123b, ar, remIPB, AddressOf udp123RCV)
+            If Length < 0 Then Exit Sub
             ' The request is copied before the next receive can write over the buffer.
             Dim SNTPB(47) As Byte
             Buffer.BlockCopy(udp123b, 0, SNTPB, 0, 48)
